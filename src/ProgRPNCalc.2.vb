@@ -26,9 +26,9 @@ Partial Public Class ProgRPNCalc
         Dim cmd, lbl As String
         For Each cmd In sLines
             ' Indirect jumps are skipped because their target is only known at run time.
-            ' Substring(4) drops the command and its space, so "GTO LOOP" gives "LOOP".
+            ' The label follows the command with or without a space, as ExecPrgmLine reads it.
             If (cmd.StartsWith("GTO") Or cmd.StartsWith("GSB")) And cmd.IndexOf("IND") < 0 Then
-                lbl = cmd.Substring(4)
+                lbl = cmd.Substring(3).Trim
                 ' Labels are numbered from 1, so a result below 1 means the label is not defined
                 ' and the whole check fails.
                 If FindLbl(lbl) < 1 Then Return False

@@ -105,7 +105,7 @@ Partial Public Class ProgRPNCalc
         If I > 0 Then
             PrgmPtr += I
         ElseIf I < 0 Then
-            PrgmPtr -= I
+            PrgmPtr += I
         End If
         bUpdatePrgmPtr = False
     End Sub

@@ -277,7 +277,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(4).Trim 'X?<>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
                 If Stack(1) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
-            ElseIf tok.StartsWith("X?>") Then
+            ElseIf tok.StartsWith("X?>") AndAlso Not tok.StartsWith("X?>=") Then
                 'X?>nn  X register value > reg(nn) contents. nn=0 .. MAX_MEM
                 'contents of memory register indicated in nn with the X register
                 sArg = tok.Substring(3).Trim 'X?>nn where nn=0..MAX_MEM
@@ -289,7 +289,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(4).Trim 'X?>=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)                
                 If Stack(1) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
-            ElseIf tok.StartsWith("X?<") Then
+            ElseIf tok.StartsWith("X?<") AndAlso Not tok.StartsWith("X?<=") Then
                 'X?<nn  X register value < reg(nn) contents. nn=0 .. MAX_MEM
                 'contents of memory register indicated in nn with the X register
                 sArg = tok.Substring(3).Trim 'X?<nn where nn=0..MAX_MEM
@@ -315,7 +315,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(4).Trim 'Y?<>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
                 If Stack(2) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
-            ElseIf tok.StartsWith("Y?>") Then
+            ElseIf tok.StartsWith("Y?>") AndAlso Not tok.StartsWith("Y?>=") Then
                 'compare contents of memory register indicated in nn with the Y register
                 sArg = tok.Substring(3).Trim 'Y?>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
@@ -325,7 +325,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(4).Trim 'Y?>=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
                 If Stack(2) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
-            ElseIf tok.StartsWith("Y?<") Then
+            ElseIf tok.StartsWith("Y?<") AndAlso Not tok.StartsWith("Y?<=") Then
                 'compare contents of memory register indicated in nn with the Y register
                 sArg = tok.Substring(3).Trim 'Y?<nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
@@ -349,7 +349,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(4).Trim 'Z?<>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
                 If Stack(3) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
-            ElseIf tok.StartsWith("Z?>") Then
+            ElseIf tok.StartsWith("Z?>") AndAlso Not tok.StartsWith("Z?>=") Then
                 'compare contents of memory register indicated in nn with the Z register
                 sArg = tok.Substring(3).Trim 'Z?>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
@@ -359,7 +359,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(4).Trim 'Z?>=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
                 If Stack(3) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
-            ElseIf tok.StartsWith("Z?<") Then
+            ElseIf tok.StartsWith("Z?<") AndAlso Not tok.StartsWith("Z?<=") Then
                 'compare contents of memory register indicated in nn with the Z register
                 sArg = tok.Substring(3).Trim 'Z?<nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
@@ -383,7 +383,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(4).Trim 'T?<>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
                 If Stack(4) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
-            ElseIf tok.StartsWith("T?>") Then
+            ElseIf tok.StartsWith("T?>") AndAlso Not tok.StartsWith("T?>=") Then
                 'compare contents of memory register indicated in nn with the T register
                 sArg = tok.Substring(3).Trim 'T?>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
@@ -393,7 +393,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(4).Trim 'T?>=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
                 If Stack(4) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
-            ElseIf tok.StartsWith("T?<") Then
+            ElseIf tok.StartsWith("T?<") AndAlso Not tok.StartsWith("T?<=") Then
                 'compare contents of memory register indicated in nn with the T register
                 sArg = tok.Substring(3).Trim 'T?<nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
@@ -590,7 +590,7 @@ Partial Public Class ProgRPNCalc
             Else
                 sErrMessage = "Invalid indirect flag Set test"
             End If
-        ElseIf tok.StartsWith("FC?") And tok.IndexOf(" IND") > 2 Then
+        ElseIf tok.StartsWith("FC?") And tok.IndexOf("IND") > 2 Then
             'FS?index_variable   flag number = index_variable
             'FS?IND index_variable
             'FS?S index_variable
@@ -682,7 +682,7 @@ Partial Public Class ProgRPNCalc
                 ' The X register contains the group of flags to test
                 ' GFTEST?S=group%  
                 sArg = tok.Substring(8).Trim
-                If sArg.Length = 0 Then Alpha = sArg
+                If sArg.Length = 0 Then sArg = Alpha
                 If sArg.Length > 0 Then
                     ' Fix and Math.Abs are applied in this order, so the fraction is dropped
                     ' before the sign.
@@ -694,7 +694,7 @@ Partial Public Class ProgRPNCalc
             ElseIf tok.StartsWith("GFTEST?C") Then
                 'GFTEST?C=group number of flags to test
                 sArg = tok.Substring(8).Trim
-                If sArg.Length = 0 Then Alpha = sArg
+                If sArg.Length = 0 Then sArg = Alpha
                 If sArg.Length > 0 Then
                     i = Math.Abs(Fix(Stack(1)))
                     If Not fxGroupFlagTestClear(i, sArg) Then PrgmPtr += 1 'jump 1 line To the Next test case
@@ -704,7 +704,7 @@ Partial Public Class ProgRPNCalc
             ElseIf tok.StartsWith("GFTEST?FLIP") Then
                 'GFTEST?FLIP=group number of flags to test
                 sArg = tok.Substring("GFTEST?FLIP".Length).Trim
-                If sArg.Length = 0 Then Alpha = sArg
+                If sArg.Length = 0 Then sArg = Alpha
                 If sArg.Length > 0 Then
                     i = Math.Abs(Fix(Stack(1)))
                     If Not fxGroupFlagTestFlip(i, sArg) Then PrgmPtr += 1 'jump 1 line To the Next test case
@@ -715,7 +715,7 @@ Partial Public Class ProgRPNCalc
                 ' The X register contains the group of flags to test
                 'GFTEST?group_number   group_number is the number of flags to test
                 sArg = tok.Substring(7).Trim
-                If sArg.Length = 0 Then Alpha = sArg
+                If sArg.Length = 0 Then sArg = Alpha
                 If sArg.Length > 0 Then
                     i = Math.Abs(Fix(Stack(1)))
                     If Not fxGroupFlagTest(i, sArg) Then PrgmPtr += 1 'jump 1 line To the Next test case
@@ -1620,7 +1620,7 @@ Partial Public Class ProgRPNCalc
             'SFIND
             'SF Flags: 0..63 - not 0 to 55 "(0 to 55 for HP-42S programmable calculator)"
             If tok.StartsWith("SFIND ") Then
-                sArg = tok.Substring(2).Trim 'z(n)? where nn=0..MAX_MEM
+                sArg = tok.Substring(5).Trim 'z(n)? where nn=0..MAX_MEM
                 i = System.Math.Abs(ParseInt(sArg))
                 i = Math.Abs(GetMem(i))
                 If i <= MAX_FLAGS Then
@@ -1647,7 +1647,7 @@ Partial Public Class ProgRPNCalc
         ElseIf tok.StartsWith("CF") Then
             If tok.StartsWith("CFIND ") Then
                 'CFIND
-                sArg = tok.Substring(2).Trim 'z(n)? where nn=0..MAX_MEM
+                sArg = tok.Substring(5).Trim 'z(n)? where nn=0..MAX_MEM
                 i = System.Math.Abs(ParseInt(sArg))
                 i = Math.Abs(GetMem(i))
                 If i <= MAX_FLAGS Then

@@ -202,12 +202,12 @@ Partial Public Class ProgRPNCalc
     End Sub
 
     ''' <summary>
-    ''' Uses the base Calc, so GSB is not recognised here. The result is pushed only when no error
-    ''' message was set, after a backup.
+    ''' Runs Alpha through this class's Calc, so "GSB label" runs a label. The result is pushed only
+    ''' when no error message was set, after a backup.
     ''' </summary>
     Private Sub ExecAlphaSub()
         Dim Res As Double
-        Res = MyBase.Calc(Alpha)
+        Res = Calc(Alpha)
         If GetErrMessage() = "" Then            'calculation was successful, update the stack
             BackupStack()
             [Enter](Res)
@@ -233,14 +233,20 @@ Partial Public Class ProgRPNCalc
             If LblN > 0 Then
                 'save program counter before leaving the main program
                 Dim PrMainPtr As Integer
-                ' ExecProgram moves PrgmPtr, so it is saved and restored so that the caller
-                ' resumes where it was.
+                ' ExecProgram moves PrgmPtr and starts afresh, so the caller's line, return
+                ' addresses, flags and stack display are saved and restored; the called label
+                ' prints no stack, and its closing RTN does not stop the caller.
                 PrMainPtr = PrgmPtr
+                Dim SavedRtnCount As Integer = RtnCount, SavedShowStack As Boolean = bShowStack
+                Dim SavedRtnPtrs = CType(RtnPtrs.Clone(), Integer()), SavedFlags = CType(Flags.Clone(), Boolean())
+                bShowStack = False
 
                 ExecProgram(sLbls(LblN))
 
                 'return program counter at the main program
                 PrgmPtr = PrMainPtr
+                RtnCount = SavedRtnCount : RtnPtrs = SavedRtnPtrs : Flags = SavedFlags
+                bShowStack = SavedShowStack : bStop = False
 
                 Return Stack(1)
             Else

@@ -1118,10 +1118,11 @@ Partial Public Class ProgRPNCalc
             Console.WriteLine("------------------------------------------")
             Console.Write("Select label by number: ")
             Dim sln As String = Console.ReadLine()
+            If sln Is Nothing Then Return
             Try
                 ' The value is parsed as a Double and converted to Integer, which rounds halves to
                 ' even: 2.5 selects 2.
-                LblNum = ParseDbl(sln)
+                LblNum = CDbl(sln)
             Catch
                 LblNum = -1
             End Try

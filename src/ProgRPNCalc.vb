@@ -195,8 +195,9 @@ Partial Public Class ProgRPNCalc
                         sLabel = sLabel.Substring(1)
                     Loop
                 End If
-                j = FindLbl(sLabel)
-                ' FindLbl returns 0 when the label is absent; any other value means a duplicate.
+                ' sLbls is still in file order here, so it is searched linearly; FindLbl's binary
+                ' search needs the sorted list. 0 means the label is absent, any other value a duplicate.
+                j = If(LblsCount = 0, 0, Math.Max(0, Array.IndexOf(sLbls, sLabel)))
                 If Not CBool(j) Then
                     LblsCount += 1
                     ReDim Preserve sLbls(LblsCount)
@@ -502,7 +503,6 @@ Partial Public Class ProgRPNCalc
         decVal *= SCALE
         Dim nFinal As Integer = Fix(decVal)
         decVal -= nFinal
-        decVal *= SCALE
         Dim Inc As Integer = Fix(100 * decVal)
         ' make sure it will terminate eventually
         If (Inc < 1) Then
@@ -724,7 +724,6 @@ Partial Public Class ProgRPNCalc
         decVal *= SCALE41
         Dim nFinal As Integer = Fix(decVal)
         decVal -= nFinal
-        decVal *= SCALE41
         Dim Inc As Integer = Fix(100 * decVal)
         ' make sure it will terminate eventually
         If (Inc < 1) Then
