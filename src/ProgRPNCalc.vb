@@ -142,20 +142,13 @@ Partial Public Class ProgRPNCalc
                 'Skip line if comment or string or equation
             Else
                 sLines(i) = sLines(i).ToUpper
+                ' A string command written without its $ gets it (LEFT becomes LEFT$); its
+                ' argument and every other line stay as written.
+                Dim sWord As String = sLines(i).Trim.Split(" "c)(0)
+                If ",LEFT,RIGHT,MID,TRIM,REV,UCASE,LCASE,SWAPCASE,POS,LASTPOS,REPLACE,FILTER,".Contains("," & sWord & ",") Then
+                    sLines(i) = sLines(i).Trim.Insert(sWord.Length, "$")
+                End If
             End If
-            'Just overwrite the ending tags w/o chechking if they are there
-            '
-            sLines(i) = sLines(i).Replace("LEFT", "LEFT$")
-            sLines(i) = sLines(i).Replace("RIGHT", "RIGHT$")
-            sLines(i) = sLines(i).Replace("MID", "MID$")
-            sLines(i) = sLines(i).Replace("TRIM", "TRIM$")
-            sLines(i) = sLines(i).Replace("REV", "REV$")
-            sLines(i) = sLines(i).Replace("UCASE", "UCASE$")
-            sLines(i) = sLines(i).Replace("LCASE", "LCASE$")
-            sLines(i) = sLines(i).Replace("SWAPCASE", "SWAPCASE$")
-            sLines(i) = sLines(i).Replace("POS", "POS$")
-            sLines(i) = sLines(i).Replace("REPLACE", "REPLACE$")
-            sLines(i) = sLines(i).Replace("FILTER", "FILTER$")
         Next
 
         ScanLabels()

@@ -119,12 +119,12 @@ Public Class RPNCalc
         sCat += "INT,FRAC,FRC,FACT,IFACT,RAND,RANDNORM,PERM,COMB,MEANSDEV,"
         sCat += "CLEARSIGMA,SIGMA+,S+,SIGMA-,S-,S++,SIGMA++,MEAN,SDEV,LRXY,"
         sCat += "GAMMA,BETA,MEMCOPY,MEMSWAP,BESSELJ0,BESSELJ1,BESSELJN,BESSELY0,BESSELY1,BESSELYN,IGAMMA,IIGAMMA,"
-        sCat += "CHEBYSHEV,HERMITE,LEGENDRE,LAGUERRE,NEXTPRIME,LASTPRIME,FIB,ZETA,ZETA2,"
+        sCat += "CHEBYSHEV,HERMITE,LEGENDRE,LAGUERRE,NEXTPRIME,LASTPRIME,PREVPRIME,FIB,ZETA,ZETA2,"
         sCat += "R->P,P->R,D->R,R->D,->HMS,HMS->,HMS+,HMS-,"
         sCat += "ERF,ERFC,IERF,IERFC,EXPOINTEG,SI,CI,YHAT,XHAT,COPYRIGHT,VERSION,GETMAXMEM,"
         sCat += "SUMN,SUMX,SUMX2,SUMY,SUMY2,SUMXY,INVQ,INVT,INVF,INVCHI,"
-        sCat += "Q_CDF,T_CDF,CHI_CDF,F_CDF,INVQ_CDF,INVT_CDF,INVCHI_CDF,INVF_CDF,"
-        sCat += "Q_PDF,T_PDF,CHI_PDF,False,Q_STD,"
+        sCat += "Q_CDF,T_CDF,CHI_CDF,F_CDF,INVQ_CDF,INVT_CDF,INVCHI_CDF,INVF_CDF,Q_ICDF,T_ICDF,CHI_ICDF,F_ICDF,"
+        sCat += "Q_PDF,T_PDF,CHI_PDF,F_PDF,Q_STD,COV,GETNOW,CLREGY,CLREGZ,CLREGT,X<>,Y<>,Z<>,T<>,"
         sCat += "CISLOPE,CIINTERCEPT,CIYHAT,CIYHATFIT,CIR2,CIRSQR,CIR,CIMEANX,CIMEANY,CISDEVX,CISDEVY,"
         sCat += "-STK-,VIEWSTK,SHOWSTK,DSP,FIX,SCI,CLRDSP,"
         sCat += "GETDATE,GETTIME,GETYEAR,GETMONTH,GETDAY,GETHR,GETMIN,GETSEC,"
@@ -4426,7 +4426,7 @@ Err1:
 
         ElseIf (tok = "ABS") Then
             fxAbs()
-        ElseIf (tok.StartsWith("LN")) Then
+        ElseIf (tok.StartsWith("LN") AndAlso tok <> "LNGAMMA") Then
             If (tok = "LN") Then
                 fxLn()
             ElseIf (tok = "LNFACT") Then
@@ -4584,7 +4584,7 @@ Err1:
                 Stack(X_STACK_REG) = Y
             End If
 
-        ElseIf (tok.IndexOf("_CDF") >= 0) Then
+        ElseIf (tok.IndexOf("_CDF") >= 0 AndAlso Not tok.StartsWith("INV")) Then
             If (tok = "Q_CDF") Then
                 BackupStack()
                 Stack(X_STACK_REG) = Qcdf(Stack(X_STACK_REG))
@@ -4606,17 +4606,18 @@ Err1:
             Else
                 sErrMessage = "Undefined _CDF Function"
             End If
-        ElseIf (tok.IndexOf("_ICDF") >= 0) Then
-            If (tok = "Q_ICDF") Then
+        ElseIf (tok.IndexOf("_ICDF") >= 0 OrElse tok.StartsWith("INV")) Then
+            ' INVQ and INVQ_CDF name Q_ICDF, and so on for T, CHI and F.
+            If (tok = "Q_ICDF" Or tok = "INVQ" Or tok = "INVQ_CDF") Then
                 BackupStack()
                 Stack(X_STACK_REG) = QInv(Stack(X_STACK_REG))
-            ElseIf (tok = "T_ICDF") Then
+            ElseIf (tok = "T_ICDF" Or tok = "INVT" Or tok = "INVT_CDF") Then
                 BackupStack()
                 Stack(X_STACK_REG) = TInv(Stack(X_STACK_REG), CInt(Fix(Stack(Y_STACK_REG))))
-            ElseIf (tok = "CHI_ICDF") Then
+            ElseIf (tok = "CHI_ICDF" Or tok = "INVCHI" Or tok = "INVCHI_CDF") Then
                 BackupStack()
                 Stack(X_STACK_REG) = ChiInv(Stack(X_STACK_REG), CInt(Fix(Stack(Y_STACK_REG))))
-            ElseIf (tok = "F_ICDF") Then
+            ElseIf (tok = "F_ICDF" Or tok = "INVF" Or tok = "INVF_CDF") Then
                 BackupStack()
                 Stack(X_STACK_REG) = FInv(Stack(X_STACK_REG), CInt(Fix(Stack(Z_STACK_REG))),
                                           CInt(Fix(Stack(Y_STACK_REG))))
@@ -4690,7 +4691,7 @@ Err1:
 
         ElseIf (tok = "NEXTPRIME") Then
             fxNextPrime()
-        ElseIf (tok = "PREVPRIME") Then
+        ElseIf (tok = "PREVPRIME" Or tok = "LASTPRIME") Then
             fxPrevPrime()
         ElseIf (tok = "FIB") Then
             fxFibonacci()
