@@ -1363,7 +1363,7 @@ Public Class RPNCalc
         Dim I As Integer, J As Integer
         I = Math.Abs(ParseInt(s))
         If (I >= 0) And (I <= MAX_MEM) Then
-            J = CInt(Mem(I))
+            J = CInt(Math.Abs(Mem(I)))
             If (J >= 0) And (J < MAX_MEM) Then
                 Enter(Mem(J))
             Else
@@ -1811,9 +1811,11 @@ Public Class RPNCalc
         Dim i0 As Integer
         Dim an As Double, b As Double, c As Double, d As Double, del As Double, h As Double
 
+        ' A tiny positive number stands in for a zero denominator of the continued fraction.
+        Const FPMIN As Double = 1.0E-30
         Gln = LnGamma(a)
         b = x + 1.0 - a
-        c = 1.0 / Double.MinValue
+        c = 1.0 / FPMIN
         d = 1.0 / b
         h = d
 
@@ -1822,9 +1824,9 @@ Public Class RPNCalc
             an = -i0 * (i0 - a)
             b = b + 2.0
             d = an * d + b
-            If (Math.Abs(d) < Double.MinValue) Then d = Double.MinValue
+            If (Math.Abs(d) < FPMIN) Then d = FPMIN
             c = b + an / c
-            If (Math.Abs(c) < Double.MinValue) Then c = Double.MinValue
+            If (Math.Abs(c) < FPMIN) Then c = FPMIN
             d = 1 / d
             del = d * c
             h = h * del
@@ -2553,7 +2555,7 @@ Public Class RPNCalc
             ' Two refinement steps follow the rational starting guess.
             For j = 0 To 1
                 err = Erfc(Y) - pp
-                Y = Y + err / (1.12837916709551257 * Math.Exp(Sqr(Y)) - Y * err)
+                Y = Y + err / (1.12837916709551257 * Math.Exp(-Sqr(Y)) - Y * err)
             Next
             ' The guess is built for the lower half; p above 1 mirrors it by sign.
             InvErfc = If(p < 1.0, Y, -Y)
@@ -2783,9 +2785,8 @@ Public Class RPNCalc
         BackupStack()
         Dim x As Double = Stack(X_STACK_REG), y As Double = Stack(Y_STACK_REG)
         Stack(X_STACK_REG) = Math.Sqrt(x * x + y * y)
-        ' x = 0 would divide by zero, so the angle is set to pi/2 instead. The radius goes to X
-        ' and the angle to Y.
-        If (x <> 0) Then Stack(Y_STACK_REG) = Math.Atan(y / x) Else Stack(Y_STACK_REG) = Math.PI / 2
+        ' The radius goes to X and the angle, in the quadrant of (x, y), to Y.
+        Stack(Y_STACK_REG) = Math.Atan2(y, x)
 
     End Sub
 
@@ -2812,8 +2813,11 @@ Public Class RPNCalc
         Y = 60.0 * (X - IntPart)
         IntMins = CInt(Fix(Y))
         Y = 60 * (Y - IntMins)
-        ' CInt rounds to the nearest whole second, with ties going to the even value.
+        ' CInt rounds to the nearest whole second, with ties going to the even value; a rounded
+        ' 60 s carries into the minutes, and 60 min into the hours.
         IntSecs = CInt(Y)
+        If IntSecs = 60 Then IntSecs = 0 : IntMins += 1
+        If IntMins = 60 Then IntMins = 0 : IntPart += 1
         Return Sign * (IntPart + IntMins / 100.0 + IntSecs / 10000.0)
     End Function
 
@@ -2982,8 +2986,9 @@ Public Class RPNCalc
     Private Sub fxGetCovar()
         If (StatCount > 0) Then
             BackupStack()
-            ' Lifts the stack, unlike MEAN and SDEV which overwrite X and Y.
-            Enter(SumX2 - SumX * SumX / StatCount)
+            ' Lifts the stack, unlike MEAN and SDEV which overwrite X and Y. The covariance of x and
+            ' y, divided by n.
+            Enter((SumXY - SumX * SumY / StatCount) / StatCount)
         Else
             sErrMessage = "Insufficient data in statistical registers to calculate the covariance"
         End If
@@ -3003,6 +3008,7 @@ Public Class RPNCalc
                 Syy = SumY2 - SumY * SumY / N
                 Sxy = SumXY - SumX * SumY / N
                 MeanXX = SumX / N
+                MeanX = MeanXX
                 MeanYY = SumY / N
                 SdevX = Math.Sqrt((SumX2 - SumX * SumX / StatCount) / (StatCount - 1))
                 Slope = Sxy / Sxx
@@ -3109,9 +3115,9 @@ Public Class RPNCalc
 
             ' Z uses the lower-tail chi-square quantile and X the upper, with the sample standard
             ' deviation in Y.
-            Stack(Z_STACK_REG) = Math.Sqrt((StatCount - 1) * sdev / ChiInv((1 - Alpha) / 2, CInt(StatCount - 1)))
+            Stack(Z_STACK_REG) = Math.Sqrt((StatCount - 1) * sdev ^ 2 / ChiInv((1 - Alpha) / 2, CInt(StatCount - 1)))
             Stack(Y_STACK_REG) = sdev
-            Stack(X_STACK_REG) = Math.Sqrt((StatCount - 1) * sdev / ChiInv(1 - (1 - Alpha) / 2, CInt(StatCount - 1)))
+            Stack(X_STACK_REG) = Math.Sqrt((StatCount - 1) * sdev ^ 2 / ChiInv(1 - (1 - Alpha) / 2, CInt(StatCount - 1)))
 
         Else
             Stack(Z_STACK_REG) = HIGH_VAL
@@ -3127,9 +3133,9 @@ Public Class RPNCalc
         If (StatCount > 1) Then
             sdev = Math.Sqrt((SumY2 - SumY * SumY / StatCount) / (StatCount - 1))
 
-            Stack(Z_STACK_REG) = Math.Sqrt((StatCount - 1) * sdev / ChiInv((1 - Alpha) / 2, CInt(StatCount - 1)))
+            Stack(Z_STACK_REG) = Math.Sqrt((StatCount - 1) * sdev ^ 2 / ChiInv((1 - Alpha) / 2, CInt(StatCount - 1)))
             Stack(Y_STACK_REG) = sdev
-            Stack(X_STACK_REG) = Math.Sqrt((StatCount - 1) * sdev / ChiInv(1 - (1 - Alpha) / 2, CInt(StatCount - 1)))
+            Stack(X_STACK_REG) = Math.Sqrt((StatCount - 1) * sdev ^ 2 / ChiInv(1 - (1 - Alpha) / 2, CInt(StatCount - 1)))
 
         Else
             Stack(Z_STACK_REG) = HIGH_VAL
@@ -3364,9 +3370,9 @@ Public Class RPNCalc
         A(4) = -1.821255978
         A(5) = 1.330274429
 
-        ' A five-term polynomial in p = 1/(1 + 0.2316419 X) approximates the upper tail, which is
-        ' subtracted from 1 for X >= 0.
-        p = 1 / (1 + 0.2316419 * X)
+        ' A five-term polynomial in p = 1/(1 + 0.2316419 |X|) approximates the upper tail of |X|,
+        ' which is subtracted from 1 for X >= 0.
+        p = 1 / (1 + 0.2316419 * Math.Abs(X))
         SUM = 0.0
         z = 1.0
         For n = 1 To 5
@@ -4558,7 +4564,7 @@ Err1:
                 BackupStack()
                 ' Base from X, tolerance from Z, first exponent from Y.
                 Y = SumPowerToler(Stack(X_STACK_REG), Stack(Z_STACK_REG), Math.Abs(Fix(Stack(Y_STACK_REG))))
-                Pop2()
+                Pop3()
                 Stack(X_STACK_REG) = Y
 
             ElseIf (tok = "SUMNEGPWRTOL") Then
@@ -4804,7 +4810,7 @@ Err1:
                 fxMFillRand(Stack(X_STACK_REG), Stack(Y_STACK_REG), CDec(Stack(Z_STACK_REG)))
             ElseIf (tok = "MFILLINTRND") Then
                 fxMFillRandInt(CInt(Stack(X_STACK_REG)), CInt(Fix(Stack(Y_STACK_REG))),
-                               CDec(Fix(Stack(Z_STACK_REG) + 1)))
+                               CDec(Stack(Z_STACK_REG)))
             ElseIf (tok = "MFILLNORMRND") Then
                 fxMFillNormRand(Stack(X_STACK_REG), Stack(Y_STACK_REG), CDec(Stack(Z_STACK_REG)))
 
