@@ -145,9 +145,9 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el1 = objVarArrs.QRecall(idx1, start1 + loop_i)
-                    el2 = objVarArrs.QRecall(idx2, start2 + loop_i)
-                    objVarArrs.QStore(idx1, start1 + loop_i, el1 + el2)
+                    el1 = objVarArrs.QRecall(idx1, start1)
+                    el2 = objVarArrs.QRecall(idx2, start2)
+                    objVarArrs.QStore(idx1, start1, el1 + el2)
                     start1 += 1
                     start2 += 1
                     ' The loop ends early once either array runs out. The elements done so far are
@@ -197,9 +197,9 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el1 = objVarArrs.QRecall(idx1, start1 + loop_i)
-                    el2 = objVarArrs.QRecall(idx2, start2 + loop_i)
-                    objVarArrs.QStore(idx1, start1 + loop_i, el1 - el2)
+                    el1 = objVarArrs.QRecall(idx1, start1)
+                    el2 = objVarArrs.QRecall(idx2, start2)
+                    objVarArrs.QStore(idx1, start1, el1 - el2)
                     start1 += 1
                     start2 += 1
                     If start1 > size1 Or start2 > size2 Then
@@ -247,9 +247,9 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el1 = objVarArrs.QRecall(idx1, start1 + loop_i)
-                    el2 = objVarArrs.QRecall(idx2, start2 + loop_i)
-                    objVarArrs.QStore(idx1, start1 + loop_i, el1 * el2)
+                    el1 = objVarArrs.QRecall(idx1, start1)
+                    el2 = objVarArrs.QRecall(idx2, start2)
+                    objVarArrs.QStore(idx1, start1, el1 * el2)
                     start1 += 1
                     start2 += 1
                     If start1 > size1 Or start2 > size2 Then
@@ -298,12 +298,12 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el1 = objVarArrs.QRecall(idx1, start1 + loop_i)
-                    el2 = objVarArrs.QRecall(idx2, start2 + loop_i)
+                    el1 = objVarArrs.QRecall(idx1, start1)
+                    el2 = objVarArrs.QRecall(idx2, start2)
                     If el2 <> 0 Then
-                        objVarArrs.QStore(idx1, start1 + loop_i, el1 / el2)
+                        objVarArrs.QStore(idx1, start1, el1 / el2)
                     Else
-                        objVarArrs.QStore(idx1, start1 + loop_i, HIGHEST_VAL)
+                        objVarArrs.QStore(idx1, start1, HIGHEST_VAL)
                     End If
                     start1 += 1
                     start2 += 1
@@ -347,8 +347,8 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el = objVarArrs.QRecall(idx, start + loop_i)
-                    objVarArrs.QStore(idx, start + loop_i, el + val)
+                    el = objVarArrs.QRecall(idx, start)
+                    objVarArrs.QStore(idx, start, el + val)
                     start += 1
                     If start > size Then
                         Enter(count)
@@ -385,8 +385,8 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el = objVarArrs.QRecall(idx, start + loop_i)
-                    objVarArrs.QStore(idx, start + loop_i, el - val)
+                    el = objVarArrs.QRecall(idx, start)
+                    objVarArrs.QStore(idx, start, el - val)
                     start += 1
                     If start > size Then
                         Enter(count)
@@ -423,8 +423,8 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el = objVarArrs.QRecall(idx, start + loop_i)
-                    objVarArrs.QStore(idx, start + loop_i, val - el)
+                    el = objVarArrs.QRecall(idx, start)
+                    objVarArrs.QStore(idx, start, val - el)
                     start += 1
                     If start > size Then
                         Enter(count)
@@ -461,8 +461,8 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el = objVarArrs.QRecall(idx, start + loop_i)
-                    objVarArrs.QStore(idx, start + loop_i, el * val)
+                    el = objVarArrs.QRecall(idx, start)
+                    objVarArrs.QStore(idx, start, el * val)
                     start += 1
                     If start > size Then
                         Enter(count)
@@ -499,11 +499,11 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el = objVarArrs.QRecall(idx, start + loop_i)
+                    el = objVarArrs.QRecall(idx, start)
                     If val <> 0 Then
-                        objVarArrs.QStore(idx, start + loop_i, el / val)
+                        objVarArrs.QStore(idx, start, el / val)
                     Else
-                        objVarArrs.QStore(idx, start + loop_i, HIGHEST_VAL)
+                        objVarArrs.QStore(idx, start, HIGHEST_VAL)
                     End If
                     start += 1
                     If start > size Then
@@ -542,11 +542,11 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el = objVarArrs.QRecall(idx, start + loop_i)
+                    el = objVarArrs.QRecall(idx, start)
                     If el <> 0 Then
-                        objVarArrs.QStore(idx, start + loop_i, val / el)
+                        objVarArrs.QStore(idx, start, val / el)
                     Else
-                        objVarArrs.QStore(idx, start + loop_i, HIGHEST_VAL)
+                        objVarArrs.QStore(idx, start, HIGHEST_VAL)
                     End If
                     start += 1
                     If start > size Then
@@ -584,7 +584,7 @@ Partial Public Class ProgRPNCalc
                 count = 0
                 For loop_i = 0 To len - 1
                     count += 1
-                    el = objVarArrs.QRecall(idx, start + loop_i)
+                    el = objVarArrs.QRecall(idx, start)
                     Enter(el)
                     Try
                         ' Alpha holds the expression. Each element was just pushed onto the stack,
@@ -593,15 +593,15 @@ Partial Public Class ProgRPNCalc
                         ' An error reported by Calc is cleared here so that one bad element does
                         ' not stop the rest. That element gets HIGHEST_VAL instead.
                         If sErrMessage.Length = 0 Then
-                            objVarArrs.QStore(idx, start + loop_i, el)
+                            objVarArrs.QStore(idx, start, el)
                         Else
                             sErrMessage = ""
                             Console.WriteLine("Runtime error in command VCAfx.")
-                            objVarArrs.Store(idx, start + loop_i, HIGHEST_VAL)
+                            objVarArrs.QStore(idx, start, HIGHEST_VAL)
                         End If
                     Catch
                         Console.WriteLine("Runtime error in command VCAfx.")
-                        objVarArrs.Store(idx, start + loop_i, HIGHEST_VAL)
+                        objVarArrs.QStore(idx, start, HIGHEST_VAL)
                     End Try
                     start += 1
                     If start > size Then
@@ -626,7 +626,7 @@ Partial Public Class ProgRPNCalc
         ' X packs a range: the integer part is the first register, and the fraction times SCALE is
         ' the last.
         Dim ReadFltPart As Decimal = Stack(1)
-        Dim ReadIntPart As Double = Fix(ReadFltPart)
+        Dim ReadIntPart As Decimal = Fix(ReadFltPart)
         ' Decimal keeps the fraction digits exact. Otherwise a Double fraction such as 0.045 could
         ' read as 0.04499..., and scaling by SCALE then truncating would lose one from the last
         ' register.

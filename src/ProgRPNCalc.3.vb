@@ -138,7 +138,7 @@ Partial Public Class ProgRPNCalc
         ' Text after the first four characters of Format is the output format. With four or fewer,
         ' Alpha supplies it.
         If Format.Length > 4 Then
-            PrintX = Format.Substring(4)
+            PrintX = Format.Substring(4).Trim
         Else
             PrintX = Alpha
         End If
@@ -551,7 +551,7 @@ Partial Public Class ProgRPNCalc
             ElseIf sUnitToAdd = "SECOND" Then
                 NewDate = DateAdd(DateInterval.Second, IncVal, NewDate)
             ElseIf sUnitToAdd = "WEEK" Then
-                NewDate = DateAdd(DateInterval.Weekday, IncVal, NewDate)
+                NewDate = DateAdd(DateInterval.WeekOfYear, IncVal, NewDate)
             ElseIf sUnitToAdd = "WEEKOFYEAR" Then
                 NewDate = DateAdd(DateInterval.WeekOfYear, IncVal, NewDate)
             End If

@@ -173,7 +173,6 @@ Partial Public Class ProgRPNCalc
                 Console.WriteLine("Mem({0}) = {1}", i, Output(GetMem(i), ""))
             ElseIf tok = "VIEWREGS" Then
                 ViewMemRegisters()
-                Console.WriteLine("Mem({0}) = {1}", i, Output(GetMem(i), ""))
             ElseIf tok.StartsWith("VIEWVAR") Then
                 'VIEWVAR t  [actual variable name, where t may have length = 0]
                 'VIEWVAR_t  [actual variable name, where t may have length = 0]
@@ -182,6 +181,9 @@ Partial Public Class ProgRPNCalc
                 Console.WriteLine("Var['{0}'] = {1}", sArg, Output(RclVarValue(sArg), ""))
             ElseIf tok.StartsWith("VIEWDT") Then 'VIEWDT name
                 sArg = tok.Substring(6).Trim
+                ViewDate(sArg)
+            ElseIf tok.StartsWith("VIEWD") Then
+                sArg = tok.Substring(5).Trim
                 ViewDate(sArg)
             End If
         ElseIf tok.StartsWith("AVIEW") Then
@@ -215,9 +217,6 @@ Partial Public Class ProgRPNCalc
                     End If
                 End If
             End If
-        ElseIf tok.StartsWith("VIEWD") Then
-            sArg = tok.Substring(5).Trim
-            ViewDate(sArg)
         ElseIf tok.StartsWith("X") And EndsWith(tok, "Y?", i) Then 'X=Y?3  X=Y? makes sharp we want token i.e. tok.Substring(0, i))
             ' These tests follow the "do if true" rule. When the comparison holds, the next line
             ' runs. When it fails, lines are skipped.
@@ -967,22 +966,22 @@ Partial Public Class ProgRPNCalc
             If tok.StartsWith("ARCLS+") Then
                 'ARCLS+variable_name  'append a variable with the specified name to the current contents of the ALPHA register
                 'if x = "my_string" then   x="my_string variable_name"   note the space betwen "my_string" and variable_name
-                sArg = tok.Substring(4).Trim
+                sArg = tok.Substring(6).Trim
                 Alpha &= " " & GetAlphaVarValue(sArg)
             ElseIf tok.StartsWith("ARCLS-") Then
                 'ARCLS-variable_name  'append a variable with the specified name to the current contents of the ALPHA register
                 'if x = "my_string" then   x="my_string variable_name"   note the space betwen "my_string" and variable_name
-                sArg = tok.Substring(4).Trim
+                sArg = tok.Substring(6).Trim
                 Alpha = GetAlphaVarValue(sArg) & " " & Alpha
             ElseIf tok.StartsWith("ARCL+") Then
                 'ARCL+variable_name  'append a variable with the specified name to the current contents of the ALPHA register
                 'if x = "my_string" then   x="my_string variable_name"   note the absence Of space betwen "my_string" and variable_name
-                sArg = tok.Substring(4).Trim
+                sArg = tok.Substring(5).Trim
                 Alpha &= GetAlphaVarValue(sArg)
             ElseIf tok.StartsWith("ARCL-") Then
                 'ARCL-variable_name  'append a variable with the specified name to the current contents of the ALPHA register
                 'if x = "my_string" then   x="my_string variable_name"   note the absence Of space betwen "my_string" and variable_name
-                sArg = tok.Substring(4).Trim
+                sArg = tok.Substring(5).Trim
                 Alpha = GetAlphaVarValue(sArg) & Alpha 'prepend            
             ElseIf tok = "ARCLX" Then
                 'values are appended without preceeding or postceeding extra spaces
@@ -1042,7 +1041,7 @@ Partial Public Class ProgRPNCalc
         ElseIf tok = "ISODD" Then
             'ISODD   IF_x_is_odd Then prgm_pointer += 1
             i = Fix(Stack(1)) 'x
-            If i Mod 2 > 1 Then PrgmPtr += 1
+            If i Mod 2 <> 0 Then PrgmPtr += 1
         ElseIf tok = "ISEVEN" Then
             'ISODD   IF_x_is_even Then prgm_pointer += 1
             i = Fix(Stack(1)) 'x

@@ -93,7 +93,7 @@ Partial Public Class ProgRPNCalc
     Private LblsCount As Integer           ' label count & running index
     Private PrgmPtr As Integer             ' program pointer
     Private bUpdatePrgmPtr As Boolean      ' flag for automatic increment by one for Prgm pointer
-    Private Alpha As String                ' Alpha register
+    Private Alpha As String = ""           ' Alpha register
     Private bStop As Boolean               ' stop flag
     Private bOK As Boolean                 ' OK to run flag
     Private bShowStack As Boolean = True
