@@ -141,8 +141,8 @@ Public Class CDynArrCollection
         End If
     End Sub
     ''' <summary>
-    ''' Only the arrName fields of the two slots are exchanged. Data, sizes and cursors stay in
-    ''' their slots.
+    ''' The two arrays, with their data, sizes and cursors, exchange slots; each slot keeps its
+    ''' name, so the hash table needs no change.
     ''' </summary>
     Public Sub SwapVars(varName1 As String, varName2 As String)
         Dim idx1 As Integer = FindVar(varName1)
@@ -167,6 +167,9 @@ Public Class CDynArrCollection
             Exit Sub
         End If
 
+        Dim temp As CDynArr = arrCollect(idx1)
+        arrCollect(idx1) = arrCollect(idx2)
+        arrCollect(idx2) = temp
         oldName = arrCollect(idx1).arrName
         arrCollect(idx1).arrName = arrCollect(idx2).arrName
         arrCollect(idx2).arrName = oldName
@@ -826,7 +829,7 @@ Public Class CDynArrCollection
     Public Function SortDescending(sVarName As String) As Boolean
         Dim idx As Integer = FindVar(sVarName)
         If idx > 0 Then
-            arrCollect(idx).SortAscending()
+            arrCollect(idx).SortDescending()
             Return True
         Else
             Return False

@@ -69,11 +69,11 @@ Partial Public Class ProgRPNCalc
             ' non-value items.
             If IsNumeric(sVarName) = True Then
                 sVarName = Alpha
-                idx = FindVar(sVarName)
+                idx = objVarArrs.FindVar(sVarName)
                 offsVal = 1
                 ElemsToSkip = ParseInt(a(0))
             Else
-                idx = FindVar(sVarName)
+                idx = objVarArrs.FindVar(sVarName)
                 offsVal = 2
                 ElemsToSkip = ParseInt(a(1))
             End If

@@ -1137,8 +1137,8 @@ Partial Public Class ProgRPNCalc
             Else
                 'contents of Alpha will contain the component variable names of the ARCOPY command
                 'alpha possibly contains the variable name pair
-                If sArg.Substring(0, 1) = ", " Then
-                    sArg = sArg.Substring(1)
+                If sArg.StartsWith(",") Then
+                    sArg = sArg.Substring(1).Trim
                     objVarArrs.CopyVar(s1, sArg)
                 ElseIf sArg.IndexOf(", ") < 0 Then
                     objVarArrs.CopyVar(sArg, s1)
@@ -1174,9 +1174,9 @@ Partial Public Class ProgRPNCalc
                 'ARNEWINTRND 1, 2, 3, 5  X, n, [a,b]; Elements =3, Range = 3..5 ; array's values = random numbers
                 sArg = tok.Substring(11).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                ' The bounds go through CLng, which rounds half to even. Y = 2.5 becomes 2, and Z
-                ' = 5 is passed as 6 because 1 is added first.
-                objVarArrs.AddVar(sArg, Fix(Stack(1)), True, True, CLng(Stack(2)), CLng(Stack(3) + 1))
+                ' The bounds go through CLng, which rounds half to even: Y = 2.5 becomes 2. Both
+                ' bounds are included, as in ARFILLINTRND.
+                objVarArrs.AddVar(sArg, Fix(Stack(1)), True, True, CLng(Stack(2)), CLng(Stack(3)))
             ElseIf tok.StartsWith("ARNEWNORMRND") Then
                 'ARNEWNORMRND 2, 3, 4, 5  X, n, [a,b] ; 2 3 4 5  x, t, n, m
                 'ARNEWNORMRND 1, 2, 3, 5  X, n, [a,b]; Elements =3, Range = 3..5 ; array's values = random numbers
@@ -1201,11 +1201,11 @@ Partial Public Class ProgRPNCalc
                 If sArg.Length = 0 Then sArg = Alpha
                 ' Only X is used here. X truncated gives the size.
                 objVarArrs.AddVar(sArg, Fix(Stack(1)))
-            ElseIf tok.StartsWith("ARGETSIZE") Then
-                sArg = tok.Substring(5).Trim
-                If sArg.Length = 0 Then sArg = Alpha
-                Enter(objVarArrs.GetSize(sArg))
             End If
+        ElseIf tok.StartsWith("ARGETSIZE") Then
+            sArg = tok.Substring(9).Trim
+            If sArg.Length = 0 Then sArg = Alpha
+            Enter(objVarArrs.GetSize(sArg))
         ElseIf tok.StartsWith("ARFILL") Then
             If tok.StartsWith("ARFILLSEQ") Then
                 'Adds an array init to sequence Of variables x, x+d, x+2d, ....                
@@ -1255,7 +1255,7 @@ Partial Public Class ProgRPNCalc
             Else
                 sErrMessage = "Missing array name(s) In command ARSWAP"
             End If
-        ElseIf tok.EndsWith("IDX") Then
+        ElseIf tok.EndsWith("IDX") Or tok.EndsWith("DIX") Then
             ' The tokens here are matched exactly, so each Substring below is empty and the array
             ' name always comes from Alpha.
             If tok = "RIDX" Then
@@ -1285,13 +1285,13 @@ Partial Public Class ProgRPNCalc
                 objVarArrs.IncStoreIndex(sArg, i)
             ElseIf tok = "GETRDIX" Then
                 'This lets the program set Array's RecallIndex counter to the desired element. Eg: X <> [arr]
-                sArg = tok.Substring(4).Trim
+                sArg = tok.Substring(7).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 i = Fix(Stack(1))
                 Enter(objVarArrs.GetRecallIndex(sArg))
             ElseIf tok = "GETSDIX" Then
                 'The Program can read the Array's StoreIndex pointer [to get current pointer]
-                sArg = tok.Substring(4).Trim
+                sArg = tok.Substring(7).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 i = Fix(Stack(1))
                 Enter(objVarArrs.GetStoreIndex(sArg))
@@ -1301,7 +1301,7 @@ Partial Public Class ProgRPNCalc
         ElseIf tok.StartsWith("RST") Then
             ' "RSTO " with its space must come before the operator forms. The whole token and the
             ' command name are passed to the helper, which reads the index itself.
-            If tok.StartsWith("RSTO ") Then
+            If tok.StartsWith("RSTO ") Or tok = "RSTO" Then
                 'store the value of the x register into the memory register(s) as indirectly referred by value in the m[]
                 'for example, if  Mem_array m [ 3 ] ,  then
                 'RSTO [ 2 ]  if mem reg 3 = 15 then executing RSTO 2  will store X to Mem [15]
@@ -1339,16 +1339,15 @@ Partial Public Class ProgRPNCalc
                 sErrMessage = "Invalid RSTO command"
             End If
         ElseIf tok.StartsWith("RRC") Then
-            ' The arithmetic forms need a space after the operator. Otherwise the token reaches
-            ' the plain RRCL branch, which receives the whole token.
-            If tok.StartsWith("RRCL+ ") Then
+            ' The arithmetic forms take a space after the operator, or no operand at all.
+            If tok.StartsWith("RRCL+ ") Or tok = "RRCL+" Then
                 'RRCL+ k    'recall the arr[k] register contents, increment arr().RecallIndex by 1
                 fxRRCLcom(tok, "RRCL+")               
-            ElseIf tok.StartsWith("RRCL- ") Then
+            ElseIf tok.StartsWith("RRCL- ") Or tok = "RRCL-" Then
                 fxRRCLcom(tok, "RRCL-")                
-            ElseIf tok.StartsWith("RRCL* ") Then
+            ElseIf tok.StartsWith("RRCL* ") Or tok = "RRCL*" Then
                 fxRRCLcom(tok, "RRCL*")               
-            ElseIf tok.StartsWith("RRCL/ ") Then
+            ElseIf tok.StartsWith("RRCL/ ") Or tok = "RRCL/" Then
                 fxRRCLcom(tok, "RRCL/")               
             ElseIf tok.StartsWith("RRCL") Then
                 'RRCL k    'same as RRC_k
@@ -1741,13 +1740,11 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring("CSEARCHA".Length).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 Enter(objVarArrs.CircularSearch(sArg, Stack(1), Fix(Stack(2)), Stack(3), Fix(Stack(4))))
-                Stack(2) = i
             ElseIf tok.StartsWith("MSEARCHA") Then
                 BackupStack()
                 sArg = tok.Substring("MSEARCHA".Length).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 Enter(objVarArrs.MiddleFirstSearch(sArg, Stack(1), Stack(2), Fix(Stack(3))))
-                Stack(2) = i
             ElseIf tok.StartsWith("HSEARCHA") Then
                 'HSEARCH HR2 7 5 1 1  ' array Of sorted numbers t z y x 
                 BackupStack()
@@ -1772,7 +1769,7 @@ Partial Public Class ProgRPNCalc
             ElseIf tok = "MSEARCH" Then
                 Enter(MiddleFirstSearch(Stack(1), Stack(2), Fix(Stack(3))))
             ElseIf tok = "HSEARCH" Then
-                i = HeuristicSearch(Stack(1), i, Fix(Stack(2)), Fix(Stack(3)), Stack(4))
+                i = HeuristicSearch(Stack(1), j, Fix(Stack(2)), Fix(Stack(3)), Stack(4))
                 Enter(j)
                 Enter(i)
             End If

@@ -808,9 +808,9 @@ Partial Public Class ProgRPNCalc
         Dim VarName As String
         Dim Hold As Double
 
-        ' The first four characters are the command prefix. With no operand the array is Alpha and
-        ' the index comes from level 2, because level 1 holds the value to store.
-        sVar = tok.Substring(4)
+        ' The command name is the prefix. With no operand the array is Alpha and the index comes
+        ' from level 2, because level 1 holds the value to store.
+        sVar = tok.Substring(sComName.Length)
         sVar = sVar.Trim()
         If sVar.Length = 0 Then
             sVar = Alpha
@@ -899,7 +899,7 @@ Partial Public Class ProgRPNCalc
         Dim sVar, VarName As String
         Dim iIndex, vLen As Integer
 
-        sVar = tok.Substring(4)
+        sVar = tok.Substring(sComName.Length)
         sVar = sVar.Trim()
         ' Recall takes its index from level 1, since no value is being stored.
         If sVar.Length = 0 Then
