@@ -1084,7 +1084,6 @@ Partial Public Class ProgRPNCalc
             ExecPowerLR() 'y = x^a
         ElseIf tok = "LOGXLR" Then
             ExecLogxLR() 'y = a + b*lnx
-            PrgmPtr += 1 ' jump 1 line
         ElseIf tok = "LOGYLR" Then
             ExecLogyLR() 'y = b*exp(a*x) 
 
@@ -1554,20 +1553,20 @@ Partial Public Class ProgRPNCalc
                 sErrMessage = "Missing varaible names In command WRITENVARS"
             End If
         ElseIf tok.StartsWith("SAVESTAT") Then
-            sArg = tok.Substring(8)
+            sArg = tok.Substring(8).Trim
             If sArg.Length = 0 Then sArg = Alpha
             SaveStatRegisters(sArg)
         ElseIf tok.StartsWith("GETSTAT") Then
-            sArg = tok.Substring(7)
+            sArg = tok.Substring(7).Trim
             If sArg.Length = 0 Then sArg = Alpha
             GetStatRegisters(sArg)
         ElseIf tok.StartsWith("MERGESTAT") Then
-            sArg = tok.Substring(9)
+            sArg = tok.Substring(9).Trim
             If sArg.Length = 0 Then sArg = Alpha
             MergeStatRegisters(sArg)
         ElseIf tok = "INTEG" Then
             fxIntegrate()
-        ElseIf tok.EndsWith("QUAD") Then
+        ElseIf tok.EndsWith("QUAD") Or tok = "GAUSSKRONQUAD2" Then
             ' Each quadrature name is matched exactly. Any other token ending in QUAD is an error.
             If tok = "GAUSSLEGQUAD" Then
                 fxGaussLegendreQuadrature()
@@ -1606,13 +1605,13 @@ Partial Public Class ProgRPNCalc
             'SCAN_["the name of the resource that contains the f(x)"]
             'USE the contents of the text variable (string type variable)  not the name of the variablenamed variable
             'SCAN_[variable_name]
-            sArg = tok.Substring(4)
+            sArg = tok.Substring(4).Trim
             ' The argument is the name of a text variable. Its value, not the name, becomes the
             ' f(x) expression in Alpha. With no argument, the current Alpha is used.
             If sArg.Length > 0 Then Alpha = GetAlphaVarValue(sArg)
             If Alpha.Length = 0 Then sErrMessage = "Missing expression for f(x) in SCAN command"
             'pair  [0...1000] f(x)  per scanned coordinate
-            fxScan()
+            If Alpha.Length > 0 Then fxScan()
         ElseIf tok.StartsWith("SF") Then
             ' There are 9 Classic HP RPN flags (1 - 9), plus the LCD-like 1 TONE, 2 TONE, 3 TON, AlphaCase Sensitive Variable name (4 TONES simultaneously possible), Scan Invocations  
             'SFIND

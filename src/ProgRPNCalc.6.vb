@@ -340,9 +340,10 @@ Partial Public Class ProgRPNCalc
         B = Stack(2)
 
         Dim dXmax, MaxPtsPerInterval As Double
-        ' The scan step is a power of ten near (B-A)/(100*Order). A=0, B=2, Order=5 gives 0.004,
-        ' which becomes 0.001. Two roots inside one step cancel the sign change and are missed.
-        dXmax = NormalizeFloor((B - A) / 100 / Order)
+        ' The roots of P_n lie in (-1, 1), so the scan step is a power of ten near 2/(100*Order),
+        ' whatever [A,B] is. Order=5 gives 0.004, which becomes 0.001. Two roots inside one step
+        ' cancel the sign change and are missed.
+        dXmax = NormalizeFloor(2 / 100 / Order)
         MaxPtsPerInterval = 1000
 
         Dim X0, X1, Xi, XX, Temp, Integral, Fa, Fx As Double

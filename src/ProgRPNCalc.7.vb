@@ -13,10 +13,10 @@ Partial Public Class ProgRPNCalc
         Dim WeightsG(), WeightsK() As Double
         Dim Sum As Double = 0
 
-        ' The integrand is Alpha with x in level 1. a and b come from levels 1 and 2, and the node
-        ' count n is the integer part of level 4.
+        ' The integrand is Alpha with x in level 1. a and b come from levels 1 and 2, the Newton
+        ' tolerance from level 3 and the node count n is the integer part of level 4.
         n = Fix(Stack(4))
-        eps = Stack(4)
+        eps = Stack(3)
         a = Stack(1)
         b = Stack(2)
 
@@ -104,7 +104,7 @@ Partial Public Class ProgRPNCalc
         Dim Sum As Double = 0
 
         n = Fix(Stack(4))
-        eps = Stack(4)
+        eps = Stack(3)
         r = Stack(1)
         s = Stack(2)
 
@@ -384,7 +384,7 @@ Partial Public Class ProgRPNCalc
                 X1 = X0 - H * Fx / (Fph - Fx) '2-point secant
                 Stack(1) = X1
                 Cc = Calc(Alpha) 'store current f(x).
-                X0 = X1 - Fx * (X0 - X1) / (Fx - 2 * Cc)
+                X0 = X1 - Cc * (X0 - X1) / (Fx - 2 * Cc)
                 Hc = X0 - X
 
             Loop Until Math.Abs(Hc) < toler Or numIterations > maxIterations
