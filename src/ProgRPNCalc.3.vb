@@ -102,11 +102,8 @@ Partial Public Class ProgRPNCalc
     End Sub
 
     Private Sub JumpSteps(I As Integer)
-        If I > 0 Then
-            PrgmPtr += I
-        ElseIf I < 0 Then
-            PrgmPtr += I
-        End If
+        ' A negative I jumps back, a positive one forward.
+        PrgmPtr += I
         bUpdatePrgmPtr = False
     End Sub
 

@@ -2986,8 +2986,8 @@ Public Class RPNCalc
     Private Sub fxGetCovar()
         If (StatCount > 0) Then
             BackupStack()
-            ' Lifts the stack, unlike MEAN and SDEV which overwrite X and Y. The covariance of x and
-            ' y, divided by n.
+            ' Lifts the stack, unlike MEAN and SDEV which overwrite X and Y. Pushes the covariance
+            ' of x and y, the sum of (x - mean x)(y - mean y) divided by n.
             Enter((SumXY - SumX * SumY / StatCount) / StatCount)
         Else
             sErrMessage = "Insufficient data in statistical registers to calculate the covariance"

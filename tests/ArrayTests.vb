@@ -19,7 +19,7 @@ Public Class ArrayTests
     <Fact>
     Public Sub PointerCommands()
         ' Bare RSTO+, RSTO and RRCL+ take the array from Alpha and the index from the stack.
-        Dim out = RunOnA("1", "5", "RSTO+", "RRCL A 1", "1", "7", "RSTO", "CLST", "1", "RRCL+", "2", "RIDX", "GETRDIX")
+        Dim out = RunOnA("1", "7", "RSTO", "CLST", "1", "RRCL+", "2", "RIDX", "GETRDIX")
         Assert.Equal(2, Reg(out, "X"))
         Assert.Equal(8, Reg(out, "Z"))
         Assert.Equal(17, Reg(RunOnA("1", "5", "RSTO+", "RRCL A 1"), "X"))
