@@ -159,11 +159,11 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx1 = 0 And idx2 = 0 Then
-                sErrMessage = "Variables " & words(0) & " and " & words(1) & " do not exist in command VCA+"
+                sErrMessage = "Variables " & words(1) & " and " & words(2) & " do not exist in command VCA+"
             ElseIf idx1 > 0 And idx2 = 0 Then
-                sErrMessage = "Variable " & words(1) & " does not exist  in command VCA+"
+                sErrMessage = "Variable " & words(2) & " does not exist  in command VCA+"
             ElseIf idx1 = 0 And idx2 > 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCA+"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCA+"
             End If
         Else
             sErrMessage = "Variable(s) missing in command VCA+ "
@@ -209,11 +209,11 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx1 = 0 And idx2 = 0 Then
-                sErrMessage = "Variables " & words(0) & " and " & words(1) & " do not exist  in command VCA-"
+                sErrMessage = "Variables " & words(1) & " and " & words(2) & " do not exist  in command VCA-"
             ElseIf idx1 > 0 And idx2 = 0 Then
-                sErrMessage = "Variable " & words(1) & " does not exist  in command VCA-"
+                sErrMessage = "Variable " & words(2) & " does not exist  in command VCA-"
             ElseIf idx1 = 0 And idx2 > 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCA-"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCA-"
             End If
         Else
             sErrMessage = "Variable(s) missing in command VCA-"
@@ -259,11 +259,11 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx1 = 0 And idx2 = 0 Then
-                sErrMessage = "Variables " & words(0) & " and " & words(1) & " do not exist in command VCA*"
+                sErrMessage = "Variables " & words(1) & " and " & words(2) & " do not exist in command VCA*"
             ElseIf idx1 > 0 And idx2 = 0 Then
-                sErrMessage = "Variable " & words(1) & " does not exist  in command VCA*"
+                sErrMessage = "Variable " & words(2) & " does not exist  in command VCA*"
             ElseIf idx1 = 0 And idx2 > 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCA*"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCA*"
             End If
         Else
             sErrMessage = "Variable(s) missing  in command VCA*"
@@ -314,14 +314,14 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx1 = 0 And idx2 = 0 Then
-                sErrMessage = "Variables " & words(0) & " and " & words(1) & " do not exist in command VCA*"
+                sErrMessage = "Variables " & words(1) & " and " & words(2) & " do not exist in command VCA/"
             ElseIf idx1 > 0 And idx2 = 0 Then
-                sErrMessage = "Variable " & words(1) & " does not exist  in command VCA*"
+                sErrMessage = "Variable " & words(2) & " does not exist  in command VCA/"
             ElseIf idx1 = 0 And idx2 > 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCA*"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCA/"
             End If
         Else
-            sErrMessage = "Variable(s) missing  in command VCA*"
+            sErrMessage = "Variable(s) missing  in command VCA/"
         End If
     End Sub
 
@@ -357,7 +357,7 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx = 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCAS+"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCAS+"
             End If
         Else
             sErrMessage = "Variable(s) missing in command VCAS+ "
@@ -395,7 +395,7 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx = 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCAS-"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCAS-"
             End If
         Else
             sErrMessage = "Variable(s) missing in command VCAS-"
@@ -433,7 +433,7 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx = 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCASA-"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCASA-"
             End If
         Else
             sErrMessage = "Variable(s) missing in command VCASA-"
@@ -471,7 +471,7 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx = 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCAS*"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCAS*"
             End If
         Else
             sErrMessage = "Variable(s) missing in command VCAS*"
@@ -513,7 +513,7 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx = 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCAS/"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCAS/"
             End If
         Else
             sErrMessage = "Variable(s) missing in command VCAS/"
@@ -556,7 +556,7 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx = 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCASA/"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCASA/"
             End If
         Else
             sErrMessage = "Variable(s) missing in command VCASA/"
@@ -611,7 +611,7 @@ Partial Public Class ProgRPNCalc
                 Next
                 Enter(count)
             ElseIf idx = 0 Then
-                sErrMessage = "Variable " & words(0) & " does not exist  in command VCAfx"
+                sErrMessage = "Variable " & words(1) & " does not exist  in command VCAfx"
             End If
         Else
             If Alpha.Trim.Length = 0 Then

@@ -18,7 +18,7 @@ Partial Public Class ProgRPNCalc
                     StatCount += 1
                     SumX += x : SumX2 += x * x
                     SumY += y : SumY2 += y * y
-                    SumXY += x * y
+                    SumXY += x * y : bHaveRegressionResults = False
                 End If
 
                 cnt = Not cnt

@@ -1772,7 +1772,7 @@ Partial Public Class ProgRPNCalc
                 Enter(j)
                 Enter(i)
             End If
-        ElseIf tok = "RESIZE" Then
+        ElseIf tok.StartsWith("RESIZE") Then
             'RESIZE        'resizes array
             'This command will require array name to be placed in the ALPHA register.
 
@@ -1782,7 +1782,7 @@ Partial Public Class ProgRPNCalc
             ' 1  = TOS (top Of stack X register)
             'RESIZE solo       'O:Len=5 reg=[0,0,0,0,0]   Solo: Len=6  reg=[0,5,4,3,2,1]
             'RESIZE_t 1        'O:Len=20 reg=[0,5,4,3,2,1] Solo: Len=1 reg=[1]   
-            sArg = tok.Substring(6)
+            sArg = tok.Substring(6).Trim
             If sArg.Length = 0 Then sArg = Alpha
             objVarArrs.Resize(sArg, Fix(Stack(1)))
         ElseIf tok = "NOSTACK" Then

@@ -234,10 +234,10 @@ Partial Public Class ProgRPNCalc
                 'save program counter before leaving the main program
                 Dim PrMainPtr As Integer
                 ' ExecProgram moves PrgmPtr and starts afresh, so the caller's line, return
-                ' addresses, flags and stack display are saved and restored; the called label
-                ' prints no stack, and its closing RTN does not stop the caller.
+                ' addresses, flags, error handler line and stack display are saved and restored;
+                ' the called label prints no stack, and its closing RTN does not stop the caller.
                 PrMainPtr = PrgmPtr
-                Dim SavedRtnCount As Integer = RtnCount, SavedShowStack As Boolean = bShowStack
+                Dim SavedRtnCount As Integer = RtnCount, SavedShowStack As Boolean = bShowStack, SavedErrLine As Integer = ErrHandlingLine
                 Dim SavedRtnPtrs = CType(RtnPtrs.Clone(), Integer()), SavedFlags = CType(Flags.Clone(), Boolean())
                 bShowStack = False
 
@@ -245,7 +245,7 @@ Partial Public Class ProgRPNCalc
 
                 'return program counter at the main program
                 PrgmPtr = PrMainPtr
-                RtnCount = SavedRtnCount : RtnPtrs = SavedRtnPtrs : Flags = SavedFlags
+                RtnCount = SavedRtnCount : RtnPtrs = SavedRtnPtrs : Flags = SavedFlags : ErrHandlingLine = SavedErrLine
                 bShowStack = SavedShowStack : bStop = False
 
                 Return Stack(1)

@@ -384,12 +384,13 @@ Partial Public Class ProgRPNCalc
                 X1 = X0 - H * Fx / (Fph - Fx) '2-point secant
                 Stack(1) = X1
                 Cc = Calc(Alpha) 'store current f(x).
-                X0 = X1 - Cc * (X0 - X1) / (Fx - 2 * Cc)
+                ' With Cc = 0, X1 is a root and the correction would be 0/0.
+                X0 = If(Cc = 0, X1, X1 - Cc * (X0 - X1) / (Fx - 2 * Cc))
                 Hc = X0 - X
 
             Loop Until Math.Abs(Hc) < toler Or numIterations > maxIterations
 
-            If numIterations > maxIterations Then Console.WriteLine("Warning! Solution diverged when using SOLVEHAL command")
+            If numIterations > maxIterations Then Console.WriteLine("Warning! Solution diverged when using SOLVEOST command")
 
             ' Same output layout as SOLVE; level 4 holds the last change Hc.
             BackupStack()
@@ -400,7 +401,7 @@ Partial Public Class ProgRPNCalc
             Stack(3) = Fx
             Stack(4) = Hc
         Catch
-            sErrMessage = "Runtime math error in the SOLVEHAL command"
+            sErrMessage = "Runtime math error in the SOLVEOST command"
         End Try
 
         bShowStack = True
@@ -430,6 +431,7 @@ Partial Public Class ProgRPNCalc
         If FA * FB > 0 Then
             Stack(1) = HIGHEST_VAL
             Console.WriteLine("Values at A and B have same the function sign using SOLVEBIS command")
+            bShowStack = True
             Return
         End If
 
@@ -439,7 +441,7 @@ Partial Public Class ProgRPNCalc
                 AMid = (ALow + Ahigh) / 2
                 Stack(1) = AMid : Fx = Calc(Alpha)
                 ' The half whose ends still differ in sign is kept. An exact zero at the midpoint
-                ' ends the search.
+                ' or at the lower end ends the search there.
                 If Fx * FA > 0 Then
                     ALow = AMid
                     FA = Fx
@@ -447,6 +449,7 @@ Partial Public Class ProgRPNCalc
                     FB = Fx
                     Ahigh = AMid
                 Else
+                    If FA = 0 Then Ahigh = ALow
                     Exit Do
                 End If
             Loop Until Math.Abs(Ahigh - ALow) <= Tol

@@ -969,7 +969,8 @@ Public Class RPNCalc
     ''' </summary>
     Public Sub MemCopy()
         Dim I As Integer, J1 As Integer, J2 As Integer, N As Integer, K As Integer
-        Dim rng As Double
+        ' Decimal keeps the fraction's digits exact (1.0005 gives 5, not 4.9999...).
+        Dim rng As Decimal
         K = 0
         rng = Stack(X_STACK_REG)
         J1 = CInt(Fix(rng))
@@ -997,7 +998,7 @@ Public Class RPNCalc
     ''' </summary>
     Public Sub MemSwap()
         Dim I As Integer, J1 As Integer, J2 As Integer, N As Integer, K As Integer
-        Dim rng As Double
+        Dim rng As Decimal, Tmp As Double
         K = 0
         rng = Stack(X_STACK_REG)
         J1 = CInt(Fix(rng))
@@ -1007,9 +1008,9 @@ Public Class RPNCalc
         N = CInt(Fix(Stack(Y_STACK_REG)))
         Try
             For I = 1 To N
-                rng = Mem(J1)
+                Tmp = Mem(J1)
                 Mem(J1) = Mem(J2)
-                Mem(J2) = rng
+                Mem(J2) = Tmp
                 J1 = J1 + 1
                 J2 = J2 + 1
                 K = K + 1

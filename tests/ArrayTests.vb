@@ -24,6 +24,7 @@ Public Class ArrayTests
         Assert.Equal(8, Reg(out, "Z"))
         Assert.Equal(17, Reg(RunOnA("1", "5", "RSTO+", "RRCL A 1"), "X"))
         Assert.Equal(4, Reg(RunOnA("ARGETSIZE"), "X"))
+        Assert.Equal(1, Reg(RunOnA("1", "RESIZE A", "ARGETSIZE A"), "X"))
         ' DATAR on an existing array keeps its size.
         Assert.Equal(5, Reg(Run("LBL MAIN", """A", "9", "ARNEW", "5", "RSTO A 7", "DATAR A,0,1,2", "RRCL A 7", "END"), "X"))
     End Sub
@@ -43,6 +44,8 @@ Public Class ArrayTests
     <Fact>
     Public Sub SortAndSearch()
         Assert.Equal(18, Reg(RunOnA("SORTARD A", "RRCL A 0"), "X"))
+        ' BINSEARCHA sorts a descending array ascending first: 16 at index 3.
+        Assert.Equal(3, Reg(RunOnA("SORTARD A", "0", "16", "BINSEARCHA"), "X"))
         Dim out = Run("LBL MAIN", "DATAM 0,10,12,14,16,18", "0", "0", "-1", "16", "HSEARCH", "END")
         Assert.Equal(3, Reg(out, "X"))
         Assert.Equal(2, Reg(out, "Y"))

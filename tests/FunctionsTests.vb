@@ -21,6 +21,8 @@ Public Class FunctionsTests
         Assert.Equal(2.034286, Reg(out, "X"), 6)
         Assert.Equal(-0.053333, Reg(out, "Y"), 6)
         Assert.Equal(1.5, Reg(Run("LBL MAIN", "2", "1", "S+", "4", "2", "S+", "7", "3", "S+", "5", "4", "S+", "COV", "END"), "X"))
+        ' Data added by DATAS drops the earlier fit, as S+ does: YHAT gives the no-fit value.
+        Assert.Equal(2.0E+99, Reg(Run("LBL MAIN", "CLEARSIGMA", "DATAS 1,2,2,4,3,6.5", "LRXY", "DATAS 4,20", "5", "YHAT", "END"), "X"))
     End Sub
 
     <Fact>
@@ -44,6 +46,14 @@ Public Class FunctionsTests
             Assert.InRange(Reg(out, r), 10, 20)
             Assert.Equal(Math.Floor(Reg(out, r)), Reg(out, r))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub MemCopyAndMemSwapStartAtTheRegisterInTheFraction()
+        ' R5-R7 = 11 22 33, then R1-R2 and R6-R7 swapped.
+        Dim out = Run("LBL MAIN", "11", "STO 1", "22", "STO 2", "33", "STO 3", "3", "1.0005", "MEMCOPY", "2", "1.0006", "MEMSWAP",
+                      "RCL 5", "RCL 6", "RCL 7", "RCL 1", "END")
+        Assert.Equal({11.0, 11, 22, 22}, {Reg(out, "T"), Reg(out, "Z"), Reg(out, "Y"), Reg(out, "X")})
     End Sub
 
     <Fact>

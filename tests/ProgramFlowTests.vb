@@ -69,4 +69,13 @@ Public Class ProgramFlowTests
         Assert.Equal(99, Reg(out, "X"))
         Assert.Equal(4, Reg(out, "Y"))
     End Sub
+
+    <Fact>
+    Public Sub ErrorHandlerSurvivesALabelRunThroughAlpha()
+        Dim out = Run("LBL MAIN", "ONERRGOTO H1", "1", "0", "/", "END", "LBL H1", "ONERRGOTO H2", "3", """GSB CUBE", "XEQ",
+                      "0", "/", """NEXT", "AVIEW", "99", "END", "LBL H2", "42", "END", "LBL CUBE", "ENTER", "ENTER", "*", "*", "RTN")
+        Assert.DoesNotContain("NEXT", out)
+        Assert.Equal(42, Reg(out, "X"))
+        Assert.Equal(27, Reg(out, "Z"))
+    End Sub
 End Class

@@ -43,4 +43,15 @@ Public Class RegressionSolveTests
         Assert.Equal({3.0, -1, 1}, {Reg(out, "Z"), Reg(out, "Y"), Reg(out, "X")})
         Assert.Contains("Missing expression for f(x) in SCAN command", Run("LBL MAIN", "CLA", "SCAN", "END"))
     End Sub
+
+    <Fact>
+    Public Sub SolversAtExactRootsAndBadBrackets()
+        ' An iterate that is exactly a root, and a root at the bracket's lower end.
+        Assert.Equal(0.7390851332, Reg(Run("LBL MAIN", """ENTER COS X<>Y -", "1E-12", "50", "1", "SOLVEOST", "END"), "X"), 10)
+        Assert.Equal(2, Reg(Run("LBL MAIN", """X^2 4 -", "1E-10", "2", "5", "SOLVEBIN", "END"), "X"))
+        ' The same sign at both ends: a message, and the program's stack is still shown.
+        Dim out = Run("LBL MAIN", """X^2 2 +", "1E-12", "0", "3", "SOLVEBIN", "42", "END")
+        Assert.Contains("same the function sign", out)
+        Assert.Equal(42, Reg(out, "X"))
+    End Sub
 End Class

@@ -39,5 +39,8 @@ Public Class TextDisplayTests
         out = Run("LBL MAIN", "1", "10", "5", "ARNEWSEQ B", """X^2", "3", "1", "VCAFX B",
                   "RRCL B 1", "RRCL B 2", "RRCL B 3", "RRCL B 4", "END")
         Assert.Equal({121.0, 144, 169, 14}, {Reg(out, "T"), Reg(out, "Z"), Reg(out, "Y"), Reg(out, "X")})
+        ' The errors name the missing array, not the command.
+        Assert.Contains("Variable NOPE does not exist", Run("LBL MAIN", "1", "1", "1", "ARNEWSEQ P", "1", "0", "0", "VCA/ P NOPE", "END"))
+        Assert.Contains("Variable NOPE does not exist", Run("LBL MAIN", "1", "0", "0", "VCAS+ NOPE", "END"))
     End Sub
 End Class
