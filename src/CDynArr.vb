@@ -10,8 +10,8 @@ Public Class CDynArr
     Public Property StoreIndex As Integer
     Public Property RecallIndex As Integer
     ''' <summary>
-    ''' Cleared by every mutator and by SortDescending, and set only by SortAscending. Writes made
-    ''' straight to data leave it unchanged.
+    ''' True when data is in ascending order: cleared by every mutator and by SortDescending, and
+    ''' set only by SortAscending. Writes made straight to data leave it unchanged.
     ''' </summary>
     Public bIsSorted As Boolean
     Public data As Double()
@@ -347,7 +347,7 @@ Public Class CDynArr
                 Next
             Loop Until bFlag                    ' Loop until no exchanges were made
         End While
-        bIsSorted = False ' the flag means ascending order, which BinarySearch relies on
+        bIsSorted = False
     End Sub
 
     ''' <summary>
