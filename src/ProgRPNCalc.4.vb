@@ -1139,9 +1139,9 @@ Partial Public Class ProgRPNCalc
                 If sArg.StartsWith(",") Then
                     sArg = sArg.Substring(1).Trim
                     objVarArrs.CopyVar(s1, sArg)
-                ElseIf sArg.IndexOf(", ") < 0 Then
+                ElseIf sArg.IndexOf(",") < 0 Then
                     objVarArrs.CopyVar(sArg, s1)
-                ElseIf sArg.IndexOf(", ") > 0 Then
+                ElseIf sArg.IndexOf(",") > 0 Then
                     ' Only the first two comma-separated fields are used.
                     sResults = sArg.Split(",")
                     objVarArrs.CopyVar(sResults(0).Trim, sResults(1).Trim)

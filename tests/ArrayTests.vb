@@ -35,6 +35,8 @@ Public Class ArrayTests
         Assert.Equal(1, Reg(out, "Z"))
         Assert.Equal(10, Reg(out, "Y"))
         Assert.Equal(3, Reg(out, "X"))
+        ' A pair written without a space after the comma is two names.
+        Assert.Equal(12, Reg(RunOnA("ARCOPY A,F", "RRCL F 1"), "X"))
         ' ARNEWINTRND includes its upper bound, as ARFILLINTRND does: 300 values from 1 to 5.
         out = Run("LBL MAIN", """R", "5", "1", "300", "ARNEWINTRND", "SORTARD R", "RRCL R 0", "SORTARA R", "RRCL R 0", "END")
         Assert.Equal(5, Reg(out, "Y"))

@@ -23,6 +23,9 @@ Public Class ProgramFlowTests
         Dim out = Run("LBL MAIN", "5", "STO 50", "CLST", "5", "X?>=50", "100", "X?<=50", "200", "Y?>=50", "300", "END")
         Assert.Equal(300, Reg(out, "X"))
         Assert.Equal(100, Reg(out, "Y"))
+        ' Z and T hold 5 too: Z?>= and T?<= both hold.
+        out = Run("LBL MAIN", "5", "STO 50", "ENTER", "ENTER", "ENTER", "Z?>=50", "100", "T?<=50", "200", "END")
+        Assert.Equal({100.0, 200}, {Reg(out, "Y"), Reg(out, "X")})
     End Sub
 
     <Fact>
