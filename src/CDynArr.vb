@@ -561,7 +561,7 @@ Public Class CDynArr
     End Function
 
     ''' <summary>
-    ''' Leaves bIsSorted unchanged.
+    ''' Clears bIsSorted, since ascending data ends up descending.
     ''' </summary>
     Public Sub Reverse()
         Dim First As Integer = 0, Last As Integer = arrSize
@@ -570,6 +570,7 @@ Public Class CDynArr
             First += 1
             Last -= 1
         End While
+        bIsSorted = False
 
     End Sub
 

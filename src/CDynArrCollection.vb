@@ -208,11 +208,11 @@ Public Class CDynArrCollection
     End Sub
     Public Sub Fill(varName As String, bUniform As Boolean, bIntegers As Boolean, Low As Double, High As Double)
         Dim idx As Integer = FindVar(varName.ToUpper)
-        arrCollect(idx).Fill(bUniform, bIntegers, Low, High)
+        If idx > 0 Then arrCollect(idx).Fill(bUniform, bIntegers, Low, High) Else sErrMessage = "Array '" & varName & "' does not exist"
     End Sub
     Public Sub Fill(varName As String, First As Double, Increment As Double)
         Dim idx As Integer = FindVar(varName.ToUpper)
-        arrCollect(idx).Fill(First, Increment)
+        If idx > 0 Then arrCollect(idx).Fill(First, Increment) Else sErrMessage = "Array '" & varName & "' does not exist"
     End Sub
     Public Sub Resize(varName As String, newArrSize As Integer)
         Dim idx As Integer = FindVar(varName)
@@ -578,8 +578,8 @@ Public Class CDynArrCollection
         Dim X1 As Double
 
 
-        ' Any exception, including a line with fewer than N fields, ends the read and returns 0
-        ' with no error message. Values stored before it remain.
+        ' Any exception, including a line with fewer than N fields, ends the read, sets the error
+        ' message and returns 0. Values stored before it remain.
         Try
             Dim IdMat(N) As Integer
             'Code to make sure that all variables exist
@@ -611,6 +611,7 @@ Public Class CDynArrCollection
                 Return ii
             End If
         Catch
+            sErrMessage = "Error in READNVARS command"
         End Try
         Return 0
 
@@ -804,10 +805,10 @@ Public Class CDynArrCollection
 
     Public Sub Var2Array(varName As String, FirstInVar As Integer, LastInVar As Integer, ByRef anArray() As Double)
         Dim i, j As Integer
-        ' N counts positions First to Last inclusive, but ReDim anArray(N) makes N + 1 elements.
-        ' First 2 and Last 5 give anArray(0 To 4), with values in 0 to 3 and anArray(4) left at 0.
+        ' N counts positions First to Last inclusive, and ReDim anArray(N - 1) makes N elements.
+        ' First 2 and Last 5 give anArray(0 To 3).
         Dim N As Integer = LastInVar - FirstInVar + 1
-        ReDim anArray(N)
+        ReDim anArray(N - 1)
         j = 0
         For i = FirstInVar To LastInVar
             ' An unknown name fills the range with 0, since Recall returns 0 for it.

@@ -30,14 +30,15 @@ Public Class CHashTable
         sName = sName.ToUpper
         L = sName.Length
         ' Each character code minus 47 is weighted by a power of 2 counted from the right. "AB"
-        ' gives 18*2 + 19 = 55, which lands in bucket 1 + 55 Mod 128 = 56.
+        ' gives 18*2 + 19 = 55, which lands in bucket 1 + 55 Mod 128 = 56. The sum and the weight
+        ' are kept Mod 128 as they go, so a long name cannot overflow.
         For i = L - 1 To 0 Step -1
-            Val += (Asc(sName(i)) - 47) * Order
-            Order *= 2
+            Val = (Val + (Asc(sName(i)) - 47) * Order) Mod MAX_TABLE
+            Order = (Order * 2) Mod MAX_TABLE
         Next
-        ' The result stays in 1 to 128 only while Val is not negative. Characters coded below 47
-        ' add negative terms.
-        Return 1 + Val Mod (MAX_TABLE)
+        ' Characters coded below 47 add negative terms, so MAX_TABLE is added to bring Val into
+        ' 0 to 127 and the bucket into 1 to 128.
+        Return 1 + (Val + MAX_TABLE) Mod MAX_TABLE
     End Function
     Public Sub Insert(sName As String, nIndex As Integer)
         Dim HashIndex As Integer

@@ -44,6 +44,15 @@ Public Class ArrayTests
     End Sub
 
     <Fact>
+    Public Sub NamesOfAnyCharactersOrLengthAndMissingNames()
+        ' A name with characters coded below "0", and one of 70 letters, are stored and found.
+        For Each name In {"-1", New String("L"c, 70)}
+            Assert.Equal(7, Reg(Run("LBL MAIN", """" & name, "3", "ARNEW", "7", "RSTO " & name & " 2", "RRCL " & name & " 2", "END"), "X"))
+        Next
+        Assert.Contains("Array 'NOPE' does not exist", Run("LBL MAIN", """NOPE", "1", "2", "ARFILLSEQ", "END"))
+    End Sub
+
+    <Fact>
     Public Sub SortAndSearch()
         Assert.Equal(18, Reg(RunOnA("SORTARD A", "RRCL A 0"), "X"))
         ' BINSEARCHA sorts a descending array ascending first: 16 at index 3.
