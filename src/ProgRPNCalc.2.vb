@@ -759,6 +759,7 @@ Partial Public Class ProgRPNCalc
                 ' many values the file gave.
                 Enter(count)
             Catch
+                coll.Close()
                 sErrMessage = "Error reading numbers from file " & sFilename & " In READMEM command"
 
             End Try
@@ -850,6 +851,8 @@ Partial Public Class ProgRPNCalc
         Dim Loop_i As Integer
         Dim SaveAlpha As String = Alpha
         RclAlphaVarValue(sVarname)
+        ' A missing variable sets the error and leaves Alpha as it was, so no flag changes.
+        If sErrMessage.Length > 0 Then Return
         flags2 = Alpha
         For Loop_i = 0 To MAX_FLAGS
             ' The stored string needs at least MAX_FLAGS + 1 characters. Any character other than

@@ -48,6 +48,8 @@ Public Class ProgramFlowTests
         Assert.Equal(3, Reg(out, "Y"))
         Assert.Equal(300, Reg(out, "Z"))
         Assert.Equal(100, Reg(out, "T"))
+        ' Flags recalled from a variable never stored: an error, not a crash.
+        Assert.Contains("Invalid named variable", Run("LBL MAIN", "SF 3", "RCLFLGS NOPE", "END"))
     End Sub
 
     <Fact>
