@@ -57,7 +57,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         Dim bNegX, bNegY, ConstData As Boolean
         Dim iFlag As Integer
         'Initialize variables
-        bNegX = False : bNegY = False 'Used to determine whether data has any negative values (when needed for log transforms)
+        bNegX = False : bNegY = False 'Used to determine whether data has any negative or zero values (when needed for log transforms)
         ConstData = False 'Tested for a constant variable
         ' This is the flag left in X. 2 means everything ran as requested. 1 means a requested log
         ' was refused but scaling still ran on the raw values. 0 means a constant column stopped
@@ -74,10 +74,10 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
                 IX = IX + 1 'A pattern of the input variables is stored in a complete row, 2 columns, of the array D.
                 D(Row, Col) = GetMem(IX) 'Each pattern is stored contiguously in memory, so this loads the data vector of input variables into the appropriate procedure variable
             Next
-            ' Only values below zero block a log transform. Every row is checked, so one negative
+            ' Values at or below zero block a log transform. Every row is checked, so one such
             ' value refuses the log for the whole column.
-            If D(Row, 1) < 0 Then bNegX = True 'Check for any negative data in X or Y if Log transforms are implied.
-            If D(Row, 2) < 0 Then bNegY = True
+            If D(Row, 1) <= 0 Then bNegX = True 'Check for any negative or zero data in X or Y if Log transforms are implied.
+            If D(Row, 2) <= 0 Then bNegY = True
         Next
         'Transform the X data into logarithmic values if flagged
         If bLogX And Not bNegX Then
@@ -211,23 +211,23 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         Dim bNegX, bNegY, bNegZ, ConstData As Boolean
         Dim iFlag As Integer
         'Initialize variables
-        bNegX = False : bNegY = False : bNegZ = False 'Assume the data has no negative values
+        bNegX = False : bNegY = False : bNegZ = False 'Assume the data has no negative or zero values
         ConstData = False 'Tested for a constant variable
         iFlag = 2 'Assume the calculation will end with no problems such as undefined logarithms.
         ' StartIdx must point at the pattern-count cell (BlockAddr + 1). Patterns are read from
         ' StartIdx + 1 onward, three values each.
         NF = GetMem(StartIdx) 'Get size of data table from the memory 
         ReDim D(NF, 3) 'Dimension the array to its right size with NF rows and 3 columns.
-        'Tests for negative data values in case a log transformation is indicated
+        'Tests for negative or zero data values in case a log transformation is indicated
         IX = StartIdx
         For Row = 1 To NF
             For Col = 1 To 3 'Note that sometimes this routine will have to use an augmented vector with the noise variable set to the ONE state.
                 IX = IX + 1 'A pattern of the input variables is stored in a complete row, 3 columns, of the array D.
                 D(Row, Col) = GetMem(IX) 'Each pattern is stored contiguously in memory, so this loads the data vector of input variables into the appropriate procedure variable
             Next
-            If D(Row, 1) < 0 Then bNegX = True
-            If D(Row, 2) < 0 Then bNegY = True
-            If D(Row, 3) < 0 Then bNegZ = True
+            If D(Row, 1) <= 0 Then bNegX = True
+            If D(Row, 2) <= 0 Then bNegY = True
+            If D(Row, 3) <= 0 Then bNegZ = True
         Next Row
         'Transform the X data into logarithmic values if flagged
         If bLogX And Not bNegX Then
@@ -426,6 +426,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         NStat = CInt(Fix(GetMem(DtaAddr1))) 'Coding 2 means two colums of X and Y data
         If NStat <> 2 Then
             sErrMessage = "Invalid data block for linearized regression"
+            oSW.Close()
         Else
             DtaAddr2 = DtaAddr1 + 2 'DtaAddr2 points to the first data pattern after the header record
             NDta = CInt(Fix(GetMem(DtaAddr1 + 1)))
@@ -820,6 +821,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         NStat = CInt(Fix(GetMem(DtaAddr1))) 'Coding 3 means three columns of X,Y,Z data
         If NStat <> 3 Then
             sErrMessage = "Invalid data block for linearized regression in MLR command"
+            oSW.Close()
         Else
             DtaAddr2 = DtaAddr1 + 2 'DtaAddr2 points to the first data pattern after the header record
             NDta = CInt(Fix(GetMem(DtaAddr1 + 1))) 'Get the number of triplets of data in the file to be analyzed

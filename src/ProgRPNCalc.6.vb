@@ -813,9 +813,10 @@ Partial Public Class ProgRPNCalc
             'compute weight
             t3 = 1.0
             sum4 = x
+            sum1 = x
             nm1 = 0.0
-            ' This is the Legendre recurrence, so for n>=2 sum1 ends as P_n(x). For x=0.5, n=2 it
-            ' is (3*0.25-1)/2 = -0.125.
+            ' This is the Legendre recurrence, so sum1 ends as P_n(x), which is x for n=1. For
+            ' x=0.5, n=2 it is (3*0.25-1)/2 = -0.125.
             For i = 2 To n
                 nm1 = nm1 + 1.0
                 sum1 = ((2.0 * nm1 + 1.0) * x * sum4 - nm1 * t3) / (nm1 + 1.0)
@@ -867,12 +868,13 @@ Partial Public Class ProgRPNCalc
                 sum3 = 0.0
                 sum4 = 1.0
                 If Not (n > 1) Then
-                    If Double.MinValue < Math.Abs(x) Then
+                    If Double.Epsilon < Math.Abs(x) Then
                         y1 = (3.0 * x * x - 1.0) / 2.0
                         y2 = 3.0 * x
                     Else
+                        ' At the origin, the n=1 node, y2 is P_1'(0) = 1 for the weights below.
                         y1 = 3.0 * x
-                        y2 = 3.0
+                        y2 = 1.0
                     End If
                 End If
 

@@ -57,7 +57,8 @@ Partial Public Class ProgRPNCalc
                 Else
                     m = 100
                 End If
-                s /= m
+                ' The panel width keeps the sign of b - a, so the panels run from a to b.
+                s = (b - a) / m
 
                 Dim X2 As Double = a
                 Dim X3 As Double = X2 + s
@@ -838,6 +839,7 @@ Partial Public Class ProgRPNCalc
                     iIndex = ParseInt(pieces(2))
                 Else
                     sErrMessage = "Error in command " + sComName
+                    Return
                 End If
             End If
         End If
@@ -925,6 +927,7 @@ Partial Public Class ProgRPNCalc
                     iIndex = ParseInt(pieces(2))
                 Else
                     sErrMessage = "Error in command " + sComName
+                    Return
                 End If
             End If
         End If
@@ -1051,6 +1054,7 @@ Partial Public Class ProgRPNCalc
                 objReader.Close()
 
             Catch
+                objReader.Close()
                 sErrMessage = "Error reading numbers from file " + sFilename + " In GETSTAT command"
             End Try
         Else
@@ -1098,6 +1102,7 @@ Partial Public Class ProgRPNCalc
                 objReader.Close()
 
             Catch
+                objReader.Close()
                 sErrMessage = "Error reading numbers from file " + sFilename + " In MERGESTAT command"
             End Try
         Else

@@ -14,6 +14,16 @@ Public Class RegressionSolveTests
     End Sub
 
     <Fact>
+    Public Sub LogTransformRefusesAColumnHoldingZero()
+        File.WriteAllLines(Path.Combine(WorkDir, "Z2.CSV"), {"1,5", "0,6", "2,8"})
+        File.WriteAllLines(Path.Combine(WorkDir, "Z3.CSV"), {"1,5,3", "0,6,4", "2,8,9"})
+        ' Flag 1 (log refused) from both, and the X columns scaled as they are: 1 maps to 1.5.
+        Dim out = Run("LBL MAIN", """Z2.CSV", "100", "READDATA2", "101", "0", "1", "NORMDATA2", "STO 1",
+                      """Z3.CSV", "200", "READDATA3", "201", "0", "0", "1", "NORMDATA3", "RCL 1", "RCL 102", "RCL 202", "END")
+        Assert.Equal({1.0, 1, 1.5, 1.5}, {Reg(out, "T"), Reg(out, "Z"), Reg(out, "Y"), Reg(out, "X")})
+    End Sub
+
+    <Fact>
     Public Sub StatisticsFileSavedByNameIsReadFromAlpha()
         File.Delete(Path.Combine(WorkDir, "ST2.TXT"))
         Run("LBL MAIN", "2", "1", "S+", "4", "2", "S+", "SAVESTAT ST2.TXT", "END")
@@ -26,6 +36,11 @@ Public Class RegressionSolveTests
     Public Sub IntegrationJob()
         Assert.Equal(Math.E - 1, Reg(Run("LBL MAIN", """EXP", "7", "1E-12", "1", "0", "GAUSSKRONQUAD", "END"), "X"), 12)
         Assert.Equal(8 / 3, Reg(Run("LBL MAIN", """X^2", "7", "1E-12", "2", "0", "GAUSSKRONQUAD2", "END"), "X"), 12)
+        ' One Gauss node, and the tabulated panels (tolerance 0) from a = 1 down to b = 0.
+        Assert.Equal(1 / 3, Reg(Run("LBL MAIN", """X^2", "1", "1E-12", "1", "0", "GAUSSKRONQUAD", "END"), "X"), 12)
+        Assert.Equal(1 - Math.E, Reg(Run("LBL MAIN", """EXP", "7", "0", "0", "1", "GAUSSKRONQUAD", "END"), "X"), 9)
+        ' Bounds in reverse order are swapped.
+        Assert.Equal(1 / 3, Reg(Run("LBL MAIN", """X^2", "1E-12", "5", "0", "1", "GAUSSLEGQUAD", "END"), "X"), 5)
         ' A wide interval: the Legendre roots are still found in (-1, 1).
         Dim out = Run("LBL MAIN", """X^2", "1E-12", "5", "1000", "0", "GAUSSLEGQUAD", "END")
         Assert.DoesNotContain("Error", out)
