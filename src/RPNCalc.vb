@@ -258,16 +258,18 @@ Public Class RPNCalc
 
     ''' <summary>
     ''' The first letter picks a .NET numeric format: E, F, D, P, X or G. Digits are capped at 15,
-    ''' so "F20" becomes "F15". Any other letter leaves the format unchanged. s must be non-empty
-    ''' after Trim, and the text after the letter must convert with CLng.
+    ''' so "F20" becomes "F15". An empty s, any other letter, or text after the letter that is not
+    ''' a number leaves the format unchanged.
     ''' </summary>
     Public Sub SetFormat(ByVal s As String)
         Dim Fmt As String
         Dim n As Long
         s = s.Trim
+        If (s.Length = 0) Then Exit Sub
         Fmt = s.Substring(0, 1).ToUpper
         If ("EFDPDXG".IndexOf(Fmt) < 0) Then Exit Sub
         If (s.Length > 1) Then
+            If Not IsNumeric(s.Substring(1)) Then Exit Sub
             n = CLng(s.Substring(1))
             If (n > 15) Then n = 15
             s = s.Substring(0, 1) + CStr(n)
@@ -294,7 +296,7 @@ Public Class RPNCalc
     ''' in the outer Catch and yields CStr(X).
     ''' </summary>
     Public Function Output(ByVal X As Double, Optional ByVal sFormat As String = "") As Object
-        If (X = Double.NaN) Then X = BIG_VAL
+        If (Double.IsNaN(X)) Then X = BIG_VAL
         If (sFormat.Length = 0) Then sFormat = DisplayFormat
         If (sFormat.Length > 0) Then
             Dim Fmt = sFormat.Substring(0, 1).ToUpper
@@ -1365,7 +1367,7 @@ Public Class RPNCalc
         I = Math.Abs(ParseInt(s))
         If (I >= 0) And (I <= MAX_MEM) Then
             J = CInt(Math.Abs(Mem(I)))
-            If (J >= 0) And (J < MAX_MEM) Then
+            If (J >= 0) And (J <= MAX_MEM) Then
                 Enter(Mem(J))
             Else
                 sErrMessage = "Indirect index out of range in RCLIND command"
@@ -1380,7 +1382,7 @@ Public Class RPNCalc
         I = Math.Abs(ParseInt(s))
         If (I >= 0) And (I <= MAX_MEM) Then
             J = CInt(Math.Abs(Mem(I)))
-            If (J >= 0) And (J < MAX_MEM) Then
+            If (J >= 0) And (J <= MAX_MEM) Then
                 Stack(X_STACK_REG) += Mem(J)
             Else
                 sErrMessage = "Indirect index out of range in RCLINDPLUS command"
@@ -1395,7 +1397,7 @@ Public Class RPNCalc
         I = Math.Abs(ParseInt(s))
         If (I >= 0) And (I <= MAX_MEM) Then
             J = CInt(Math.Abs(Mem(I)))
-            If (J >= 0) And (J < MAX_MEM) Then
+            If (J >= 0) And (J <= MAX_MEM) Then
                 Stack(X_STACK_REG) -= Mem(J)
             Else
                 sErrMessage = "Indirect index out of range in RCLINDMINUS command"
@@ -1410,7 +1412,7 @@ Public Class RPNCalc
         I = Math.Abs(ParseInt(s))
         If (I >= 0) And (I <= MAX_MEM) Then
             J = CInt(Math.Abs(Mem(I)))
-            If (J >= 0) And (J < MAX_MEM) Then
+            If (J >= 0) And (J <= MAX_MEM) Then
                 Stack(X_STACK_REG) *= Mem(J)
             Else
                 sErrMessage = "Indirect index out of range in RCLINDMULT command"
@@ -1425,7 +1427,7 @@ Public Class RPNCalc
         I = Math.Abs(ParseInt(s))
         If (I >= 0) And (I <= MAX_MEM) Then
             J = CInt(Math.Abs(Mem(I)))
-            If (J >= 0) And (J < MAX_MEM) Then
+            If (J >= 0) And (J <= MAX_MEM) Then
                 If (Mem(J) <> 0.0) Then
                     Stack(X_STACK_REG) /= Mem(J)
                 Else
@@ -2726,6 +2728,8 @@ Public Class RPNCalc
 
     Protected Function IsPrime(ByVal N As Long) As Boolean
         Dim I As Long, J As Long
+        ' 0, 1 and negative numbers are not prime, and Sqrt would fail on a negative N.
+        If N < 2 Then Return False
         J = CLng(Math.Sqrt(N) + 1)
         For I = 2 To J
             If N Mod I = 0 AndAlso N <> I Then Return False

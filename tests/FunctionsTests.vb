@@ -13,6 +13,9 @@ Public Class FunctionsTests
         Dim out = Run("LBL MAIN", "2", "SQRT", "X^2", "0.5", "ERF", "IERF", "END")
         Assert.Equal(0.5, Reg(out, "X"), 6)
         Assert.Equal(2, Reg(out, "Y"), 12)
+        ' The first prime after 0, or after a negative number, is 2.
+        out = Run("LBL MAIN", "0", "NEXTPRIME", "-5", "NEXTPRIME", "END")
+        Assert.Equal({2.0, 2}, {Reg(out, "Y"), Reg(out, "X")})
     End Sub
 
     <Fact>

@@ -22,6 +22,8 @@ Public Class TextDisplayTests
         Assert.StartsWith("04/08/2024", shown(0))
         Assert.Equal(shown(0), shown(1))
         Assert.Equal({"4.13", "4.13"}, shown.Skip(2).Take(2).ToArray())
+        ' A bare DSP and FIX without digits leave the format as it was.
+        Assert.Contains("X: 2.000", Run("LBL MAIN", "FIX 3", "DSP", "FIX A", "2", "END"))
     End Sub
 
     <Fact>
