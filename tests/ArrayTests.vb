@@ -45,7 +45,7 @@ Public Class ArrayTests
 
     <Fact>
     Public Sub NamesOfAnyCharactersOrLengthAndMissingNames()
-        ' A name with characters coded below "0", and one of 70 letters, are stored and found.
+        ' A name with characters coded below 47 ("-"), and one of 70 letters, are stored and found.
         For Each name In {"-1", New String("L"c, 70)}
             Assert.Equal(7, Reg(Run("LBL MAIN", """" & name, "3", "ARNEW", "7", "RSTO " & name & " 2", "RRCL " & name & " 2", "END"), "X"))
         Next
