@@ -2728,7 +2728,7 @@ Public Class RPNCalc
 
     Protected Function IsPrime(ByVal N As Long) As Boolean
         Dim I As Long, J As Long
-        ' 0, 1 and negative numbers are not prime, and Sqrt would fail on a negative N.
+        ' 0, 1 and negative numbers are not prime, and CLng(Math.Sqrt(N)) overflows on a negative N.
         If N < 2 Then Return False
         J = CLng(Math.Sqrt(N) + 1)
         For I = 2 To J
