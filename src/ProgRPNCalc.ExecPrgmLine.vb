@@ -8,7 +8,7 @@ Partial Public Class ProgRPNCalc
     ''' line.
     ''' </summary>
     Private Sub ExecPrgmLine(tok As String) 'note: tok is already trimmed 
-        Dim i, j, k, localStkPtr, token1PtrEnd As Integer
+        Dim i, j, k, AlphaLen, LastDoubleQuote As Integer
         Dim x, y As Double
         Dim sArg, s1, s2 As String
         Dim sResults() As String
@@ -145,19 +145,17 @@ Partial Public Class ProgRPNCalc
             If tok.StartsWith("""") Then tok = "'" & tok.Substring(1)
             Alpha = tok.Substring(1)
             i = Alpha.LastIndexOf("'")
-            token1PtrEnd = Alpha.LastIndexOf("""")
-            ' localStkPtr and token1PtrEnd are only scratch values here: the length of Alpha and
-            ' the position of the last double quote.
-            localStkPtr = Alpha.Length
-            If i = localStkPtr - 1 Or token1PtrEnd = localStkPtr - 1 Then Alpha = Alpha.Substring(0, localStkPtr - 1)
+            LastDoubleQuote = Alpha.LastIndexOf("""")
+            AlphaLen = Alpha.Length
+            If i = AlphaLen - 1 Or LastDoubleQuote = AlphaLen - 1 Then Alpha = Alpha.Substring(0, AlphaLen - 1)
         ElseIf tok.StartsWith("|-") Then
             ' This appends to Alpha instead of replacing it, and applies the same trailing-quote
             ' rule. With Alpha = "AB", the line |-CD' leaves "ABCD".
             Alpha &= tok.Substring(2)
             i = Alpha.LastIndexOf("'")
-            token1PtrEnd = Alpha.LastIndexOf("""")
-            localStkPtr = Alpha.Length
-            If i = localStkPtr - 1 Or token1PtrEnd = localStkPtr - 1 Then Alpha = Alpha.Substring(0, localStkPtr - 1)
+            LastDoubleQuote = Alpha.LastIndexOf("""")
+            AlphaLen = Alpha.Length
+            If i = AlphaLen - 1 Or LastDoubleQuote = AlphaLen - 1 Then Alpha = Alpha.Substring(0, AlphaLen - 1)
         ElseIf tok.StartsWith("VIEW") Then
             If tok = "VIEWX" Or tok = "VIEW" Then
                 Console.WriteLine("X: " & Output(Stack(1), ""))
@@ -901,10 +899,10 @@ Partial Public Class ProgRPNCalc
         ElseIf tok = "ONERROFF" Then
             ' ONERROFF turns off both error modes. ONERRRESUME and ONERRGOTO each set only their
             ' own flag.
-            bOnErrReumeNext = False
+            bOnErrResumeNext = False
             bOnErrGoto = False
         ElseIf tok = "ONERRRESUME" Then
-            bOnErrReumeNext = True
+            bOnErrResumeNext = True
         ElseIf tok.StartsWith("ONERRGOTO") Then
             ' Offset 10 skips "ONERRGOTO" plus one separator character. "ONERRGOTO A1" yields the
             ' label "A1".

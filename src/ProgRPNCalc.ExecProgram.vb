@@ -5,8 +5,6 @@ Partial Public Class ProgRPNCalc
     Public Sub ExecProgram(SelLbl As String)
         Dim sLine As String
         Dim sLineParts() As String
-        Dim monoStack As Integer
-        monoStack = sLines.Length
         ClearFlags()
         'Calling (sub-)Program in progress - Label SelLbl specifies the name of the called program (if empty the Program is executed at its beginning )
         If SelLbl = "" Then
@@ -42,7 +40,7 @@ Partial Public Class ProgRPNCalc
             ' handler is active.
             If sErrMessage.Length > 0 OrElse objVarArrs.GetErrorMessage.Length > 0 Then bErr = True
             If bErr Then
-                If bOnErrGoto = False And bOnErrReumeNext = False Then
+                If bOnErrGoto = False And bOnErrResumeNext = False Then
                     If sErrMessage.Length > 0 Then
                         Console.WriteLine("Error: " & sErrMessage & ".")
                     Else
@@ -61,7 +59,7 @@ Partial Public Class ProgRPNCalc
                     bErr = False
                 End If
             End If
-        Loop While PrgmPtr < monoStack And bStop = False And bErr = False
+        Loop While PrgmPtr < sLines.Length And bStop = False And bErr = False
         If bErr = False Then
             If bShowStack Then
                 Console.WriteLine("-----------------------------------------------")

@@ -232,11 +232,11 @@ Partial Public Class ProgRPNCalc
             ' Only a positive index is treated as a found label.
             If LblN > 0 Then
                 'save program counter before leaving the main program
-                Dim PrMainPtr As Integer
+                Dim SavedPrgmPtr As Integer
                 ' ExecProgram moves PrgmPtr and starts afresh, so the caller's line, return
                 ' addresses, flags, error handler line and stack display are saved and restored;
                 ' the called label prints no stack, and its closing RTN does not stop the caller.
-                PrMainPtr = PrgmPtr
+                SavedPrgmPtr = PrgmPtr
                 Dim SavedRtnCount As Integer = RtnCount, SavedShowStack As Boolean = bShowStack, SavedErrLine As Integer = ErrHandlingLine
                 Dim SavedRtnPtrs = CType(RtnPtrs.Clone(), Integer()), SavedFlags = CType(Flags.Clone(), Boolean())
                 bShowStack = False
@@ -244,7 +244,7 @@ Partial Public Class ProgRPNCalc
                 ExecProgram(sLbls(LblN))
 
                 'return program counter at the main program
-                PrgmPtr = PrMainPtr
+                PrgmPtr = SavedPrgmPtr
                 RtnCount = SavedRtnCount : RtnPtrs = SavedRtnPtrs : Flags = SavedFlags : ErrHandlingLine = SavedErrLine
                 bShowStack = SavedShowStack : bStop = False
 

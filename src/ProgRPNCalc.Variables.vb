@@ -631,9 +631,8 @@ Partial Public Class ProgRPNCalc
         ' read as 0.04499..., and scaling by SCALE then truncating would lose one from the last
         ' register.
         ReadFltPart -= ReadIntPart
-        Dim ReadTime As Double = Fix(SCALE * ReadFltPart)
         low = ReadIntPart
-        high = ReadTime
+        high = Fix(SCALE * ReadFltPart)
         ' Bounds given in either order are swapped, and the range is clamped to registers 0
         ' through 9999.
         If low > high Then
@@ -642,7 +641,7 @@ Partial Public Class ProgRPNCalc
             high = Loop_i
         End If
         If low < 0 Then low = 0
-        If high > 9999.0 Then high = 9999.0
+        If high > MAX_MEM Then high = MAX_MEM
         For Loop_i = low To high
             Console.WriteLine("Mem({0}) = {1}", Loop_i, Output(GetMem(Loop_i), ""))
         Next
@@ -712,35 +711,33 @@ Partial Public Class ProgRPNCalc
 
     Public Sub ReadMem(ByVal sFilename As String)
         If My.Computer.FileSystem.FileExists(sFilename) Then
-            Dim address, loop_i, loop_k, final, count As Integer
-            Dim dInput As String
+            Dim address, loop_i, loop_k, count As Integer
+            Dim sInput As String
             Dim array_input() As String
-            Dim coll As System.IO.StreamReader
-            coll = New System.IO.StreamReader(sFilename)
+            Dim oSR As New StreamReader(sFilename)
             ' Reading starts at the register given in X.
             address = Fix(Stack(1))
-            final = MAX_MEM
             count = 0
             Try
-                While coll.EndOfStream = False
-                    dInput = coll.ReadLine.Trim
-                    If dInput.Length > 0 Then
+                While oSR.EndOfStream = False
+                    sInput = oSR.ReadLine.Trim
+                    If sInput.Length > 0 Then
                         ' A line without commas holds one value, and a line with commas holds
                         ' several. Fields that are not numeric are skipped and do not use up a
                         ' register address.
-                        If dInput.IndexOf(",") < 0 Then
-                            If IsNumeric(dInput) Then
-                                SetMem(address, ParseDbl(dInput))
+                        If sInput.IndexOf(",") < 0 Then
+                            If IsNumeric(sInput) Then
+                                SetMem(address, ParseDbl(sInput))
                                 address += 1
                                 count += 1
                             End If
                         Else
-                            array_input = dInput.Split(","c)
+                            array_input = sInput.Split(","c)
                             loop_k = array_input.GetUpperBound(0) + 1
                             For loop_i = 0 To loop_k - 1
                                 ' Once the last register is filled, the rest of the file is
                                 ' ignored.
-                                If address <= final Then
+                                If address <= MAX_MEM Then
                                     If IsNumeric(array_input(loop_i)) Then
                                         SetMem(address, ParseDbl(array_input(loop_i).Trim))
                                         address += 1
@@ -754,12 +751,12 @@ Partial Public Class ProgRPNCalc
                         End If
                     End If
                 End While
-                coll.Close()
+                oSR.Close()
                 ' The number of registers actually filled is pushed, so a program can check how
                 ' many values the file gave.
                 Enter(count)
             Catch
-                coll.Close()
+                oSR.Close()
                 sErrMessage = "Error reading numbers from file " & sFilename & " In READMEM command"
 
             End Try
@@ -771,8 +768,7 @@ Partial Public Class ProgRPNCalc
     Public Sub WriteMem(ByVal sFilename As String)
         Try
             Dim address, loop_j, loop_k, count, group As Integer
-            Dim coll As System.IO.StreamWriter
-            coll = New System.IO.StreamWriter(sFilename)
+            Dim oSW As New StreamWriter(sFilename)
             ' X is the first register, Y is how many to write, and Z is how many values go on each
             ' line. Signs are dropped, and a group below 1 becomes 1.
             address = Math.Abs(Fix(Stack(1)))
@@ -787,10 +783,10 @@ Partial Public Class ProgRPNCalc
             While count > 0
                 If address <= MAX_MEM Then
                     If loop_j < group Then
-                        coll.Write(GetMem(address) & ",")
+                        oSW.Write(GetMem(address) & ",")
                         loop_j += 1
                     Else
-                        coll.WriteLine(CStr(GetMem(address)))
+                        oSW.WriteLine(CStr(GetMem(address)))
                         loop_j = 1
                     End If
                     address += 1
@@ -801,7 +797,7 @@ Partial Public Class ProgRPNCalc
                     Exit While
                 End If
             End While
-            coll.Close()
+            oSW.Close()
             Enter(loop_k)
         Catch
             sErrMessage = "Cannot open file " & sFilename & " In WRITEMEM command"

@@ -71,8 +71,8 @@ Partial Public Class ProgRPNCalc
     '***********************************************************
     '*   Private Class Variables for Programmable Calculator   *
     '***********************************************************
-    Private MAX_GOSUB = 100
-    Private MAX_FLAGS = 100
+    Private Const MAX_GOSUB As Integer = 100
+    Private Const MAX_FLAGS As Integer = 100
     Private NumLocalVars As Integer   ' number of local registers
     Private sVarsNames() As String         ' array of variable names for name to index lookup 
     Private VarsValues() As Double         ' array of variable values per index  
@@ -97,7 +97,7 @@ Partial Public Class ProgRPNCalc
     Private bStop As Boolean               ' stop flag
     Private bOK As Boolean                 ' OK to run flag
     Private bShowStack As Boolean = True
-    Private bOnErrReumeNext As Boolean
+    Private bOnErrResumeNext As Boolean
     Private bOnErrGoto As Boolean
     Private ErrHandlingLine As Integer  'if bOnErrGoto is true, this is where the label associated with the error handling code is looked for, or the number of lines after jumper statement (usually if ERR <> 0 then -3)
     Private objLocalVars As CDynArrCollection
@@ -843,14 +843,14 @@ Partial Public Class ProgRPNCalc
 
     Private Function IsFlagSet(s As String, Optional bInd As Boolean = False) As Boolean
         ' Test if Flag s has been set, return true if it is set
-        Dim sFlagIndex As Integer = Abs(ParseInt(s))
+        Dim FlagIndex As Integer = Abs(ParseInt(s))
         If (bInd) Then
             ' Indirect form: the flag number is read from register s.
-            sFlagIndex = Abs(GetMem(sFlagIndex))
+            FlagIndex = Abs(GetMem(FlagIndex))
         End If
         ' Flags has MAX_FLAGS + 1 slots, so 0 through MAX_FLAGS are valid.
-        If sFlagIndex >= 0 And sFlagIndex <= MAX_FLAGS Then
-            Return Flags(sFlagIndex)
+        If FlagIndex >= 0 And FlagIndex <= MAX_FLAGS Then
+            Return Flags(FlagIndex)
         End If
         ' An out-of-range index answers False, and only the first error message is kept.
         If sErrMessage.Length = 0 Then
@@ -861,15 +861,15 @@ Partial Public Class ProgRPNCalc
     Private Function IsFlagSetThenClear(s As String, Optional bInd As Boolean = False) As Boolean
         ' Test if Flag s has been set, return true if it is set
         ' Then clear the flag if flag is set
-        Dim sFlagIndex As Integer = Abs(ParseInt(s))
+        Dim FlagIndex As Integer = Abs(ParseInt(s))
         Dim ret As Boolean
         If (bInd) Then
-            sFlagIndex = Abs(GetMem(sFlagIndex))
+            FlagIndex = Abs(GetMem(FlagIndex))
         End If
-        If sFlagIndex >= 0 And sFlagIndex <= MAX_FLAGS Then
+        If FlagIndex >= 0 And FlagIndex <= MAX_FLAGS Then
             ' Returns the state from before the flag was cleared.
-            ret = Flags(sFlagIndex)
-            Flags(sFlagIndex) = False
+            ret = Flags(FlagIndex)
+            Flags(FlagIndex) = False
             Return ret
         End If
         If sErrMessage.Length = 0 Then
@@ -880,14 +880,14 @@ Partial Public Class ProgRPNCalc
     Private Function IsFlagSetThenSet(s As String, Optional bInd As Boolean = False) As Boolean
         ' Test if Flag s has been set, return true if it is set
         ' Then set the flag if flag is set
-        Dim sFlagIndex As Integer = Abs(ParseInt(s))
+        Dim FlagIndex As Integer = Abs(ParseInt(s))
         Dim ret As Boolean
         If (bInd) Then
-            sFlagIndex = Abs(GetMem(sFlagIndex))
+            FlagIndex = Abs(GetMem(FlagIndex))
         End If
-        If sFlagIndex >= 0 And sFlagIndex <= MAX_FLAGS Then
-            ret = Flags(sFlagIndex)
-            Flags(sFlagIndex) = True
+        If FlagIndex >= 0 And FlagIndex <= MAX_FLAGS Then
+            ret = Flags(FlagIndex)
+            Flags(FlagIndex) = True
             Return ret
         End If
         If sErrMessage.Length = 0 Then
@@ -898,16 +898,16 @@ Partial Public Class ProgRPNCalc
     Private Function IsFlagSetThenFlip(s As String, Optional bInd As Boolean = False) As Boolean
         ' Test if Flag s has been set, return true if it is set
         ' Then Flip the flag - if it's set, clear it, else set it
-        Dim sFlagIndex As Integer = Abs(ParseInt(s))
+        Dim FlagIndex As Integer = Abs(ParseInt(s))
         Dim ret As Boolean
         If (bInd) Then
-            sFlagIndex = Abs(GetMem(sFlagIndex))
+            FlagIndex = Abs(GetMem(FlagIndex))
         End If
-        If sFlagIndex >= 0 And sFlagIndex <= MAX_FLAGS Then
+        If FlagIndex >= 0 And FlagIndex <= MAX_FLAGS Then
 
-            ret = Flags(sFlagIndex)
+            ret = Flags(FlagIndex)
             ' Returns the state from before the flip.
-            Flags(sFlagIndex) = Not Flags(sFlagIndex)
+            Flags(FlagIndex) = Not Flags(FlagIndex)
             Return ret
         End If
         If sErrMessage.Length = 0 Then
@@ -917,12 +917,12 @@ Partial Public Class ProgRPNCalc
     End Function
     Private Function IsFlagClear(s As String, Optional bInd As Boolean = False) As Boolean
         ' Test if Flag s is clear, 
-        Dim sFlagIndex As Integer = Abs(ParseInt(s))
+        Dim FlagIndex As Integer = Abs(ParseInt(s))
         If (bInd) Then
-            sFlagIndex = Abs(GetMem(sFlagIndex))
+            FlagIndex = Abs(GetMem(FlagIndex))
         End If
-        If sFlagIndex >= 0 And sFlagIndex <= MAX_FLAGS Then
-            Return Not Flags(sFlagIndex)
+        If FlagIndex >= 0 And FlagIndex <= MAX_FLAGS Then
+            Return Not Flags(FlagIndex)
         End If
         ' An out-of-range index answers False here too, so neither the set test nor the clear test
         ' passes for a bad index.
@@ -933,15 +933,15 @@ Partial Public Class ProgRPNCalc
     End Function
     Private Function IsFlagClearThenClear(s As String, Optional bInd As Boolean = False) As Boolean
         ' Test if Flag s is clear, then clear it
-        Dim sFlagIndex As Integer = Abs(ParseInt(s))
+        Dim FlagIndex As Integer = Abs(ParseInt(s))
         Dim ret As Boolean
         If (bInd) Then
-            sFlagIndex = Abs(GetMem(sFlagIndex))
+            FlagIndex = Abs(GetMem(FlagIndex))
         End If
-        If sFlagIndex >= 0 And sFlagIndex <= MAX_FLAGS Then
+        If FlagIndex >= 0 And FlagIndex <= MAX_FLAGS Then
             ' Returns whether the flag was clear before this call.
-            ret = Flags(sFlagIndex)
-            Flags(sFlagIndex) = False
+            ret = Flags(FlagIndex)
+            Flags(FlagIndex) = False
             Return Not ret
         End If
         If sErrMessage.Length = 0 Then
@@ -951,14 +951,14 @@ Partial Public Class ProgRPNCalc
     End Function
     Private Function IsFlagClearThenSet(s As String, Optional bInd As Boolean = False) As Boolean
         ' Test if Flag s is clear, then set it
-        Dim sFlagIndex As Integer = Abs(ParseInt(s))
+        Dim FlagIndex As Integer = Abs(ParseInt(s))
         Dim ret As Boolean
         If (bInd) Then
-            sFlagIndex = Abs(GetMem(sFlagIndex))
+            FlagIndex = Abs(GetMem(FlagIndex))
         End If
-        If sFlagIndex >= 0 And sFlagIndex <= MAX_FLAGS Then
-            ret = Flags(sFlagIndex)
-            Flags(sFlagIndex) = True
+        If FlagIndex >= 0 And FlagIndex <= MAX_FLAGS Then
+            ret = Flags(FlagIndex)
+            Flags(FlagIndex) = True
             Return Not ret
         End If
         If sErrMessage.Length = 0 Then
