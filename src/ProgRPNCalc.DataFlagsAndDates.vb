@@ -39,9 +39,9 @@ Partial Public Class ProgRPNCalc
             For Each sVar As String In a
                 If cnt = True Then
                 Else
-                    ' Storing stops once the index passes 9999, and the remaining values are
+                    ' Storing stops once the index passes MAX_MEM, and the remaining values are
                     ' dropped.
-                    If idx <= 9999 Then
+                    If idx <= MAX_MEM Then
                         SetMem(idx, ParseDbl(sVar))
                         idx += 1
                     Else
@@ -112,16 +112,16 @@ Partial Public Class ProgRPNCalc
         Dim PrintX As String
         Dim Thresh As Double = Double.NegativeInfinity
         If sRegName.Trim() = "" Then
-            If Math.Abs(X - Stack(1)) < Thresh Then
+            If Math.Abs(X - Stack(X_STACK_REG)) < Thresh Then
                 sRegName = "X"
                 Console.WriteLine("Invalid register name In subroutine fxPrtStackReg. Selecting the X stack register.")
-            ElseIf Math.Abs(X - Stack(2)) < Thresh Then
+            ElseIf Math.Abs(X - Stack(Y_STACK_REG)) < Thresh Then
                 sRegName = "Y"
                 Console.WriteLine("Invalid register name In subroutine fxPrtStackReg. Selecting the Y stack register.")
-            ElseIf Math.Abs(X - Stack(3)) < Thresh Then
+            ElseIf Math.Abs(X - Stack(Z_STACK_REG)) < Thresh Then
                 sRegName = "Z"
                 Console.WriteLine("Invalid register name In subroutine fxPrtStackReg. Selecting the Z stack register.")
-            ElseIf Math.Abs(X - Stack(4)) < Thresh Then
+            ElseIf Math.Abs(X - Stack(T_STACK_REG)) < Thresh Then
                 sRegName = "T"
                 Console.WriteLine("Invalid register name In subroutine fxPrtStackReg. Selecting the T stack register.")
             Else
@@ -166,49 +166,49 @@ Partial Public Class ProgRPNCalc
         Select Case a.GetUpperBound(0)
             Case 0
                 sFmt = a(0)
-                Tmp = Stack(4)
+                Tmp = Stack(T_STACK_REG)
                 Console.WriteLine("T: " & Output(Tmp, sFmt))
-                Tmp = Stack(3)
+                Tmp = Stack(Z_STACK_REG)
                 Console.WriteLine("Z: " & Output(Tmp, sFmt))
-                Tmp = Stack(2)
+                Tmp = Stack(Y_STACK_REG)
                 Console.WriteLine("Y: " & Output(Tmp, sFmt))
-                Tmp = Stack(1)
+                Tmp = Stack(X_STACK_REG)
                 Console.WriteLine("X: " & Output(Tmp, sFmt))
             Case 1
                 sFmt = a(1)
-                Tmp = Stack(4)
+                Tmp = Stack(T_STACK_REG)
                 Console.WriteLine("T: " & Output(Tmp, sFmt))
-                Tmp = Stack(3)
+                Tmp = Stack(Z_STACK_REG)
                 Console.WriteLine("Z: " & Output(Tmp, sFmt))
-                Tmp = Stack(2)
+                Tmp = Stack(Y_STACK_REG)
                 Console.WriteLine("Y: " & Output(Tmp, sFmt))
                 sFmt = a(0)
-                Tmp = Stack(1)
+                Tmp = Stack(X_STACK_REG)
                 Console.WriteLine("X:" & Output(Tmp, sFmt))
             Case 2
                 sFmt = a(2)
-                Tmp = Stack(4)
+                Tmp = Stack(T_STACK_REG)
                 Console.WriteLine("T: " & Output(Tmp, sFmt))
                 sFmt = a(1)
-                Tmp = Stack(3)
+                Tmp = Stack(Z_STACK_REG)
                 Console.WriteLine("Z: " & Output(Tmp, sFmt))
-                Tmp = Stack(2)
+                Tmp = Stack(Y_STACK_REG)
                 Console.WriteLine("Y: " & Output(Tmp, sFmt))
                 sFmt = a(0)
-                Tmp = Stack(1)
+                Tmp = Stack(X_STACK_REG)
                 Console.WriteLine("X: " & Output(Tmp, sFmt))
             Case 3
                 sFmt = a(3)
-                Tmp = Stack(4)
+                Tmp = Stack(T_STACK_REG)
                 Console.WriteLine("T: " & Output(Tmp, sFmt))
                 sFmt = a(2)
-                Tmp = Stack(3)
+                Tmp = Stack(Z_STACK_REG)
                 Console.WriteLine("Z: " & Output(Tmp, sFmt))
                 sFmt = a(1)
-                Tmp = Stack(2)
+                Tmp = Stack(Y_STACK_REG)
                 Console.WriteLine("Y: " & Output(Tmp, sFmt))
                 sFmt = a(0)
-                Tmp = Stack(1)
+                Tmp = Stack(X_STACK_REG)
                 Console.WriteLine("X: " & Output(Tmp, sFmt))
         End Select
 
@@ -216,14 +216,14 @@ Partial Public Class ProgRPNCalc
 
     Private Function IsBetween() As Boolean
         Dim X, A, B As Double
-        X = Stack(1)
+        X = Stack(X_STACK_REG)
         ' Y and Z may be given in either order. The smaller becomes the lower bound.
-        If Stack(2) < Stack(3) Then
-            A = Stack(2)
-            B = Stack(3)
+        If Stack(Y_STACK_REG) < Stack(Z_STACK_REG) Then
+            A = Stack(Y_STACK_REG)
+            B = Stack(Z_STACK_REG)
         Else
-            A = Stack(3)
-            B = Stack(2)
+            A = Stack(Z_STACK_REG)
+            B = Stack(Y_STACK_REG)
         End If
         ' Inclusive. With bounds 1 and 3, X = 1 counts as between.
         Return (X >= A And X <= B)
@@ -231,13 +231,13 @@ Partial Public Class ProgRPNCalc
 
     Private Function IsWithin() As Boolean
         Dim X, A, B As Double
-        X = Stack(1)
-        If Stack(2) < Stack(3) Then
-            A = Stack(2)
-            B = Stack(3)
+        X = Stack(X_STACK_REG)
+        If Stack(Y_STACK_REG) < Stack(Z_STACK_REG) Then
+            A = Stack(Y_STACK_REG)
+            B = Stack(Z_STACK_REG)
         Else
-            A = Stack(3)
-            B = Stack(2)
+            A = Stack(Z_STACK_REG)
+            B = Stack(Y_STACK_REG)
         End If
         ' Exclusive. With bounds 1 and 3, X = 1 is not within.
         Return (X > A And X < B)
@@ -245,13 +245,13 @@ Partial Public Class ProgRPNCalc
 
     Private Function IsOutside() As Boolean
         Dim X, A, B As Double
-        X = Stack(1)
-        If Stack(2) < Stack(3) Then
-            A = Stack(2)
-            B = Stack(3)
+        X = Stack(X_STACK_REG)
+        If Stack(Y_STACK_REG) < Stack(Z_STACK_REG) Then
+            A = Stack(Y_STACK_REG)
+            B = Stack(Z_STACK_REG)
         Else
-            A = Stack(3)
-            B = Stack(2)
+            A = Stack(Z_STACK_REG)
+            B = Stack(Y_STACK_REG)
         End If
         ' The endpoints count as outside, so this is the complement of IsWithin.
         Return (X <= A OrElse X >= B)
@@ -259,13 +259,13 @@ Partial Public Class ProgRPNCalc
 
     Private Function IsWithout() As Boolean
         Dim X, A, B As Double
-        X = Stack(1)
-        If Stack(2) < Stack(3) Then
-            A = Stack(2)
-            B = Stack(3)
+        X = Stack(X_STACK_REG)
+        If Stack(Y_STACK_REG) < Stack(Z_STACK_REG) Then
+            A = Stack(Y_STACK_REG)
+            B = Stack(Z_STACK_REG)
         Else
-            A = Stack(3)
-            B = Stack(2)
+            A = Stack(Z_STACK_REG)
+            B = Stack(Y_STACK_REG)
         End If
         ' The endpoints are not outside, so this is the complement of IsBetween.
         Return (X < A OrElse X > B)

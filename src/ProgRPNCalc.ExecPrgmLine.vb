@@ -71,15 +71,15 @@ Partial Public Class ProgRPNCalc
                         ' Each subroutine depth owns one local-variable set, and LSTO and LRCL
                         ' address it by RtnCount. Going deeper than any earlier call adds a new
                         ' set. Returning to a depth already used clears that set and resizes it to
-                        ' 10 entries, so locals left by an earlier call at this depth are not
-                        ' seen.
+                        ' INIT_MAX_LOCAL_VARS entries, so locals left by an earlier call at this
+                        ' depth are not seen.
                         RtnCount += 1
                         If RtnCount > NumLocalVars Then
-                            objLocalVars.AddVar(RtnCount, 10)
+                            objLocalVars.AddVar(RtnCount, INIT_MAX_LOCAL_VARS)
                             NumLocalVars += 1
                         Else
                             objLocalVars.Reset(RtnCount)
-                            objLocalVars.Resize(RtnCount, 10)
+                            objLocalVars.Resize(RtnCount, INIT_MAX_LOCAL_VARS)
                         End If
                         ' The return address is the line after this call, so RTN resumes there and
                         ' not on the call itself.
@@ -158,13 +158,13 @@ Partial Public Class ProgRPNCalc
             If i = AlphaLen - 1 Or LastDoubleQuote = AlphaLen - 1 Then Alpha = Alpha.Substring(0, AlphaLen - 1)
         ElseIf tok.StartsWith("VIEW") Then
             If tok = "VIEWX" Or tok = "VIEW" Then
-                Console.WriteLine("X: " & Output(Stack(1), ""))
+                Console.WriteLine("X: " & Output(Stack(X_STACK_REG), ""))
             ElseIf tok = "VIEWY" Then
-                Console.WriteLine("Y: " & Output(Stack(2), ""))
+                Console.WriteLine("Y: " & Output(Stack(Y_STACK_REG), ""))
             ElseIf tok = "VIEWZ" Then
-                Console.WriteLine("Z: " & Output(Stack(3), ""))
+                Console.WriteLine("Z: " & Output(Stack(Z_STACK_REG), ""))
             ElseIf tok = "VIEWT" Then
-                Console.WriteLine("T: " & Output(Stack(4), ""))
+                Console.WriteLine("T: " & Output(Stack(T_STACK_REG), ""))
             ElseIf tok.StartsWith("VIEWMEM") Then
                 sArg = tok.Substring(7).Trim
                 i = ParseInt(sArg)
@@ -220,44 +220,44 @@ Partial Public Class ProgRPNCalc
             ' runs. When it fails, lines are skipped.
             If tok.StartsWith("X=Y?") Then
                 'X=Y?3, X=Y? makes sharp
-                If Stack(1) <> Stack(2) Then PrgmPtr += i 'jump i - 1 lines to the next test case            
+                If Stack(X_STACK_REG) <> Stack(Y_STACK_REG) Then PrgmPtr += i 'jump i - 1 lines to the next test case            
             ElseIf tok.StartsWith("X!=Y?") OrElse tok.StartsWith("X<>Y?") Then
                 'X!=Y?3, X<>Y?3, X!=Y? makes sharp, X<>Y? makes sharp
-                If Stack(1) = Stack(2) Then PrgmPtr += i 'jump i - 1 lines to the next test case            
+                If Stack(X_STACK_REG) = Stack(Y_STACK_REG) Then PrgmPtr += i 'jump i - 1 lines to the next test case            
             ElseIf tok.StartsWith("X>Y?") Then
                 'X>Y?3 or X>Y? makes sharp
-                If Stack(1) <= Stack(2) Then PrgmPtr += i 'jump i - 1 lines to the next test case           
+                If Stack(X_STACK_REG) <= Stack(Y_STACK_REG) Then PrgmPtr += i 'jump i - 1 lines to the next test case           
             ElseIf tok.StartsWith("X>=Y?") Then
                 'X>=Y?3 or X>=Y? makes sharp
-                If Stack(1) < Stack(2) Then PrgmPtr += i 'jump i - 1 lines to the next test case           
+                If Stack(X_STACK_REG) < Stack(Y_STACK_REG) Then PrgmPtr += i 'jump i - 1 lines to the next test case           
             ElseIf tok.StartsWith("X<Y?") Then
                 'X<Y?3 or X<Y? makes sharp
-                If Stack(1) >= Stack(2) Then PrgmPtr += i 'jump i - 1 lines to the next test case            
+                If Stack(X_STACK_REG) >= Stack(Y_STACK_REG) Then PrgmPtr += i 'jump i - 1 lines to the next test case            
             ElseIf tok.StartsWith("X<=Y?") Then
                 'X<=Y?3 or X<=Y? makes sharp
-                If Stack(1) > Stack(2) Then PrgmPtr += i 'jump i - 1 lines to the next test case 
+                If Stack(X_STACK_REG) > Stack(Y_STACK_REG) Then PrgmPtr += i 'jump i - 1 lines to the next test case 
             Else
                 sErrMessage = "Invalid X_X?n test"
             End If
         ElseIf tok.StartsWith("X") And EndsWith(tok, "0?", i) Then 'x=0?3  X=0? makes sharp we want token i.e. tok.Substring(0, i))
             If tok.StartsWith("X=0?") Then
                 'X=0?3, X=0? makes sharp
-                If Stack(1) <> 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case
+                If Stack(X_STACK_REG) <> 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case
             ElseIf tok.StartsWith("X!=0?") OrElse tok.StartsWith("X<>0?") Then
                 'X!=0?3, X<>0?3, X!=0? makes sharp, X<>0? makes sharp
-                If Stack(1) = 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case
+                If Stack(X_STACK_REG) = 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case
             ElseIf tok.StartsWith("X>0?") Then
                 'X>0?3 or X>0? makes sharp
-                If Stack(1) <= 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case
+                If Stack(X_STACK_REG) <= 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case
             ElseIf tok.StartsWith("X>=0?") Then
                 'X>=0?3 or X>=0? makes sharp
-                If Stack(1) < 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case               
+                If Stack(X_STACK_REG) < 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case               
             ElseIf tok.StartsWith("X<0?") Then
                 'X<0?3 or X<0? makes sharp
-                If Stack(1) >= 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case
+                If Stack(X_STACK_REG) >= 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case
             ElseIf tok.StartsWith("X<=0?") Then
                 'X<=0?3 or X<=0? makes sharp
-                If Stack(1) > 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case            
+                If Stack(X_STACK_REG) > 0 Then PrgmPtr += i 'jump i - 1 lines to the next test case            
             Else
                 sErrMessage = "Invalid X_0?n test"
             End If
@@ -267,37 +267,37 @@ Partial Public Class ProgRPNCalc
                 'compare contents of memory register indicated in nn with the X register
                 sArg = tok.Substring(3).Trim 'X?=nn where nn=0 .. MAX_MEM
                 i = ParseInt(sArg)
-                If Stack(1) <> GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(X_STACK_REG) <> GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("X?<>") OrElse tok.StartsWith("X?!=") Then
                 'X?<>nn  reg(nn) contents <> X register value. nn=0 .. MAX_MEM
                 'contents of memory register indicated in nn with the X register
                 sArg = tok.Substring(4).Trim 'X?<>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
-                If Stack(1) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(X_STACK_REG) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("X?>") AndAlso Not tok.StartsWith("X?>=") Then
                 'X?>nn  X register value > reg(nn) contents. nn=0 .. MAX_MEM
                 'contents of memory register indicated in nn with the X register
                 sArg = tok.Substring(3).Trim 'X?>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)               
-                If Stack(1) <= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(X_STACK_REG) <= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("X?>=") Then
                 'X?>=nn  X register value >= reg(nn) contents. nn=0 .. MAX_MEM
                 'contents of memory register indicated in nn with the X register
                 sArg = tok.Substring(4).Trim 'X?>=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)                
-                If Stack(1) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(X_STACK_REG) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("X?<") AndAlso Not tok.StartsWith("X?<=") Then
                 'X?<nn  X register value < reg(nn) contents. nn=0 .. MAX_MEM
                 'contents of memory register indicated in nn with the X register
                 sArg = tok.Substring(3).Trim 'X?<nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)                
-                If Stack(1) >= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(X_STACK_REG) >= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("X?<=") Then
                 'X?<=nn  X register value <= reg(nn) contents. nn=0 .. MAX_MEM
                 'contents of memory register indicated in nn with the X register
                 sArg = tok.Substring(4).Trim 'X?<=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)                
-                If Stack(1) > GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(X_STACK_REG) > GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             Else
                 sErrMessage = "Invalid X? test"
             End If
@@ -306,32 +306,32 @@ Partial Public Class ProgRPNCalc
                 'compare contents of memory register indicated in nn with the Y register
                 sArg = tok.Substring(3).Trim 'Y?=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
-                If Stack(2) <> GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Y_STACK_REG) <> GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("Y?<>") OrElse tok.StartsWith("Y?!=") Then
                 'compare contents of memory register indicated in nn with the Y register
                 sArg = tok.Substring(4).Trim 'Y?<>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
-                If Stack(2) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Y_STACK_REG) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("Y?>") AndAlso Not tok.StartsWith("Y?>=") Then
                 'compare contents of memory register indicated in nn with the Y register
                 sArg = tok.Substring(3).Trim 'Y?>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
-                If Stack(2) <= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Y_STACK_REG) <= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("Y?>=") Then
                 'compare contents of memory register indicated in nn with the Y register
                 sArg = tok.Substring(4).Trim 'Y?>=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
-                If Stack(2) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Y_STACK_REG) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("Y?<") AndAlso Not tok.StartsWith("Y?<=") Then
                 'compare contents of memory register indicated in nn with the Y register
                 sArg = tok.Substring(3).Trim 'Y?<nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
-                If Stack(2) >= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Y_STACK_REG) >= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("Y?<=") Then
                 'compare contents of memory register indicated in nn with the Y register
                 sArg = tok.Substring(4).Trim 'Y?<=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
-                If Stack(2) > GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Y_STACK_REG) > GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             Else
                 sErrMessage = "Invalid Y? test"
             End If
@@ -340,32 +340,32 @@ Partial Public Class ProgRPNCalc
                 'compare contents of memory register indicated in nn with the Z register
                 sArg = tok.Substring(3).Trim
                 i = ParseInt(sArg) 'Z?=nn
-                If Stack(3) <> GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Z_STACK_REG) <> GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("Z?<>") OrElse tok.StartsWith("Z?!=") Then
                 'compare contents of memory register indicated in nn with the Z register
                 sArg = tok.Substring(4).Trim 'Z?<>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
-                If Stack(3) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Z_STACK_REG) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("Z?>") AndAlso Not tok.StartsWith("Z?>=") Then
                 'compare contents of memory register indicated in nn with the Z register
                 sArg = tok.Substring(3).Trim 'Z?>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
-                If Stack(3) <= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Z_STACK_REG) <= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("Z?>=") Then
                 'compare contents of memory register indicated in nn with the Z register
                 sArg = tok.Substring(4).Trim 'Z?>=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
-                If Stack(3) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Z_STACK_REG) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("Z?<") AndAlso Not tok.StartsWith("Z?<=") Then
                 'compare contents of memory register indicated in nn with the Z register
                 sArg = tok.Substring(3).Trim 'Z?<nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
-                If Stack(3) >= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Z_STACK_REG) >= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("Z?<=") Then
                 'compare contents of memory register indicated in nn with the Z register
                 sArg = tok.Substring(4).Trim 'Z?<=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
-                If Stack(3) > GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(Z_STACK_REG) > GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             Else
                 sErrMessage = "Invalid Z? test"
             End If
@@ -374,32 +374,32 @@ Partial Public Class ProgRPNCalc
                 'compare contents of memory register indicated in nn with the T register
                 sArg = tok.Substring(3).Trim 'T?=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
-                If Stack(4) <> GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(T_STACK_REG) <> GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("T?<>") OrElse tok.StartsWith("T?!=") Then
                 'compare contents of memory register indicated in nn with the T register
                 sArg = tok.Substring(4).Trim 'T?<>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg)
-                If Stack(4) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(T_STACK_REG) = GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("T?>") AndAlso Not tok.StartsWith("T?>=") Then
                 'compare contents of memory register indicated in nn with the T register
                 sArg = tok.Substring(3).Trim 'T?>nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
-                If Stack(4) <= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(T_STACK_REG) <= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("T?>=") Then
                 'compare contents of memory register indicated in nn with the T register
                 sArg = tok.Substring(4).Trim 'T?>=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
-                If Stack(4) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(T_STACK_REG) < GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("T?<") AndAlso Not tok.StartsWith("T?<=") Then
                 'compare contents of memory register indicated in nn with the T register
                 sArg = tok.Substring(3).Trim 'T?<nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
-                If Stack(4) >= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(T_STACK_REG) >= GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             ElseIf tok.StartsWith("T?<=") Then
                 'compare contents of memory register indicated in nn with the T register
                 sArg = tok.Substring(4).Trim 'T?<=nn where nn=0..MAX_MEM
                 i = ParseInt(sArg) 
-                If Stack(4) > GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
+                If Stack(T_STACK_REG) > GetMem(i) Then PrgmPtr += 1 'jump 1 line to the next test case
             Else
                 sErrMessage = "Invalid T? test"
             End If
@@ -475,7 +475,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(6).Trim ' variable
                 If sArg.Length = 0 Then sArg = Alpha
                 ' X, Y and Z are passed to ForSet in that order, and the stack is left unchanged.
-                ForSet(sArg, Stack(1), Stack(2), Stack(3))
+                ForSet(sArg, Stack(X_STACK_REG), Stack(Y_STACK_REG), Stack(Z_STACK_REG))
             ElseIf tok.StartsWith("FOR") Then
                 'FORACaseSensetiveUniqueVariableNAME   loop iteration
                 sArg = tok.Substring(3).Trim
@@ -516,16 +516,16 @@ Partial Public Class ProgRPNCalc
         ElseIf tok.StartsWith("JUMP") Then
             If tok = "JUMPX" Then
                 ' Fix truncates toward zero. X = 2.7 gives 2, and X = -2.7 gives -2.
-                i = Fix(Stack(1))
+                i = Fix(Stack(X_STACK_REG))
                 JumpSteps(i)
             ElseIf tok = "JUMPY" Then
-                i = Fix(Stack(2))
+                i = Fix(Stack(Y_STACK_REG))
                 JumpSteps(i)
             ElseIf tok = "JUMPZ" Then
-                i = Fix(Stack(3))
+                i = Fix(Stack(Z_STACK_REG))
                 JumpSteps(i)
             ElseIf tok = "JUMPT" Then
-                i = Fix(Stack(4))
+                i = Fix(Stack(T_STACK_REG))
                 JumpSteps(i)
             ElseIf tok.StartsWith("JUMPIND") Then 
                 'JUMPIND nn
@@ -683,7 +683,7 @@ Partial Public Class ProgRPNCalc
                 If sArg.Length > 0 Then
                     ' Fix and Math.Abs are applied in this order, so the fraction is dropped
                     ' before the sign.
-                    i = Math.Abs(Fix(Stack(1)))
+                    i = Math.Abs(Fix(Stack(X_STACK_REG)))
                     If Not fxGroupFlagTestSet(i, sArg) Then PrgmPtr += 1 'jump 1 line To the Next test case                    
                 Else
                     sErrMessage = "Missing argument incommand  GFTEST?S"
@@ -693,7 +693,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(8).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 If sArg.Length > 0 Then
-                    i = Math.Abs(Fix(Stack(1)))
+                    i = Math.Abs(Fix(Stack(X_STACK_REG)))
                     If Not fxGroupFlagTestClear(i, sArg) Then PrgmPtr += 1 'jump 1 line To the Next test case
                 Else
                     sErrMessage = "Missing argument incommand  GFTEST?C"
@@ -703,7 +703,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring("GFTEST?FLIP".Length).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 If sArg.Length > 0 Then
-                    i = Math.Abs(Fix(Stack(1)))
+                    i = Math.Abs(Fix(Stack(X_STACK_REG)))
                     If Not fxGroupFlagTestFlip(i, sArg) Then PrgmPtr += 1 'jump 1 line To the Next test case
                 Else
                     sErrMessage = "Missing argument incommand  GFTEST?FLIP"
@@ -714,7 +714,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(7).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 If sArg.Length > 0 Then
-                    i = Math.Abs(Fix(Stack(1)))
+                    i = Math.Abs(Fix(Stack(X_STACK_REG)))
                     If Not fxGroupFlagTest(i, sArg) Then PrgmPtr += 1 'jump 1 line To the Next test case
                 Else
                     sErrMessage = "Missing argument incommand  GFTEST?"
@@ -736,7 +736,7 @@ Partial Public Class ProgRPNCalc
                 Alpha = s1
             End If
         ElseIf tok = "-X-" Then 'weird tokens 
-            Console.WriteLine(Output(Stack(1), ""))
+            Console.WriteLine(Output(Stack(X_STACK_REG), ""))
             ' Thread.Sleep takes milliseconds, so 2000 is two seconds.
             System.Threading.Thread.Sleep(2000) 'rest for 2 seconds
         ElseIf tok.StartsWith("PSE") Then
@@ -744,7 +744,7 @@ Partial Public Class ProgRPNCalc
                 If tok.Length = 3 Then
                     ' With no argument, X truncated gives the pause in milliseconds. X = 1500.9
                     ' pauses 1500 ms.
-                    System.Threading.Thread.Sleep(CLng(Fix(Stack(1))))
+                    System.Threading.Thread.Sleep(CLng(Fix(Stack(X_STACK_REG))))
                 Else
                     System.Threading.Thread.Sleep(Long.Parse(tok.Substring(3).Trim))
                 End If
@@ -777,7 +777,7 @@ Partial Public Class ProgRPNCalc
                 ' the same rule.
                 If sArg.Length = 0 Then sArg = Alpha
                 ' X is read but not consumed, so the stack is unchanged.
-                StoVarValue(sArg, RclVarValue(sArg) + Stack(1))
+                StoVarValue(sArg, RclVarValue(sArg) + Stack(X_STACK_REG))
             ElseIf tok.StartsWith("VSTO-") Then
                 'VSTO-variable_name  'subtract a value to a variable with the specified name
                 'this is equivalent to do:
@@ -785,7 +785,7 @@ Partial Public Class ProgRPNCalc
                 '       VSTOX variable_name indirectly
                 sArg = tok.Substring(5).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                StoVarValue(sArg, RclVarValue(sArg) - Stack(1))
+                StoVarValue(sArg, RclVarValue(sArg) - Stack(X_STACK_REG))
             ElseIf tok.StartsWith("VSTO*") Then
                 'VSTO*variable_name  'multiply by a value to a variable with the specified name
                 'this is equivalent to do:
@@ -793,7 +793,7 @@ Partial Public Class ProgRPNCalc
                 '       VSTOX variable_name indirectly
                 sArg = tok.Substring(5).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                StoVarValue(sArg, RclVarValue(sArg) * Stack(1))
+                StoVarValue(sArg, RclVarValue(sArg) * Stack(X_STACK_REG))
             ElseIf tok.StartsWith("VSTO-") Then
                 'VSTO/variable_name  'divide by a value to a variable with the specified name
                 'this is equivalent to do:
@@ -801,7 +801,7 @@ Partial Public Class ProgRPNCalc
                 '       VSTOX variable_name indirectly
                 sArg = tok.Substring(5).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                StoVarValue(sArg, RclVarValue(sArg) / Stack(1))
+                StoVarValue(sArg, RclVarValue(sArg) / Stack(X_STACK_REG))
             ElseIf tok.StartsWith("VSTO/") Then
                 'Safe divisions
                 'VSTO/variable_name  'divide by a value to a variable with the specified name
@@ -810,12 +810,12 @@ Partial Public Class ProgRPNCalc
                 '       VSTOX variable_name indirectly
                 sArg = tok.Substring(5).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                x = Stack(1)
+                x = Stack(X_STACK_REG)
                 ' A zero divisor is reported, and the variable keeps its value.
                 If x = 0 Then
                     sErrMessage = "division by zero In VSTO/ command"
                 Else
-                    StoVarValue(sArg, RclVarValue(sArg) / Stack(1))                    
+                    StoVarValue(sArg, RclVarValue(sArg) / Stack(X_STACK_REG))                    
                 End If
             ElseIf tok.StartsWith("VSTO") Then
                 'VSTO variable_name
@@ -824,7 +824,7 @@ Partial Public Class ProgRPNCalc
                 '       VSTOX variable_name indirectly
                 sArg = tok.Substring(4).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                StoVarValue(sArg, Stack(1))
+                StoVarValue(sArg, Stack(X_STACK_REG))
             Else
                 sErrMessage = "Invalid VSTO command"
             End If
@@ -842,7 +842,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(5).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 x = RclVarValue(sArg)
-                Stack(1) += x
+                Stack(X_STACK_REG) += x
             ElseIf tok.StartsWith("VRCL-") Then
                 'VRCL-variable_name  'subtract the contents of a variable with the specified name from the X register
                 'this is equivalent to do:
@@ -854,7 +854,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(5).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 x = RclVarValue(sArg)
-                Stack(1) -= x
+                Stack(X_STACK_REG) -= x
             ElseIf tok.StartsWith("VRCL*") Then
                 'VRCL*variable_name  'multiply the contents of a variable with the specified name with the X register
                 'this is equivalent to do:
@@ -866,7 +866,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(5).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 x = RclVarValue(sArg)
-                Stack(1) *= x
+                Stack(X_STACK_REG) *= x
             ElseIf tok.StartsWith("VRCL/") Then
                 'VRCL/variable_name  'divide the contents of a variable with the specified name with the X register
                 'this is equivalent to do:
@@ -880,7 +880,7 @@ Partial Public Class ProgRPNCalc
                 x = RclVarValue(sArg)
                 ' A zero variable is reported instead of dividing, and X stays as it was.
                 If x <> 0 Then
-                    Stack(1) /= x
+                    Stack(X_STACK_REG) /= x
                 Else
                     sErrMessage = "Divide by zero In VRCL/ command"
                 End If
@@ -983,28 +983,28 @@ Partial Public Class ProgRPNCalc
                 Alpha = GetAlphaVarValue(sArg) & Alpha 'prepend            
             ElseIf tok = "ARCLX" Then
                 'values are appended without preceeding or postceeding extra spaces
-                Alpha &= CStr(Stack(1))
+                Alpha &= CStr(Stack(X_STACK_REG))
             ElseIf tok = "ARCLY" Then
                 'values are appended without preceeding or postceeding extra spaces
-                Alpha &= CStr(Stack(2))
+                Alpha &= CStr(Stack(Y_STACK_REG))
             ElseIf tok = "ARCLZ" Then
                 'values are appended without preceeding or postceeding extra spaces
-                Alpha &= CStr(Stack(3))
+                Alpha &= CStr(Stack(Z_STACK_REG))
             ElseIf tok = "ARCLT" Then
                 'values are appended without preceeding or postceeding extra spaces
-                Alpha &= CStr(Stack(4))
+                Alpha &= CStr(Stack(T_STACK_REG))
             ElseIf tok = "ARCLIX" Then
                 'values are appended as integers without preceeding or postceeding extra spaces
-                Alpha &= CStr(Fix(Stack(1)))
+                Alpha &= CStr(Fix(Stack(X_STACK_REG)))
             ElseIf tok = "ARCLIY" Then
                 'values are appended as integers without preceeding or postceeding extra spaces
-                Alpha &= CStr(Fix(Stack(2)))
+                Alpha &= CStr(Fix(Stack(Y_STACK_REG)))
             ElseIf tok = "ARCLIZ" Then
                 'values are appended as integers without preceeding or postceeding extra spaces
-                Alpha &= CStr(Fix(Stack(3)))
+                Alpha &= CStr(Fix(Stack(Z_STACK_REG)))
             ElseIf tok = "ARCLIT" Then
                 'values are appended as integers without preceeding or postceeding extra spaces
-                Alpha &= CStr(Fix(Stack(4)))
+                Alpha &= CStr(Fix(Stack(T_STACK_REG)))
             ElseIf tok.StartsWith("ARCL") Then
                 'ARCLvariable_name  'append a variable with the specified name to the current contents of the ALPHA register
                 'values are appended without preceeding or postceeding extra spaces
@@ -1015,34 +1015,34 @@ Partial Public Class ProgRPNCalc
             End If
         ElseIf tok.IndexOf("->") > -1 Then
             If tok = "X->A" Then
-                Alpha &= CStr(Stack(1))
+                Alpha &= CStr(Stack(X_STACK_REG))
             ElseIf tok = "Y->A" Then
-                Alpha &= CStr(Stack(2))
+                Alpha &= CStr(Stack(Y_STACK_REG))
             ElseIf tok = "Z->A" Then
-                Alpha &= CStr(Stack(3))
+                Alpha &= CStr(Stack(Z_STACK_REG))
             ElseIf tok = "T->A" Then
-                Alpha &= CStr(Stack(4))
+                Alpha &= CStr(Stack(T_STACK_REG))
             ElseIf tok = "IX->A" Then
-                Alpha &= CStr(Fix(Stack(1)))
+                Alpha &= CStr(Fix(Stack(X_STACK_REG)))
             ElseIf tok = "IY->A" Then
-                Alpha &= CStr(Fix(Stack(2)))
+                Alpha &= CStr(Fix(Stack(Y_STACK_REG)))
             ElseIf tok = "IZ->A" Then
-                Alpha &= CStr(Fix(Stack(3)))
+                Alpha &= CStr(Fix(Stack(Z_STACK_REG)))
             ElseIf tok = "IT->A" Then
-                Alpha &= CStr(Fix(Stack(4)))
+                Alpha &= CStr(Fix(Stack(T_STACK_REG)))
             Else
                 sErrMessage = "Error In appending To Alpha register"
             End If
         ElseIf tok = "ISPRIME" Then
             'ISPRIME   IF_x_is_prime Then prgm_pointer += 1
-            If Not IsPrime(Fix(Stack(1))) Then PrgmPtr += 1
+            If Not IsPrime(Fix(Stack(X_STACK_REG))) Then PrgmPtr += 1
         ElseIf tok = "ISODD" Then
             'ISODD   IF_x_is_odd Then prgm_pointer += 1
-            i = Fix(Stack(1)) 'x
+            i = Fix(Stack(X_STACK_REG)) 'x
             If i Mod 2 <> 0 Then PrgmPtr += 1
         ElseIf tok = "ISEVEN" Then
             'ISODD   IF_x_is_even Then prgm_pointer += 1
-            i = Fix(Stack(1)) 'x
+            i = Fix(Stack(X_STACK_REG)) 'x
             If i Mod 2 = 0 Then PrgmPtr += 1
         ElseIf tok = "READDATA2" Then
             ReadData2()
@@ -1051,10 +1051,10 @@ Partial Public Class ProgRPNCalc
         ElseIf tok = "NORMDATA2" Then
             ' Z truncated is the first argument. X > 0 and Y > 0 are passed as True/False
             ' switches.
-            NormalizeData2(Fix(Stack(3)), Stack(1) > 0, Stack(2) > 0)
+            NormalizeData2(Fix(Stack(Z_STACK_REG)), Stack(X_STACK_REG) > 0, Stack(Y_STACK_REG) > 0)
         ElseIf tok = "NORMDATA3" Then
             ' T truncated is the first argument. X, Y and Z are tested against zero as switches.
-            NormalizeData3(Fix(Stack(4)), Stack(1) > 0, Stack(2) > 0, Stack(3) > 0)
+            NormalizeData3(Fix(Stack(T_STACK_REG)), Stack(X_STACK_REG) > 0, Stack(Y_STACK_REG) > 0, Stack(Z_STACK_REG) > 0)
         ElseIf tok = "SIGMA+T" Or tok = "S+T" Then
             fxSigmaAddFromMem(Alpha)
         ElseIf tok = "LR" Then
@@ -1065,8 +1065,8 @@ Partial Public Class ProgRPNCalc
             ' BackupStack runs before X and Y are overwritten. Only these registers change, and
             ' nothing is entered.
             BackupStack()
-            Stack(2) = BestYPower
-            Stack(1) = BestXPower
+            Stack(Y_STACK_REG) = BestYPower
+            Stack(X_STACK_REG) = BestXPower
         ElseIf tok = "MLR" Then
             ExecMLR()
         ElseIf tok = "BESTMLR" Then
@@ -1074,9 +1074,9 @@ Partial Public Class ProgRPNCalc
         ElseIf tok = "BESTMLRPWRS" Then
             ' Z, Y and X receive the best powers. T is kept.
             BackupStack()
-            Stack(3) = BestZPower
-            Stack(2) = BestYPower
-            Stack(1) = BestXPower
+            Stack(Z_STACK_REG) = BestZPower
+            Stack(Y_STACK_REG) = BestYPower
+            Stack(X_STACK_REG) = BestXPower
 
         ElseIf tok = "POWERLR" Then
             ExecPowerLR() 'y = x^a
@@ -1159,13 +1159,13 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(8).Trim
                 If sArg.Length = 0 Then sArg = Alpha ' NamePairs
                 ' X truncated gives the element count, and Y and Z are passed on unchanged.
-                objVarArrs.AddVar(sArg, Fix(Stack(1)), Stack(2), Stack(3))
+                objVarArrs.AddVar(sArg, Fix(Stack(X_STACK_REG)), Stack(Y_STACK_REG), Stack(Z_STACK_REG))
             ElseIf tok.StartsWith("ARNEWRND") Then
                 'ARNEW_[unique name] 2, 3, 4, 5  X, n, [a,b] ; 2 3 4 5  x, t, n, m
                 'ARNEWRND 1, 2, 3, 5  X, n, [a,b]; Elements =3, Range = 3..5 ; array's values = random numbers
                 sArg = tok.Substring(8).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                objVarArrs.AddVar(sArg, Fix(Stack(1)), True, False, Stack(2), Stack(3))
+                objVarArrs.AddVar(sArg, Fix(Stack(X_STACK_REG)), True, False, Stack(Y_STACK_REG), Stack(Z_STACK_REG))
             ElseIf tok.StartsWith("ARNEWINTRND") Then
                 'ARNEW_[unique name] 2, 3, 4, 5  X, n, [a,b] ; 2 3 4 5  x, t, n, m
                 'ARNEWINTRND 1, 2, 3, 5  X, n, [a,b]; Elements =3, Range = 3..5 ; array's values = random numbers
@@ -1173,19 +1173,19 @@ Partial Public Class ProgRPNCalc
                 If sArg.Length = 0 Then sArg = Alpha
                 ' The bounds go through CLng, which rounds half to even: Y = 2.5 becomes 2. Both
                 ' bounds are included, as in ARFILLINTRND.
-                objVarArrs.AddVar(sArg, Fix(Stack(1)), True, True, CLng(Stack(2)), CLng(Stack(3)))
+                objVarArrs.AddVar(sArg, Fix(Stack(X_STACK_REG)), True, True, CLng(Stack(Y_STACK_REG)), CLng(Stack(Z_STACK_REG)))
             ElseIf tok.StartsWith("ARNEWNORMRND") Then
                 'ARNEWNORMRND 2, 3, 4, 5  X, n, [a,b] ; 2 3 4 5  x, t, n, m
                 'ARNEWNORMRND 1, 2, 3, 5  X, n, [a,b]; Elements =3, Range = 3..5 ; array's values = random numbers
                 sArg = tok.Substring(12).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                objVarArrs.AddVar(sArg, Fix(Stack(1)), False, False, Stack(2), Stack(3))
+                objVarArrs.AddVar(sArg, Fix(Stack(X_STACK_REG)), False, False, Stack(Y_STACK_REG), Stack(Z_STACK_REG))
             ElseIf tok.StartsWith("ARNEWINTNORMRND") Then
                 'ARNEWINTNORMRND 2, 3, 4, 5  X, n, [a,b] ; 2 3 4 5  x, t, n, m
                 'ARNEWINTNORMRND 1, 2, 3, 5  X, n, [a,b]; Elements =3, Range = 3..5 ; array's values = random numbers
                 sArg = tok.Substring(15).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                objVarArrs.AddVar(sArg, Fix(Stack(1)), False, True, Stack(2), Stack(3))
+                objVarArrs.AddVar(sArg, Fix(Stack(X_STACK_REG)), False, True, Stack(Y_STACK_REG), Stack(Z_STACK_REG))
             ElseIf tok.StartsWith("ARNEW") Then
                 'Example:
                 'ARNEW_myArr 3  'Declare x an array Of three 
@@ -1197,7 +1197,7 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(5).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 ' Only X is used here. X truncated gives the size.
-                objVarArrs.AddVar(sArg, Fix(Stack(1)))
+                objVarArrs.AddVar(sArg, Fix(Stack(X_STACK_REG)))
             End If
         ElseIf tok.StartsWith("ARGETSIZE") Then
             sArg = tok.Substring(9).Trim
@@ -1211,26 +1211,26 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(9).Trim
                 If sArg.Length = 0 Then sArg = Alpha ' NamePairs
                 ' X truncated and Y are passed to Fill.
-                objVarArrs.Fill(sArg, Fix(Stack(1)), Stack(2))
+                objVarArrs.Fill(sArg, Fix(Stack(X_STACK_REG)), Stack(Y_STACK_REG))
             ElseIf tok.StartsWith("ARFILLRND") Then
                 'ARFILLRND 2, 3, 4, 5  X, n, [a,b] ; 2 3 4 t , n, array_name = "5"
                 'ARFILLRND 1, 2, 3, 5  X, n, [a,b]; Elements =3, Range = 3..5 ; array's values = random numbers
                 sArg = tok.Substring(9).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                objVarArrs.Fill(sArg, True, False, Stack(1), Stack(2))
+                objVarArrs.Fill(sArg, True, False, Stack(X_STACK_REG), Stack(Y_STACK_REG))
             ElseIf tok.StartsWith("ARFILLINTRND") Then
                 'ARFILLINTRND 2, 3, 4, 5  X, n, [a,b] ; 2 3 4 t , n, array_name = "5"
                 'ARFILLINTRND 1, 2, 3, 5  X, n, [a,b]; Elements =3, Range = 3..5 ; array's values = random numbers
                 sArg = tok.Substring(12).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 ' CLng rounds half to even, so X = 3.5 becomes 4.
-                objVarArrs.Fill(sArg, True, True, CLng(Stack(1)), CLng(Stack(2)))
+                objVarArrs.Fill(sArg, True, True, CLng(Stack(X_STACK_REG)), CLng(Stack(Y_STACK_REG)))
             ElseIf tok.StartsWith("ARFILLNORMRND") Then
                 'ARFILLNORMRND 2, 3, 4, 5  X, n, [a,b] ; 2 3 4 t , n, array_name = "5"
                 'ARFILLNORMRND 1, 2, 3, 5  X, n, [a,b]; Elements =3, Range = 3..5 ; array's values = random numbers
                 sArg = tok.Substring(13).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                objVarArrs.Fill(sArg, False, False, Stack(1), Stack(2))
+                objVarArrs.Fill(sArg, False, False, Stack(X_STACK_REG), Stack(Y_STACK_REG))
             End If
         ElseIf tok.StartsWith("ARDEL") Then
             'Removes an instance of a vector From the vector database.
@@ -1260,37 +1260,37 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(4).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 ' X truncated gives the index, or the increment in the + forms.
-                i = Fix(Stack(1))
+                i = Fix(Stack(X_STACK_REG))
                 objVarArrs.SetRecallIndex(sArg, i)
             ElseIf tok = "SIDX" Then
                 'Sets an array's StoreIndex from the X register
                 sArg = tok.Substring(4).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                i = Fix(Stack(1))
+                i = Fix(Stack(X_STACK_REG))
                 objVarArrs.SetStoreIndex(sArg, i)
             ElseIf tok = "+RIDX" Then
                 'This lets the program set Array's RecallIndex counter to the desired element. Eg: X <> [arr]
                 sArg = tok.Substring(5).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                i = Fix(Stack(1))
+                i = Fix(Stack(X_STACK_REG))
                 objVarArrs.IncRecallIndex(sArg, i)
             ElseIf tok = "+SIDX" Then
                 'Increases and Array's RecallIndex Or StoreIndex by the amount N given to (eg: RRC+ X adds the vaue of X to the [RecallIdex], STO+ 3 adds to [StoredIndex])
                 sArg = tok.Substring(5).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                i = Fix(Stack(1))
+                i = Fix(Stack(X_STACK_REG))
                 objVarArrs.IncStoreIndex(sArg, i)
             ElseIf tok = "GETRDIX" Then
                 'This lets the program set Array's RecallIndex counter to the desired element. Eg: X <> [arr]
                 sArg = tok.Substring(7).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                i = Fix(Stack(1))
+                i = Fix(Stack(X_STACK_REG))
                 Enter(objVarArrs.GetRecallIndex(sArg))
             ElseIf tok = "GETSDIX" Then
                 'The Program can read the Array's StoreIndex pointer [to get current pointer]
                 sArg = tok.Substring(7).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                i = Fix(Stack(1))
+                i = Fix(Stack(X_STACK_REG))
                 Enter(objVarArrs.GetStoreIndex(sArg))
             Else
                 sErrMessage = "Error In IDX command"
@@ -1366,27 +1366,27 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(5).Trim
                 i = ParseInt(sArg)
                 ' X is written and not consumed.
-                objLocalVars.Store(RtnCount, i, Stack(1))
+                objLocalVars.Store(RtnCount, i, Stack(X_STACK_REG))
             ElseIf tok.StartsWith("LSTO+") Then
                 'LSTO nn     'where nn is an integer, adding X content to the RtnLocalVars(nn) i.e. "local variable recursion matrix"
                 sArg = tok.Substring(5).Trim
                 i = ParseInt(sArg)
-                objLocalVars.StorePlus(RtnCount, i, Stack(1))
+                objLocalVars.StorePlus(RtnCount, i, Stack(X_STACK_REG))
             ElseIf tok.StartsWith("LSTO-") Then
                 'LSTO nn     'where nn is an integer, adding X content to the RtnLocalVars(nn) i.e. "local variable recursion matrix"
                 sArg = tok.Substring(5).Trim
                 i = ParseInt(sArg)
-                objLocalVars.StoreMinus(RtnCount, i, Stack(1))
+                objLocalVars.StoreMinus(RtnCount, i, Stack(X_STACK_REG))
             ElseIf tok.StartsWith("LSTO*") Then
                 'LSTO nn     'where nn is an integer, adding X content to the RtnLocalVars(nn) i.e. "local variable recursion matrix"
                 sArg = tok.Substring(5).Trim
                 i = ParseInt(sArg)
-                objLocalVars.StoreMult(RtnCount, i, Stack(1))
+                objLocalVars.StoreMult(RtnCount, i, Stack(X_STACK_REG))
             ElseIf tok.StartsWith("LSTO/") Then
                 'LSTO nn     'where nn is an integer, adding X content to the RtnLocalVars(nn) i.e. "local variable recursion matrix"
                 sArg = tok.Substring(5).Trim
                 i = ParseInt(sArg)
-                objLocalVars.StoreDiv(RtnCount, i, Stack(1))
+                objLocalVars.StoreDiv(RtnCount, i, Stack(X_STACK_REG))
             Else
                 sErrMessage = "Invalid LSTO command"
             End If
@@ -1397,17 +1397,17 @@ Partial Public Class ProgRPNCalc
                 i = ParseInt(sArg)
                 ' The arithmetic forms combine X in place with the local variable of the current
                 ' depth.
-                Stack(1) += objLocalVars.Recall(RtnCount, i)
+                Stack(X_STACK_REG) += objLocalVars.Recall(RtnCount, i)
             ElseIf tok.StartsWith("LRCL- ") Then
                 'LRCL nn     'where nn is an integer, recalls nn locals variable & stores it in the x register
                 sArg = tok.Substring(6).Trim
                 i = ParseInt(sArg)
-                Stack(1) -= objLocalVars.Recall(RtnCount, i)
+                Stack(X_STACK_REG) -= objLocalVars.Recall(RtnCount, i)
             ElseIf tok.StartsWith("LRCL* ") Then
                 'LRCL nn     'where nn is an integer, recalls nn locals variable & stores it in the x register
                 sArg = tok.Substring(6).Trim
                 i = ParseInt(sArg)
-                Stack(1) *= objLocalVars.Recall(RtnCount, i)
+                Stack(X_STACK_REG) *= objLocalVars.Recall(RtnCount, i)
             ElseIf tok.StartsWith("LRCL/ ") Then
                 'LRCL nn     'where nn is an integer, recalls nn locals variable & stores it in the x register
                 sArg = tok.Substring(6).Trim
@@ -1415,7 +1415,7 @@ Partial Public Class ProgRPNCalc
                 x = objLocalVars.Recall(RtnCount, i)
                 ' A zero local is reported instead of dividing, and X stays unchanged.
                 If x <> 0 Then
-                    Stack(1) /= x
+                    Stack(X_STACK_REG) /= x
                 Else
                     sErrMessage = "Division by zero In the LRCL command"
                 End If
@@ -1731,23 +1731,23 @@ Partial Public Class ProgRPNCalc
                 If sArg.Length = 0 Then sArg = Alpha
                 ' The arguments are X, Y truncated, Z and T truncated, in that order. BackupStack
                 ' runs first because Enter changes the stack.
-                Enter(objVarArrs.Search(sArg, Stack(1), Fix(Stack(2)), Stack(3), Fix(Stack(4))))
+                Enter(objVarArrs.Search(sArg, Stack(X_STACK_REG), Fix(Stack(Y_STACK_REG)), Stack(Z_STACK_REG), Fix(Stack(T_STACK_REG))))
             ElseIf tok.StartsWith("CSEARCHA") Then
                 BackupStack()
                 sArg = tok.Substring("CSEARCHA".Length).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                Enter(objVarArrs.CircularSearch(sArg, Stack(1), Fix(Stack(2)), Stack(3), Fix(Stack(4))))
+                Enter(objVarArrs.CircularSearch(sArg, Stack(X_STACK_REG), Fix(Stack(Y_STACK_REG)), Stack(Z_STACK_REG), Fix(Stack(T_STACK_REG))))
             ElseIf tok.StartsWith("MSEARCHA") Then
                 BackupStack()
                 sArg = tok.Substring("MSEARCHA".Length).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                Enter(objVarArrs.MiddleFirstSearch(sArg, Stack(1), Stack(2), Fix(Stack(3))))
+                Enter(objVarArrs.MiddleFirstSearch(sArg, Stack(X_STACK_REG), Stack(Y_STACK_REG), Fix(Stack(Z_STACK_REG))))
             ElseIf tok.StartsWith("HSEARCHA") Then
                 'HSEARCH HR2 7 5 1 1  ' array Of sorted numbers t z y x 
                 BackupStack()
                 sArg = tok.Substring("HSEARCHA".Length).Trim
                 If sArg.Length = 0 Then sArg = Alpha
-                j = objVarArrs.HeuristicSearch(sArg, i, Stack(1), Fix(Stack(2)), Fix(Stack(3)), Stack(4))
+                j = objVarArrs.HeuristicSearch(sArg, i, Stack(X_STACK_REG), Fix(Stack(Y_STACK_REG)), Fix(Stack(Z_STACK_REG)), Stack(T_STACK_REG))
                 Enter(i)
                 Enter(j)
             ElseIf tok.StartsWith("BINSEARCHA") Then
@@ -1755,18 +1755,18 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring("BINSEARCHA".Length).Trim
                 If sArg.Length = 0 Then sArg = Alpha
                 ' k is entered last, after j and i.
-                k = objVarArrs.BinarySearch(sArg, Stack(1), Stack(2), i, j)
+                k = objVarArrs.BinarySearch(sArg, Stack(X_STACK_REG), Stack(Y_STACK_REG), i, j)
                 Enter(j)
                 Enter(i)
                 Enter(k)
             ElseIf tok = "SEARCH" Then
-                Enter(Search(Stack(1), Fix(Stack(2)), Stack(3), Fix(Stack(4))))
+                Enter(Search(Stack(X_STACK_REG), Fix(Stack(Y_STACK_REG)), Stack(Z_STACK_REG), Fix(Stack(T_STACK_REG))))
             ElseIf tok = "CSEARCH" Then
-                Enter(CircularSearch(Stack(1), Fix(Stack(2)), Stack(3), Fix(Stack(4))))
+                Enter(CircularSearch(Stack(X_STACK_REG), Fix(Stack(Y_STACK_REG)), Stack(Z_STACK_REG), Fix(Stack(T_STACK_REG))))
             ElseIf tok = "MSEARCH" Then
-                Enter(MiddleFirstSearch(Stack(1), Stack(2), Fix(Stack(3))))
+                Enter(MiddleFirstSearch(Stack(X_STACK_REG), Stack(Y_STACK_REG), Fix(Stack(Z_STACK_REG))))
             ElseIf tok = "HSEARCH" Then
-                i = HeuristicSearch(Stack(1), j, Fix(Stack(2)), Fix(Stack(3)), Stack(4))
+                i = HeuristicSearch(Stack(X_STACK_REG), j, Fix(Stack(Y_STACK_REG)), Fix(Stack(Z_STACK_REG)), Stack(T_STACK_REG))
                 Enter(j)
                 Enter(i)
             End If
@@ -1782,7 +1782,7 @@ Partial Public Class ProgRPNCalc
             'RESIZE_t 1        'O:Len=20 reg=[0,5,4,3,2,1] Solo: Len=1 reg=[1]   
             sArg = tok.Substring(6).Trim
             If sArg.Length = 0 Then sArg = Alpha
-            objVarArrs.Resize(sArg, Fix(Stack(1)))
+            objVarArrs.Resize(sArg, Fix(Stack(X_STACK_REG)))
         ElseIf tok = "NOSTACK" Then
             bShowStack = False
         ElseIf tok.StartsWith("FRMT") Then
@@ -1790,22 +1790,22 @@ Partial Public Class ProgRPNCalc
             sArg = tok.Substring(4).ToUpper.Trim
             If sArg.Length = 0 Then sArg = DisplayFormat
             Try
-                Alpha &= Output(Stack(1), sArg)
+                Alpha &= Output(Stack(X_STACK_REG), sArg)
             Catch
-                Alpha &= CStr(Stack(1))
+                Alpha &= CStr(Stack(X_STACK_REG))
                 Console.WriteLine("Formatting failed In FRMT command. Appended unformatted X register To ALpha register.")
             End Try
         ElseIf tok.StartsWith("PRT") Then
             If tok.StartsWith("PRTX") Then
                 ' The whole token is passed on, so fxPrtStackReg reads any format that follows the
                 ' register letter.
-                fxPrtStackReg(Stack(1), tok, "X")
+                fxPrtStackReg(Stack(X_STACK_REG), tok, "X")
             ElseIf tok.StartsWith("PRTY") Then
-                fxPrtStackReg(Stack(2), tok, "Y")
+                fxPrtStackReg(Stack(Y_STACK_REG), tok, "Y")
             ElseIf tok.StartsWith("PRTZ") Then
-                fxPrtStackReg(Stack(3), tok, "Z")
+                fxPrtStackReg(Stack(Z_STACK_REG), tok, "Z")
             ElseIf tok.StartsWith("PRTT") Then
-                fxPrtStackReg(Stack(4), tok, "T")
+                fxPrtStackReg(Stack(T_STACK_REG), tok, "T")
 
             ElseIf tok.StartsWith("PRTSTK") Then
                 ' A bare PRTSTK takes its format from Alpha.
@@ -1820,10 +1820,10 @@ Partial Public Class ProgRPNCalc
             If tok = "EXISTARRNAME" Then
                 ' The result is written to the flag numbered by X truncated. The name being
                 ' checked is taken from Alpha.
-                i = Fix(Stack(1))
+                i = Fix(Stack(X_STACK_REG))
                 Flags(i) = objVarArrs.DoesArrNameExist(Alpha)
             ElseIf tok = "EXISTALPHAVAR" Then
-                i = Fix(Stack(1))
+                i = Fix(Stack(X_STACK_REG))
                 Flags(i) = DoesAlphaVarExist(Alpha)
             Else
                 sErrMessage = "Ivalid type Of EXIST command"
@@ -1832,15 +1832,15 @@ Partial Public Class ProgRPNCalc
             If tok = "LEFT$" Then
                 ' X gives the number of characters kept. Alpha "HELLO" with X = 2 becomes "HE". An
                 ' empty Alpha is left alone.
-                If Alpha.Length > 0 Then Alpha = Alpha.Substring(0, Fix(Math.Abs(Stack(1))))
+                If Alpha.Length > 0 Then Alpha = Alpha.Substring(0, Fix(Math.Abs(Stack(X_STACK_REG))))
             ElseIf tok = "RIGHT$" Then
-                i = Fix(Math.Abs(Stack(1)))
+                i = Fix(Math.Abs(Stack(X_STACK_REG)))
                 ' This keeps the last i characters. "HELLO" with X = 3 becomes "LLO".
                 If Alpha.Length > 0 Then Alpha = Alpha.Substring(Alpha.Length - i, i)
 
             ElseIf tok = "MID$" Then
                 ' Y is a 1-based start and X a length. "HELLO" with Y = 2 and X = 3 becomes "ELL".
-                If Alpha.Length > 0 Then Alpha = Alpha.Substring(Fix(Math.Abs(Stack(2))) - 1, Fix(Math.Abs(Stack(1))))
+                If Alpha.Length > 0 Then Alpha = Alpha.Substring(Fix(Math.Abs(Stack(Y_STACK_REG))) - 1, Fix(Math.Abs(Stack(X_STACK_REG))))
             ElseIf tok = "TRIM$" Then
                 If Alpha.Length > 0 Then Alpha = Alpha.Trim
             ElseIf tok = "UCASE$" Then
@@ -1929,7 +1929,7 @@ Partial Public Class ProgRPNCalc
             'DSTO_nn   'stores X,Y days apart (i.e. true date) in memory registers nn, nn+1
             sArg = tok.Substring(4).Trim
             ' Y and X are passed to StoreDate in that order.
-            StoreDate(sArg, Stack(2), Stack(1))
+            StoreDate(sArg, Stack(Y_STACK_REG), Stack(X_STACK_REG))
         ElseIf tok.StartsWith("DRCL") Then
             'DRCL nn    'recalls X,Y days apart (i.e. true date) from memory registers nn, nn+1
             'ALTERNATIVELY:
@@ -1946,7 +1946,7 @@ Partial Public Class ProgRPNCalc
             sArg = tok.Substring(5).Trim
             ' X is truncated toward zero, so 2.9 gives 2 and -2.9 gives -2. Alpha supplies the
             ' date text.
-            AddDt(sArg, Math.Truncate(Stack(1)), Alpha)
+            AddDt(sArg, Math.Truncate(Stack(X_STACK_REG)), Alpha)
         ElseIf tok.StartsWith("DIFFDT") Then
             'DIFFDTdt_handle1 dt_handle2
             sArg = tok.Substring(6).Trim

@@ -17,7 +17,7 @@ Partial Public Class ProgRPNCalc
         'get address of current array
         Dim TblAddr As Integer
         ' Fix truncates before CInt, so 12.7 addresses 12 rather than rounding to 13.
-        TblAddr = CInt(Fix(Stack(1)))
+        TblAddr = CInt(Fix(Stack(X_STACK_REG)))
 
         Dim DataType As Integer
         DataType = CInt(GetMem(TblAddr))
@@ -94,10 +94,10 @@ Partial Public Class ProgRPNCalc
             ' leaves both untouched.
             BackupStack()
 
-            Stack(4) = R2 ' norm R-squared
-            Stack(3) = B0 'Y-intercept
-            Stack(2) = b 'slope of X2
-            Stack(1) = a 'slope of X1
+            Stack(T_STACK_REG) = R2 ' norm R-squared
+            Stack(Z_STACK_REG) = B0 'Y-intercept
+            Stack(Y_STACK_REG) = b 'slope of X2
+            Stack(X_STACK_REG) = a 'slope of X1
 
         Catch
             sErrMessage = "Math error in POWERMLR command"
@@ -116,7 +116,7 @@ Partial Public Class ProgRPNCalc
 
         'get address of current array
         Dim TblAddr As Integer
-        TblAddr = CInt(Fix(Stack(1)))
+        TblAddr = CInt(Fix(Stack(X_STACK_REG)))
 
         Dim DataType As Integer
         DataType = CInt(GetMem(TblAddr))
@@ -190,10 +190,10 @@ Partial Public Class ProgRPNCalc
 
             BackupStack()
 
-            Stack(4) = R2
-            Stack(3) = c
-            Stack(2) = b
-            Stack(1) = a
+            Stack(T_STACK_REG) = R2
+            Stack(Z_STACK_REG) = c
+            Stack(Y_STACK_REG) = b
+            Stack(X_STACK_REG) = a
 
         Catch
             sErrMessage = "Math error in QUADFIT command"
@@ -248,7 +248,7 @@ Partial Public Class ProgRPNCalc
                 RtnCount = SavedRtnCount : RtnPtrs = SavedRtnPtrs : Flags = SavedFlags : ErrHandlingLine = SavedErrLine
                 bShowStack = SavedShowStack : bStop = False
 
-                Return Stack(1)
+                Return Stack(X_STACK_REG)
             Else
                 sErrMessage = "Label " & Words(1) & " in Alpha register was not found by method Calc()"
                 Return 0
@@ -332,12 +332,12 @@ Partial Public Class ProgRPNCalc
         ' All inputs are copied to locals before any evaluation, because the integrand overwrites
         ' Stack(1) and may change the rest of the stack.
         Dim epsilon As Double
-        epsilon = Stack(4)
+        epsilon = Stack(T_STACK_REG)
         Dim Order As Integer
-        Order = CInt(Fix(Stack(3)))
+        Order = CInt(Fix(Stack(Z_STACK_REG)))
         Dim A, B As Double
-        A = Stack(1)
-        B = Stack(2)
+        A = Stack(X_STACK_REG)
+        B = Stack(Y_STACK_REG)
 
         Dim dXmax, MaxPtsPerInterval As Double
         ' The roots of P_n lie in (-1, 1), so the scan step is a power of ten near 2/(100*Order),
@@ -369,7 +369,7 @@ Partial Public Class ProgRPNCalc
                 ' Gauss-Legendre weight 2/((1-x^2)*P_n'(x)^2). For order 1 at x=0 this is 2.
                 Temp = 2 / (1 - XX * XX) / (LegendrePolyDeriv(XX, Order) ^ 2)
                 Xi = (B - A) * XX / 2 + (A + B) / 2
-                Stack(1) = Xi
+                Stack(X_STACK_REG) = Xi
                 Fx = Calc(Alpha)
                 Integral += (Temp * Fx)
             End If
@@ -398,12 +398,12 @@ Partial Public Class ProgRPNCalc
 
                     'N9: evaluate the function in the interval (-xroot, +xroot)
                     Xi = (B - A) * XX / 2 + (A + B) / 2
-                    Stack(1) = Xi
+                    Stack(X_STACK_REG) = Xi
                     Fx = Calc(Alpha)
                     Integral += (Temp * Fx)
 
                     Xi = (A - B) * XX / 2 + (A + B) / 2
-                    Stack(1) = Xi
+                    Stack(X_STACK_REG) = Xi
                     Fx = Calc(Alpha)
                     Integral += (Temp * Fx)
 
@@ -413,10 +413,10 @@ Partial Public Class ProgRPNCalc
             ' and sErrMessage is left unset.
             If NewN = 0 Then 'N11
                 ' (B-A)/2 is the scale factor of the mapping to [A,B].
-                Stack(1) = (B - A) / 2 * Integral
+                Stack(X_STACK_REG) = (B - A) / 2 * Integral
             Else
                 WriteLine("Error in Gauss-Legendre quadrature calcations.")
-                Stack(1) = 0
+                Stack(X_STACK_REG) = 0
             End If
 
         Catch
@@ -476,10 +476,10 @@ Partial Public Class ProgRPNCalc
 
 
 
-        epsilon1 = Stack(3)
-        [step] = Stack(2)
+        epsilon1 = Stack(Z_STACK_REG)
+        [step] = Stack(Y_STACK_REG)
 
-        Order = CInt(Fix(Stack(1)))
+        Order = CInt(Fix(Stack(X_STACK_REG)))
 
         Try
             Dim iNewtonIters As Integer
@@ -523,7 +523,7 @@ Partial Public Class ProgRPNCalc
                     Temp2 = XX / (Order + 1) ^ 2 / LaguerrePoly(XX, Order + 1) ^ 2 'the weight factor
 
                     'N9:
-                    Stack(1) = XX
+                    Stack(X_STACK_REG) = XX
                     Fx = Calc(Alpha)
                     Integral += (Temp2 * Fx)
                 End If
@@ -532,10 +532,10 @@ Partial Public Class ProgRPNCalc
             Loop Until (NewN = 0 Or X0 > maxPointsPerInterval) 'N5, N6
 
             If NewN = 0 Then 'N9
-                Stack(1) = Integral
+                Stack(X_STACK_REG) = Integral
             Else
                 WriteLine("Error in Gauss-Laguerre quadrature calcations.")
-                Stack(1) = 0
+                Stack(X_STACK_REG) = 0
             End If
 
         Catch
@@ -607,9 +607,9 @@ Partial Public Class ProgRPNCalc
         Dim SqrtPI As Double = Math.Sqrt(Math.PI)
 
         'get parameters from the stack
-        rootTolerance = Stack(3)
-        [step] = Stack(2)
-        Order = CInt(Fix(Stack(1)))
+        rootTolerance = Stack(Z_STACK_REG)
+        [step] = Stack(Y_STACK_REG)
+        Order = CInt(Fix(Stack(X_STACK_REG)))
 
         Try
             Dim iNewtonIters As Integer
@@ -628,7 +628,7 @@ Partial Public Class ProgRPNCalc
                 ' Weight 2^(n-1)*n!*sqrt(pi)/(n^2*H_{n-1}(x)^2). For order 1 at x=0 this is
                 ' sqrt(pi).
                 Temp = (2 ^ (Order - 1)) * Factorial(Order) * SqrtPI / Order ^ 2 / HermitePoly(XX, Order - 1) ^ 2
-                Stack(1) = 0
+                Stack(X_STACK_REG) = 0
                 Fx = Calc(Alpha)
                 Integral += (Temp * Fx)
             End If
@@ -667,12 +667,12 @@ Partial Public Class ProgRPNCalc
                     'which may apparently lead to division by zero. However, it can be proven
                     'that, when the x-values are the roots of H(n,x), then H(n-1,x) != 0
                     'sufficiently far from x=0 (e.g., |x|>0.5)
-                    Stack(1) = XX
+                    Stack(X_STACK_REG) = XX
                     Fx = Calc(Alpha)
                     Integral += (Temp * Fx)
 
                     XX = -XX
-                    Stack(1) = XX
+                    Stack(X_STACK_REG) = XX
                     Fx = Calc(Alpha)
                     Integral += (Temp * Fx)
 
@@ -683,10 +683,10 @@ Partial Public Class ProgRPNCalc
             Loop Until (NewN = 0 Or X0 > maxPointsPerInterval) 'N5, N6
 
             If NewN = 0 Then 'N9
-                Stack(1) = Integral
+                Stack(X_STACK_REG) = Integral
             Else
                 WriteLine("Error in Gauss-Hermite quadrature calcations.")
-                Stack(1) = 0
+                Stack(X_STACK_REG) = 0
             End If
 
         Catch
@@ -707,10 +707,10 @@ Partial Public Class ProgRPNCalc
     Private Sub fxGaussChebyshevQuadrature()
         Dim i, Order As Integer
 
-        Order = CInt(Fix(Stack(3)))
+        Order = CInt(Fix(Stack(Z_STACK_REG)))
         ' A, B and Order are read before the loop because Stack(1) is overwritten at every node.
-        Dim A As Double = Stack(1)
-        Dim B As Double = Stack(2)
+        Dim A As Double = Stack(X_STACK_REG)
+        Dim B As Double = Stack(Y_STACK_REG)
 
         Dim t, tt, xi, BminusA_over2, BplusA_over2, alpha_over2 As Double, sum As Double = 0.0
         Try
@@ -721,10 +721,10 @@ Partial Public Class ProgRPNCalc
             For i = 1 To Order
                 tt = Math.Cos((2 * i - 1) * alpha_over2)
                 xi = BminusA_over2 * tt + BplusA_over2
-                Stack(1) = xi
+                Stack(X_STACK_REG) = xi
                 sum += Calc(Alpha) * Math.Sqrt(1 - tt * tt)
             Next
-            Stack(1) = BminusA_over2 * t * sum
+            Stack(X_STACK_REG) = BminusA_over2 * t * sum
         Catch
             sErrMessage = "Runtime math error in the GAUSSCHEBQUAD command"
         End Try

@@ -15,10 +15,10 @@ Partial Public Class ProgRPNCalc
 
         ' The integrand is Alpha with x in level 1. a and b come from levels 1 and 2, the Newton
         ' tolerance from level 3 and the node count n is the integer part of level 4.
-        n = Fix(Stack(4))
-        eps = Stack(3)
-        a = Stack(1)
-        b = Stack(2)
+        n = Fix(Stack(T_STACK_REG))
+        eps = Stack(Z_STACK_REG)
+        a = Stack(X_STACK_REG)
+        b = Stack(Y_STACK_REG)
 
         Try
             ' If kronrod builds a rule for n, it is applied once over [a,b]. Otherwise the
@@ -30,7 +30,7 @@ Partial Public Class ProgRPNCalc
                 h = (b + a) / 2
                 For i = 1 To n + 1
                     x = h + r * NodesX(i)
-                    Stack(1) = x
+                    Stack(X_STACK_REG) = x
                     Sum += Calc(Alpha) * WeightsG(i)
                 Next
 
@@ -38,7 +38,7 @@ Partial Public Class ProgRPNCalc
                 ' counts once.
                 For i = 1 To n
                     x = h - r * NodesX(i)
-                    Stack(1) = x
+                    Stack(X_STACK_REG) = x
                     Sum += Calc(Alpha) * WeightsG(i)
                 Next
                 ' The weights are for [-1,1], so the sum is scaled by the half-width.
@@ -66,17 +66,17 @@ Partial Public Class ProgRPNCalc
                     r = (X3 - X2) / 2
                     h = (X3 + X2) / 2
 
-                    Stack(1) = h
+                    Stack(X_STACK_REG) = h
                     ' The center node is evaluated once per panel.
                     w = Calc(Alpha) * WeightsG(n + 1)
 
                     For j As Integer = 1 To n
                         x = h + r * NodesX(j)
-                        Stack(1) = x
+                        Stack(X_STACK_REG) = x
                         w += Calc(Alpha) * WeightsG(j)
 
                         x = h - r * NodesX(j)
-                        Stack(1) = x
+                        Stack(X_STACK_REG) = x
                         w += Calc(Alpha) * WeightsG(j)
                     Next
 
@@ -104,10 +104,10 @@ Partial Public Class ProgRPNCalc
         Dim NodesX(), WeightsG(), WeightsK() As Double
         Dim Sum As Double = 0
 
-        n = Fix(Stack(4))
-        eps = Stack(3)
-        r = Stack(1)
-        s = Stack(2)
+        n = Fix(Stack(T_STACK_REG))
+        eps = Stack(Z_STACK_REG)
+        r = Stack(X_STACK_REG)
+        s = Stack(Y_STACK_REG)
 
         Try
             ' Here r and s are the ends (levels 1 and 2); h is the half-width and x the midpoint.
@@ -117,13 +117,13 @@ Partial Public Class ProgRPNCalc
             If kronrod(n, eps, NodesX, WeightsG, WeightsK) Then
                 For i = 1 To n + 1
                     w = x + h * NodesX(i)
-                    Stack(1) = w
+                    Stack(X_STACK_REG) = w
                     Sum += Calc(Alpha) * WeightsG(i)
                 Next
 
                 For i = 1 To n
                     w = x - h * NodesX(i)
-                    Stack(1) = w
+                    Stack(X_STACK_REG) = w
                     Sum += Calc(Alpha) * WeightsG(i)
                 Next
             Else
@@ -138,15 +138,15 @@ Partial Public Class ProgRPNCalc
                     n = kronrod99(NodesX, WeightsG) - 1
                 End If
 
-                Stack(1) = x
+                Stack(X_STACK_REG) = x
                 ' Assigned, not added, so Sum starts from the center term.
                 Sum = Calc(Alpha) * WeightsG(n + 1)
                 For i = 1 To n
                     w = x + h * NodesX(i)
-                    Stack(1) = w
+                    Stack(X_STACK_REG) = w
                     Sum += Calc(Alpha) * WeightsG(i)
                     w = x - h * NodesX(i)
-                    Stack(1) = w
+                    Stack(X_STACK_REG) = w
                     Sum += Calc(Alpha) * WeightsG(i)
                 Next
             End If
@@ -176,10 +176,10 @@ Partial Public Class ProgRPNCalc
 
         BackupStack()
         bShowStack = False
-        toler = Stack(3)
-        B = Stack(1)
-        A = Stack(2)
-        x = Stack(1)
+        toler = Stack(Z_STACK_REG)
+        B = Stack(X_STACK_REG)
+        A = Stack(Y_STACK_REG)
+        x = Stack(X_STACK_REG)
 
         ' Bounds are put in ascending order, so the result is the same whichever bound is entered
         ' first.
@@ -208,7 +208,7 @@ Partial Public Class ProgRPNCalc
                         ' 3(B-A)/4*(1-u^2) is zero at both ends, so the integrand is never
                         ' evaluated at A or B. For A=0, B=2, u=0.5 gives x=1.6875.
                         x = (B - A) / 4 * xlow * (3 - xlow ^ 2) + (B + A) / 2
-                        Stack(1) = x
+                        Stack(X_STACK_REG) = x
                         y = Calc(Alpha)
                         ' Calc failures also show in the error message, so it is checked after
                         ' every evaluation. The command then returns without pushing a result.
@@ -252,12 +252,12 @@ Partial Public Class ProgRPNCalc
         BackupStack()
         bShowStack = False
 
-        X = Stack(1)
-        toler = Stack(3)
+        X = Stack(X_STACK_REG)
+        toler = Stack(Z_STACK_REG)
 
         ' The iteration cap is the absolute integer part of level 2. The loop can run
         ' maxIterations+1 times before it stops.
-        maxIterations = Math.Abs(Fix(Stack(2)))
+        maxIterations = Math.Abs(Fix(Stack(Y_STACK_REG)))
         numIterations = 0
 
         Try
@@ -266,9 +266,9 @@ Partial Public Class ProgRPNCalc
                 ' The step scales with |X|, so the difference stays meaningful for both large and
                 ' small X.
                 H = 0.001 * (1 + Math.Abs(X))
-                Stack(1) = X
+                Stack(X_STACK_REG) = X
                 Y = Calc(Alpha)
-                Stack(1) = X + H
+                Stack(X_STACK_REG) = X + H
                 Z = Calc(Alpha)
                 ' Newton step with a forward-difference slope, Y divided by (Z-Y)/H. For f=x^2-4
                 ' at X=3: H=0.004, the step is about 0.833, and the next X is about 2.167.
@@ -281,14 +281,14 @@ Partial Public Class ProgRPNCalc
             ' Output: level 1 holds the root, level 2 the iterations used, level 3 F at the root,
             ' level 4 the last step.
             BackupStack()
-            Stack(1) = X
+            Stack(X_STACK_REG) = X
             Y = Calc(Alpha)
             ' Level 1 is written again after Calc, so the root is returned whatever the program
             ' leaves there.
-            Stack(1) = X
-            Stack(2) = numIterations
-            Stack(3) = Y
-            Stack(4) = H
+            Stack(X_STACK_REG) = X
+            Stack(Y_STACK_REG) = numIterations
+            Stack(Z_STACK_REG) = Y
+            Stack(T_STACK_REG) = H
 
         Catch
             sErrMessage = "Runtime math error in the SOLVE command"
@@ -305,22 +305,22 @@ Partial Public Class ProgRPNCalc
         BackupStack()
         bShowStack = False
 
-        X = Stack(1)
-        toler = Stack(3)
+        X = Stack(X_STACK_REG)
+        toler = Stack(Z_STACK_REG)
 
-        maxIterations = Math.Abs(Fix(Stack(2)))
+        maxIterations = Math.Abs(Fix(Stack(Y_STACK_REG)))
         numIterations = 0
 
         Try
             Do
                 numIterations += 1
                 H = 0.001 * (1 + Math.Abs(X))
-                Stack(1) = X
+                Stack(X_STACK_REG) = X
                 W = Calc(Alpha)
 
-                Stack(1) = X + H
+                Stack(X_STACK_REG) = X + H
                 Y = Calc(Alpha)
-                Stack(1) = X - H
+                Stack(X_STACK_REG) = X - H
                 Z = Calc(Alpha)
 
                 ' Central differences around X, using the same step rule.
@@ -335,12 +335,12 @@ Partial Public Class ProgRPNCalc
 
             ' Same output layout as SOLVE.
             BackupStack()
-            Stack(1) = X
+            Stack(X_STACK_REG) = X
             W = Calc(Alpha)
-            Stack(1) = X
-            Stack(2) = numIterations
-            Stack(3) = W
-            Stack(4) = H
+            Stack(X_STACK_REG) = X
+            Stack(Y_STACK_REG) = numIterations
+            Stack(Z_STACK_REG) = W
+            Stack(T_STACK_REG) = H
         Catch
             sErrMessage = "Runtime math error in the SOLVEHAL command"
         End Try
@@ -357,10 +357,10 @@ Partial Public Class ProgRPNCalc
         BackupStack()
         bShowStack = False
 
-        X0 = Stack(1)
+        X0 = Stack(X_STACK_REG)
         X = X0
-        toler = Stack(3)
-        maxIterations = Math.Abs(Fix(Stack(2)))
+        toler = Stack(Z_STACK_REG)
+        maxIterations = Math.Abs(Fix(Stack(Y_STACK_REG)))
         numIterations = 0
 
         Try
@@ -373,17 +373,17 @@ Partial Public Class ProgRPNCalc
                 H = 0.001 * (1 + Math.Abs(X0))
 
                 'We first find the current value of the function at X0
-                Stack(1) = X0
+                Stack(X_STACK_REG) = X0
                 Fx = Calc(Alpha)
 
                 'Now compute the function at X0 + small increment (fph)
-                Stack(1) = X0 + H
+                Stack(X_STACK_REG) = X0 + H
                 Fph = Calc(Alpha)
 
                 ' A secant predictor with a forward-difference slope, then a correction that uses
                 ' F at the predictor.
                 X1 = X0 - H * Fx / (Fph - Fx) '2-point secant
-                Stack(1) = X1
+                Stack(X_STACK_REG) = X1
                 Cc = Calc(Alpha) 'store current f(x).
                 ' With Cc = 0, X1 is a root and the correction would be 0/0.
                 X0 = If(Cc = 0, X1, X1 - Cc * (X0 - X1) / (Fx - 2 * Cc))
@@ -395,12 +395,12 @@ Partial Public Class ProgRPNCalc
 
             ' Same output layout as SOLVE; level 4 holds the last change Hc.
             BackupStack()
-            Stack(1) = X0
+            Stack(X_STACK_REG) = X0
             Fx = Calc(Alpha)
-            Stack(1) = X0
-            Stack(2) = numIterations
-            Stack(3) = Fx
-            Stack(4) = Hc
+            Stack(X_STACK_REG) = X0
+            Stack(Y_STACK_REG) = numIterations
+            Stack(Z_STACK_REG) = Fx
+            Stack(T_STACK_REG) = Hc
         Catch
             sErrMessage = "Runtime math error in the SOLVEOST command"
         End Try
@@ -416,21 +416,21 @@ Partial Public Class ProgRPNCalc
         BackupStack()
         bShowStack = False
 
-        ALow = Stack(2)
-        Ahigh = Stack(1)
+        ALow = Stack(Y_STACK_REG)
+        Ahigh = Stack(X_STACK_REG)
         If ALow > Ahigh Then
             AMid = ALow
             ALow = Ahigh
             Ahigh = AMid
         End If
 
-        Tol = Stack(3)
-        Stack(1) = ALow : FA = Calc(Alpha)
-        Stack(1) = Ahigh : FB = Calc(Alpha)
+        Tol = Stack(Z_STACK_REG)
+        Stack(X_STACK_REG) = ALow : FA = Calc(Alpha)
+        Stack(X_STACK_REG) = Ahigh : FB = Calc(Alpha)
         ' A bracket needs opposite signs, or a zero, at its ends. Otherwise HIGHEST_VAL is put in
         ' level 1 and nothing else is computed.
         If FA * FB > 0 Then
-            Stack(1) = HIGHEST_VAL
+            Stack(X_STACK_REG) = HIGHEST_VAL
             Console.WriteLine("Values at A and B have same the function sign using SOLVEBIS command")
             bShowStack = True
             Return
@@ -440,7 +440,7 @@ Partial Public Class ProgRPNCalc
             ' Each pass halves the bracket; width 1 with Tol 1e-6 takes 20 passes.
             Do
                 AMid = (ALow + Ahigh) / 2
-                Stack(1) = AMid : Fx = Calc(Alpha)
+                Stack(X_STACK_REG) = AMid : Fx = Calc(Alpha)
                 ' The half whose ends still differ in sign is kept. An exact zero at the midpoint
                 ' or at the lower end ends the search there.
                 If Fx * FA > 0 Then
@@ -458,9 +458,9 @@ Partial Public Class ProgRPNCalc
             BackupStack()
             ' The result is the midpoint of the final bracket, with F there in level 2.
             AMid = (ALow + Ahigh) / 2
-            Stack(1) = AMid : Fx = Calc(Alpha)
-            Stack(1) = AMid
-            Stack(2) = Fx
+            Stack(X_STACK_REG) = AMid : Fx = Calc(Alpha)
+            Stack(X_STACK_REG) = AMid
+            Stack(Y_STACK_REG) = Fx
 
         Catch
             sErrMessage = "Runtime math error in the SOLVEBIS command"
@@ -480,7 +480,7 @@ Partial Public Class ProgRPNCalc
 
         'Whe only have to compute the second value...fx is already given
         H = 0.001 * (1 + Math.Abs(X))
-        Stack(1) = X + H
+        Stack(X_STACK_REG) = X + H
         Fph = Calc(Alpha)
 
         'Return the derivative now...
@@ -498,11 +498,11 @@ Partial Public Class ProgRPNCalc
 
         'We first find the current value of the function at X(1)
         H = 0.001 * (1 + Math.Abs(X))
-        Stack(1) = X
+        Stack(X_STACK_REG) = X
         Y = Calc(Alpha)
-        Stack(1) = X + H
+        Stack(X_STACK_REG) = X + H
         Z = Calc(Alpha)
-        Stack(1) = X - H
+        Stack(X_STACK_REG) = X - H
         W = Calc(Alpha)
 
         Return (Z - 2 * Y + W) / H / H
@@ -516,10 +516,10 @@ Partial Public Class ProgRPNCalc
 
         Do
             H = 0.001 * (1 + Math.Abs(X))
-            Stack(1) = X  'theta is in index 1; at current estimate of the derivative
+            Stack(X_STACK_REG) = X  'theta is in index 1; at current estimate of the derivative
             Fx = Calc(Alpha) 'compute the value of the function
 
-            Stack(1) = X + H
+            Stack(X_STACK_REG) = X + H
             Fxs = Calc(Alpha)
             H = H * Fx / (Fxs - Fx)
             X -= H
@@ -540,9 +540,9 @@ Partial Public Class ProgRPNCalc
 
         Do
             H = 0.001 * (1 + Math.Abs(X))
-            Stack(1) = X
+            Stack(X_STACK_REG) = X
             Fx = Calc(Alpha)
-            Stack(1) = X + H
+            Stack(X_STACK_REG) = X + H
             H = H * Fx / (Calc(Alpha) - Fx)
             X -= H
 
@@ -550,8 +550,8 @@ Partial Public Class ProgRPNCalc
             ' width, so the loop ends only once the bracket is within Toler.
             If X < A Or X > B Then
                 X = (A + B) / 2 'use bisection
-                Stack(1) = A : Fa = Calc(Alpha)
-                Stack(1) = X : Fx = Calc(Alpha)
+                Stack(X_STACK_REG) = A : Fa = Calc(Alpha)
+                Stack(X_STACK_REG) = X : Fx = Calc(Alpha)
                 If Fa * Fx > 0 Then
                     A = X
                 Else
@@ -573,11 +573,11 @@ Partial Public Class ProgRPNCalc
 
         Do
             H = 0.001 * (1 + Math.Abs(X))
-            Stack(1) = X  'theta is in index 1; at current estimate of the derivative
+            Stack(X_STACK_REG) = X  'theta is in index 1; at current estimate of the derivative
             Fx = Calc(Alpha) 'compute the value of the function
-            Stack(1) = X + H
+            Stack(X_STACK_REG) = X + H
             Tplus = Calc(Alpha)
-            Stack(1) = X - H
+            Stack(X_STACK_REG) = X - H
             Tminus = Calc(Alpha)
 
             F1 = (Tplus - Tminus) / 2 / H
@@ -600,11 +600,11 @@ Partial Public Class ProgRPNCalc
 
         Do
             H = 0.001 * (1 + Math.Abs(X))
-            Stack(1) = X  'theta is in index 1; at current estimate of the derivative
+            Stack(X_STACK_REG) = X  'theta is in index 1; at current estimate of the derivative
             Fx = Calc(Alpha) 'compute the value of the function
-            Stack(1) = X + H
+            Stack(X_STACK_REG) = X + H
             Tplus = Calc(Alpha)
-            Stack(1) = X - H
+            Stack(X_STACK_REG) = X - H
             Tminus = Calc(Alpha)
 
             F1 = (Tplus - Tminus) / 2 / H   'first derivative
@@ -616,8 +616,8 @@ Partial Public Class ProgRPNCalc
             'still has same sign, then move the lower end; otherwise move the upper end.
             If X < A Or X > B Then
                 X = (A + B) / 2
-                Stack(1) = X : Fx = Calc(Alpha) 'store current f(x).
-                Stack(1) = A : Fa = Calc(Alpha)
+                Stack(X_STACK_REG) = X : Fx = Calc(Alpha) 'store current f(x).
+                Stack(X_STACK_REG) = A : Fa = Calc(Alpha)
                 ' The half kept is the one whose end slopes differ in sign, so the stationary
                 ' point stays bracketed.
                 If MySlope(A, Fa) * MySlope(X, Fx) > 0 Then
@@ -644,14 +644,14 @@ Partial Public Class ProgRPNCalc
 
         Dim FlgAction As Boolean
 
-        Xend = Stack(1)
-        Xstart = Stack(2)
-        Xstep = Stack(3)
-        toler = Stack(4)
+        Xend = Stack(X_STACK_REG)
+        Xstart = Stack(Y_STACK_REG)
+        Xstep = Stack(Z_STACK_REG)
+        toler = Stack(T_STACK_REG)
         ' epsilon and the memory base come from LastStack, because levels 1 to 4 already hold the
         ' range, step and tolerance.
-        epsilon = LastStack(1)
-        FirstData = LastStack(2)
+        epsilon = LastStack(X_STACK_REG)
+        FirstData = LastStack(Y_STACK_REG)
         ' Results go to memory. M(FirstData) holds the count, and each result takes three cells
         ' from FirstData+1: x, F(x) and a type code (0 root, -1 minimum, 1 maximum). With
         ' FirstData=10, the second result fills M(14) to M(16).
@@ -661,7 +661,7 @@ Partial Public Class ProgRPNCalc
 
         'Compute F(x) at Xstart and its derivative
         Xcurr = Xstart
-        Stack(1) = Xstart : FxCurr = Calc(Alpha) 'compute current f(x) and its slope
+        Stack(X_STACK_REG) = Xstart : FxCurr = Calc(Alpha) 'compute current f(x) and its slope
         FxDerivative = MySlope(Xcurr, FxCurr)
         Sign1 = Math.Sign(FxCurr) : SignD1 = Math.Sign(FxDerivative)
         counter = 0 : j = 0
@@ -674,7 +674,7 @@ Partial Public Class ProgRPNCalc
 
                 'Tabulate the function and its slope each iteration
                 Xnext = Xstart + counter * Xstep
-                Stack(1) = Xnext : Fxnext = Calc(Alpha)
+                Stack(X_STACK_REG) = Xnext : Fxnext = Calc(Alpha)
                 FxSlope = MySlope(Xnext, Fxnext)
                 Sign2 = Math.Sign(Fxnext) : SignD2 = Math.Sign(FxSlope)
 
@@ -714,7 +714,7 @@ Partial Public Class ProgRPNCalc
                     'does the function of X changes sign (i.e. root); use Newton's root method to speed up
                     Xsolution = NewtonRoot((Xcurr + Xnext) / 2, toler)
                     SetMem(RootData, Xsolution)
-                    Stack(1) = Xsolution : Fsolution = Calc(Alpha)
+                    Stack(X_STACK_REG) = Xsolution : Fsolution = Calc(Alpha)
                     SetMem(RootData + 1, Fsolution)
                     SetMem(RootData + 2, 0) 'root is always a neutral root
                     Console.WriteLine("Result # {0}", cRoots + 1)
@@ -729,7 +729,7 @@ Partial Public Class ProgRPNCalc
                     'Does the slope function change sign (i.e. local extrema); use Newton's min/max method to speed up
                     Xsolution = NewtonMinMax((Xcurr + Xnext) / 2, toler)
                     FxDerivative = MySecDeriv(Xsolution)
-                    Stack(1) = Xsolution : Fsolution = Calc(Alpha)
+                    Stack(X_STACK_REG) = Xsolution : Fsolution = Calc(Alpha)
                     SetMem(RootData, Xsolution)
                     SetMem(RootData + 1, Fsolution)
                     FlgAction = True
@@ -769,7 +769,7 @@ Partial Public Class ProgRPNCalc
                 If FlgAction Then
                     counter += 1
                     Xcurr = Xstart + counter * Xstep
-                    Stack(1) = Xcurr : FxCurr = Calc(Alpha)
+                    Stack(X_STACK_REG) = Xcurr : FxCurr = Calc(Alpha)
                     FxDerivative = MySlope(Xcurr, FxCurr)
                     Sign1 = Math.Sign(FxCurr) : SignD1 = Math.Sign(FxDerivative)
                 Else
@@ -791,7 +791,7 @@ Partial Public Class ProgRPNCalc
 
                 counter += 1 'skip while and go to next data
                 Xcurr = Xstart + counter * Xstep
-                Stack(1) = Xcurr : FxCurr = Calc(Alpha)
+                Stack(X_STACK_REG) = Xcurr : FxCurr = Calc(Alpha)
                 FxDerivative = MySlope(Xcurr, FxCurr)
                 Sign1 = Math.Sign(FxCurr) : SignD1 = Math.Sign(FxDerivative)
             End Try
@@ -818,7 +818,7 @@ Partial Public Class ProgRPNCalc
         sVar = sVar.Trim()
         If sVar.Length = 0 Then
             sVar = Alpha
-            iIndex = Fix(Stack(2))
+            iIndex = Fix(Stack(Y_STACK_REG))
         Else
             ' With one operand, a number is an index into Alpha and anything else is a name
             ' indexed by level 2. Two operands are a name, then a numeric index: "RSTO X 5" stores
@@ -831,7 +831,7 @@ Partial Public Class ProgRPNCalc
                     iIndex = ParseInt(pieces(1))
                 Else
                     sVar = pieces(1)
-                    iIndex = Fix(Stack(2))
+                    iIndex = Fix(Stack(Y_STACK_REG))
                 End If
             Else
                 If IsNumeric(pieces(2)) Then
@@ -845,7 +845,7 @@ Partial Public Class ProgRPNCalc
         End If
 
         If sVar.Length > 0 Then
-            Hold = Stack(1)
+            Hold = Stack(X_STACK_REG)
             vLen = sComName.Length
             ' The last character of the command name selects the operation; any other character
             ' means a plain store.
@@ -887,7 +887,7 @@ Partial Public Class ProgRPNCalc
         ' Level 1 is stored into the named array, or Alpha, at its current index. The last
         ' character of the command name moves that index up, down, or leaves it.
         vLen = sComName.Length
-        Dim d As Double = Stack(1)
+        Dim d As Double = Stack(X_STACK_REG)
         VarName = sComName.Substring((vLen - 1), 1)
         Select Case VarName
             Case "+"
@@ -909,7 +909,7 @@ Partial Public Class ProgRPNCalc
         ' Recall takes its index from level 1, since no value is being stored.
         If sVar.Length = 0 Then
             sVar = Alpha
-            iIndex = Fix(Stack(1))
+            iIndex = Fix(Stack(X_STACK_REG))
         Else
             Dim pieces() As String = tok.Split(New Char() {" "c})
             vLen = pieces.Length - 1
@@ -919,7 +919,7 @@ Partial Public Class ProgRPNCalc
                     iIndex = ParseInt(pieces(1))
                 Else
                     sVar = pieces(1)
-                    iIndex = Fix(Stack(1))
+                    iIndex = Fix(Stack(X_STACK_REG))
                 End If
             Else
                 If IsNumeric(pieces(2)) Then
@@ -941,14 +941,14 @@ Partial Public Class ProgRPNCalc
             ' When the index came from level 1, the arithmetic forms combine with that index.
             Select Case VarName
                 Case "+"
-                    Stack(1) += Hold
+                    Stack(X_STACK_REG) += Hold
                 Case "-"
-                    Stack(1) -= Hold
+                    Stack(X_STACK_REG) -= Hold
                 Case "*"
-                    Stack(1) *= Hold
+                    Stack(X_STACK_REG) *= Hold
                 Case "/"
                     If Hold <> 0 Then
-                        Stack(1) /= Hold
+                        Stack(X_STACK_REG) /= Hold
                     Else
                         sErrMessage = "Divide-by-zero error in RRCL/"
                     End If
@@ -983,7 +983,7 @@ Partial Public Class ProgRPNCalc
                 Hold = objVarArrs.RecallKeepIndex(sVar)
         End Select
         ' Level 1 is overwritten rather than pushed.
-        Stack(1) = Hold
+        Stack(X_STACK_REG) = Hold
 
         Return
     End Sub

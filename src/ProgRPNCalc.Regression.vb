@@ -10,7 +10,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         Dim oSR As StreamReader
         If My.Computer.FileSystem.FileExists(Alpha) Then 'Read this file.
             oSR = New StreamReader(Alpha)
-            BlockAddr = CInt(Fix(Stack(1))) 'Get storage address for the data block
+            BlockAddr = CInt(Fix(Stack(X_STACK_REG))) 'Get storage address for the data block
             NF = 0 'Counts the input data values 
             ' Block layout used by every command here: [BlockAddr] holds the variables per
             ' pattern, [BlockAddr+1] holds the pattern count, and the patterns follow packed back
@@ -170,7 +170,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         Dim oSR As StreamReader
         If My.Computer.FileSystem.FileExists(Alpha) Then 'Read this file.
             oSR = New StreamReader(Alpha) 'Assign reader object to this file
-            BlockAddr = CInt(Fix(Stack(1))) 'Get storage address for the data block
+            BlockAddr = CInt(Fix(Stack(X_STACK_REG))) 'Get storage address for the data block
             DataAddr = BlockAddr + 2 'Starting point for storing data (first two storage locations in the block store the number of variables and the number of data patterns)
             NF = 0
             'Initiate reading from this file by skipping the header record if one exists.  Stay with default name of field variables
@@ -318,12 +318,12 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         Dim X, Y, NStat, XStat, YStat As Double 'defines variables to be read off a data file or from the memory, and the powers applied to X and Y.
         Dim DtaAddr1, NDta As Integer
         'first get the powers for the independent and dependent variables
-        YStat = Stack(2) 'tier 2 holds the power to be applied to the Y data
-        XStat = Stack(1) 'tier 1 holds the power to be applied to the X data
+        YStat = Stack(Y_STACK_REG) 'tier 2 holds the power to be applied to the Y data
+        XStat = Stack(X_STACK_REG) 'tier 1 holds the power to be applied to the X data
         ' Stack inputs are the X exponent in tier 1, the Y exponent in tier 2 and the block
         ' address in tier 3. An exponent of 1 leaves the variable unchanged, 0 means natural log,
         ' and any other value is used as a power.
-        DtaAddr1 = CInt(Fix(Stack(3))) 'tier 3 holds the address onwhere the X, Y data begins, which always is a real number
+        DtaAddr1 = CInt(Fix(Stack(Z_STACK_REG))) 'tier 3 holds the address onwhere the X, Y data begins, which always is a real number
         'Verify that the data is a two-column storage table of X and Y values, i.e., the first element is the value 2 in numerical value.
         NStat = CInt(Fix(GetMem(DtaAddr1))) 'Coding 2 means two colums of X and Y data
         If NStat <> 2 Then
@@ -380,10 +380,10 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
                 BackupStack() 'Backups the actual stack
                 ' Tier 1 is copied to tier 4 before tier 1 is overwritten; reversing the order
                 ' would lose it. The other input tiers are replaced by the results.
-                Stack(4) = Stack(1) 'copies tier 1 into tier 4
-                Stack(3) = CorCoef2 'enters correlation coefficient in tier 3
-                Stack(2) = YIntercept 'enters intercept of the regression in tier 2
-                Stack(1) = Slope 'enters slope in tier 1
+                Stack(T_STACK_REG) = Stack(X_STACK_REG) 'copies tier 1 into tier 4
+                Stack(Z_STACK_REG) = CorCoef2 'enters correlation coefficient in tier 3
+                Stack(Y_STACK_REG) = YIntercept 'enters intercept of the regression in tier 2
+                Stack(X_STACK_REG) = Slope 'enters slope in tier 1
             Catch
                 sErrMessage = "Math error in subroutine ExecLR"
             End Try
@@ -422,7 +422,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         ' Each run opens one new report file, named by GetNextStreamFile.
         ReportName = GetNextStreamFile("BestLR")
         Dim oSW As New StreamWriter(ReportName)
-        DtaAddr1 = CInt(Fix(Stack(1))) 'tier 1 holds the address onwhere the X, Y data begins, which always is a real number
+        DtaAddr1 = CInt(Fix(Stack(X_STACK_REG))) 'tier 1 holds the address onwhere the X, Y data begins, which always is a real number
         NStat = CInt(Fix(GetMem(DtaAddr1))) 'Coding 2 means two colums of X and Y data
         If NStat <> 2 Then
             sErrMessage = "Invalid data block for linearized regression"
@@ -512,10 +512,10 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
             Alpha = ReportName
             ' Tier 1 still holds the block address here. It moves to tier 4 before the slope
             ' overwrites tier 1.
-            Stack(4) = Stack(1) 'copies tier 1 into tier 4
-            Stack(3) = R2Best 'enters correlation coefficient in tier 3
-            Stack(2) = BestInc 'enters intercept of the best regression in tier 2
-            Stack(1) = BestSlp 'enters slope of the best regression in tier 1
+            Stack(T_STACK_REG) = Stack(X_STACK_REG) 'copies tier 1 into tier 4
+            Stack(Z_STACK_REG) = R2Best 'enters correlation coefficient in tier 3
+            Stack(Y_STACK_REG) = BestInc 'enters intercept of the best regression in tier 2
+            Stack(X_STACK_REG) = BestSlp 'enters slope of the best regression in tier 1
         End If
     End Sub 'ExecBestLR
 
@@ -532,7 +532,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         'The address of the X-Y data block is in X, and the regression results are in the top 4 levels of the stack.
         'The values of the X's and Y's are in the data memory and their first location is in the top of the stack.
         'first get the indexes for the independent and dependent variables
-        DtaAddr1 = CInt(Fix(Stack(1))) 'tier 1 holds the address onwhere the X, Y data begins, which always is a real number
+        DtaAddr1 = CInt(Fix(Stack(X_STACK_REG))) 'tier 1 holds the address onwhere the X, Y data begins, which always is a real number
         ' CInt rounds to the nearest integer here, whereas the other commands truncate with Fix.
         ' Either way the result must be 2.
         NStat = CInt(GetMem(DtaAddr1)) 'Coding 2 means two colums of X and Y data
@@ -565,10 +565,10 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
                 CorCoef2 = (momXY * momXY) / momX2 / momY2 'uses formulas from page 301 of Applied Regression Analysis, 1981, by Draper/Smith
                 'Backup the stack contents and put results in the stack registers 1-4
                 BackupStack()
-                Stack(4) = Stack(1) 'copies tier 1 into tier 4
-                Stack(3) = CorCoef2 'enters correlation coefficient in tier 3
-                Stack(2) = YIntercept 'enters intercept of the regression in tier 2
-                Stack(1) = Slope 'enters slope in tier 1
+                Stack(T_STACK_REG) = Stack(X_STACK_REG) 'copies tier 1 into tier 4
+                Stack(Z_STACK_REG) = CorCoef2 'enters correlation coefficient in tier 3
+                Stack(Y_STACK_REG) = YIntercept 'enters intercept of the regression in tier 2
+                Stack(X_STACK_REG) = Slope 'enters slope in tier 1
             Catch
                 sErrMessage = "Math error in POWERLR command" 'Catches all divide by zero errors
             End Try
@@ -586,7 +586,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         'The address of the block of X-Y data in ordered pairs is in X, and linearized regression results are in the top 4 levels of the stack.
         'The values of the X's and Y's are stored in contiguous memory locations in the data storage area in the computer and their first location is in the stack before running this program
         'first get the pointer for the X,Y data
-        DtaAddr1 = CInt(Fix(Stack(1))) 'Get the pointer to the X,Y data from the stack
+        DtaAddr1 = CInt(Fix(Stack(X_STACK_REG))) 'Get the pointer to the X,Y data from the stack
         NStat = CInt(GetMem(DtaAddr1)) 'Test what type of data structure is at that memory location 
         If NStat <> 2 Then 'Check for invalid data block
             sErrMessage = "Wrong data block type in LOGXLR command"
@@ -616,10 +616,10 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
                 CorCoef2 = (momXY * momXY) / momX2 / momY2 'uses formulas from page 301 of Applied Regression Analysis, 1981, by Draper/Smith
                 'Backup the stack contents and put results in the stack registers 1-4
                 BackupStack()
-                Stack(4) = Stack(1) 'copies tier 1 into tier 4
-                Stack(3) = CorCoef2 'enters correlation coefficient in tier 3
-                Stack(2) = YIntercept 'enters intercept of the regression in tier 2
-                Stack(1) = Slope 'enters slope in tier 1
+                Stack(T_STACK_REG) = Stack(X_STACK_REG) 'copies tier 1 into tier 4
+                Stack(Z_STACK_REG) = CorCoef2 'enters correlation coefficient in tier 3
+                Stack(Y_STACK_REG) = YIntercept 'enters intercept of the regression in tier 2
+                Stack(X_STACK_REG) = Slope 'enters slope in tier 1
             Catch
                 sErrMessage = "Math error in LOGXLR command" 'catches all divide by zero errors
             End Try
@@ -637,7 +637,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         'The address of the block of X-Y data in ordered pairs is in X, and linearized regression results are in the top 4 levels of the stack.
         'The values of the X's and Y's are stored in contiguous memory locations in the data storage area in the computer and their first location is in the stack before running this program
         'first get the pointer for the X,Y data
-        DtaAddr1 = CInt(Fix(Stack(1))) 'Get the pointer to the X,Y data from the stack
+        DtaAddr1 = CInt(Fix(Stack(X_STACK_REG))) 'Get the pointer to the X,Y data from the stack
         NStat = CInt(GetMem(DtaAddr1)) 'Test what type of data structure is at that memory location 
         If NStat <> 2 Then 'Check for invalid data block
             sErrMessage = "Wrong data block type in LOGYLR command"
@@ -667,10 +667,10 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
                 CorCoef2 = (momXY * momXY) / momX2 / momY2 'uses formulas from page 301 of Applied Regression Analysis, 1981, by Draper/Smith
                 'Backup the stack contents and put results in the stack registers 1-4
                 BackupStack()
-                Stack(4) = Stack(1) 'copies tier 1 into tier 4
-                Stack(3) = CorCoef2 'enters correlation coefficient in tier 3
-                Stack(2) = YIntercept 'enters intercept of the regression in tier 2
-                Stack(1) = Slope 'enters slope in tier 1
+                Stack(T_STACK_REG) = Stack(X_STACK_REG) 'copies tier 1 into tier 4
+                Stack(Z_STACK_REG) = CorCoef2 'enters correlation coefficient in tier 3
+                Stack(Y_STACK_REG) = YIntercept 'enters intercept of the regression in tier 2
+                Stack(X_STACK_REG) = Slope 'enters slope in tier 1
             Catch
                 sErrMessage = "Math error in the command LOGYLR"
             End Try
@@ -692,10 +692,10 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         Dim Xpow, Ypow, Zpow As Double
         Dim DtaAddr1, NDta As Integer
         'first get the powers of the variables and the address of the data block
-        Zpow = Stack(3)
-        Ypow = Stack(2)
-        Xpow = Stack(1)
-        DtaAddr1 = CInt(Fix(Stack(4))) 'tier 4 holds the address on where the X, Y, Z data begins, which always is a real number
+        Zpow = Stack(Z_STACK_REG)
+        Ypow = Stack(Y_STACK_REG)
+        Xpow = Stack(X_STACK_REG)
+        DtaAddr1 = CInt(Fix(Stack(T_STACK_REG))) 'tier 4 holds the address on where the X, Y, Z data begins, which always is a real number
         ' The block must have three columns. Z, the third column, is the fitted variable.
         NStat = CInt(Fix(GetMem(DtaAddr1))) 'Coding 3 means three columns of X and Y and Z data
         If NStat <> 3 Then
@@ -747,10 +747,10 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
                 BackupStack()
                 ' All four input tiers are replaced: tier 4 gets R², tier 3 the intercept, tier 2
                 ' the Y slope and tier 1 the X slope. No input value stays on the stack.
-                Stack(4) = rSq
-                Stack(3) = intcp 'y = a + c * x1^n + d *x2^m
-                Stack(2) = slope2
-                Stack(1) = slope1
+                Stack(T_STACK_REG) = rSq
+                Stack(Z_STACK_REG) = intcp 'y = a + c * x1^n + d *x2^m
+                Stack(Y_STACK_REG) = slope2
+                Stack(X_STACK_REG) = slope1
             Catch 'Trap math errors, likely caused by divide by zero in dta input
                 sErrMessage = "Math error in subroutine ExecMLR"
             End Try
@@ -817,7 +817,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         BestRSq = -1 'initialize to correlation coefficient
         ' Unlike ExecMLR, only the block address comes from the stack; the exponents come from the
         ' grid.
-        DtaAddr1 = CInt(Fix(Stack(1))) 'tier 1 holds the address on where the X, Y, Z data begins, which always is a real number
+        DtaAddr1 = CInt(Fix(Stack(X_STACK_REG))) 'tier 1 holds the address on where the X, Y, Z data begins, which always is a real number
         NStat = CInt(Fix(GetMem(DtaAddr1))) 'Coding 3 means three columns of X,Y,Z data
         If NStat <> 3 Then
             sErrMessage = "Invalid data block for linearized regression in MLR command"
@@ -931,10 +931,10 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
             BackupStack()
             ' Alpha is replaced by the model text, as in ExecBestLR.
             Alpha = ModelForm
-            Stack(4) = BestRSq
-            Stack(3) = BestIntcp 'y = a + c * x1^n + d *x2^m
-            Stack(2) = BestSlope2
-            Stack(1) = BestSlope1
+            Stack(T_STACK_REG) = BestRSq
+            Stack(Z_STACK_REG) = BestIntcp 'y = a + c * x1^n + d *x2^m
+            Stack(Y_STACK_REG) = BestSlope2
+            Stack(X_STACK_REG) = BestSlope1
         End If
     End Sub 'ExecBestMLR
 End Class 'ProgRPNCalc

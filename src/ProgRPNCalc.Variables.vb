@@ -124,11 +124,11 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start1, start2, idx1, idx2, count As Integer
         Dim var1, var2 As String
         Dim el1, el2 As Double
-        len = Fix(Stack(3))
-        start2 = Fix(Stack(2))
+        len = Fix(Stack(Z_STACK_REG))
+        start2 = Fix(Stack(Y_STACK_REG))
         ' Negative starts become 0, and starts past the end are clamped to the array size.
         start2 = Math.Max(0, start2)
-        start1 = Fix(Stack(1))
+        start1 = Fix(Stack(X_STACK_REG))
         start1 = Math.Max(0, start1)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 1 Then
@@ -177,10 +177,10 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start1, start2, idx1, idx2, count As Integer
         Dim var1, var2 As String
         Dim el1, el2 As Double
-        len = Fix(Stack(3))
-        start2 = Fix(Stack(2))
+        len = Fix(Stack(Z_STACK_REG))
+        start2 = Fix(Stack(Y_STACK_REG))
         start2 = Math.Max(0, start2)
-        start1 = Fix(Stack(1))
+        start1 = Fix(Stack(X_STACK_REG))
         start1 = Math.Max(0, start1)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 1 Then
@@ -227,10 +227,10 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start1, start2, idx1, idx2, count As Integer
         Dim var1, var2 As String
         Dim el1, el2 As Double
-        len = Fix(Stack(3))
-        start2 = Fix(Stack(2))
+        len = Fix(Stack(Z_STACK_REG))
+        start2 = Fix(Stack(Y_STACK_REG))
         start2 = Math.Max(0, start2)
-        start1 = Fix(Stack(1))
+        start1 = Fix(Stack(X_STACK_REG))
         start1 = Math.Max(0, start1)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 1 Then
@@ -278,10 +278,10 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start1, start2, idx1, idx2, count As Integer
         Dim var1, var2 As String
         Dim el1, el2 As Double
-        len = Fix(Stack(3))
-        start2 = Fix(Stack(2))
+        len = Fix(Stack(Z_STACK_REG))
+        start2 = Fix(Stack(Y_STACK_REG))
         start2 = Math.Max(0, start2)
-        start1 = Fix(Stack(1))
+        start1 = Fix(Stack(X_STACK_REG))
         start1 = Math.Max(0, start1)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 1 Then
@@ -333,9 +333,9 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start, idx, size, count As Integer
         Dim var1 As String
         Dim el, val As Double
-        len = Fix(Stack(3))
-        start = Fix(Stack(2))
-        val = Stack(1)
+        len = Fix(Stack(Z_STACK_REG))
+        start = Fix(Stack(Y_STACK_REG))
+        val = Stack(X_STACK_REG)
         start = Math.Max(0, start)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 0 Then
@@ -371,9 +371,9 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start, idx, size, count As Integer
         Dim var1 As String
         Dim el, val As Double
-        len = Fix(Stack(3))
-        start = Fix(Stack(2))
-        val = Stack(1)
+        len = Fix(Stack(Z_STACK_REG))
+        start = Fix(Stack(Y_STACK_REG))
+        val = Stack(X_STACK_REG)
         start = Math.Max(0, start)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 0 Then
@@ -409,9 +409,9 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start, idx, size, count As Integer
         Dim var1 As String
         Dim el, val As Double
-        len = Fix(Stack(3))
-        start = Fix(Stack(2))
-        val = Stack(1)
+        len = Fix(Stack(Z_STACK_REG))
+        start = Fix(Stack(Y_STACK_REG))
+        val = Stack(X_STACK_REG)
         start = Math.Max(0, start)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 0 Then
@@ -447,9 +447,9 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start, idx, size, count As Integer
         Dim var1 As String
         Dim el, val As Double
-        len = Fix(Stack(3))
-        start = Fix(Stack(2))
-        val = Stack(1)
+        len = Fix(Stack(Z_STACK_REG))
+        start = Fix(Stack(Y_STACK_REG))
+        val = Stack(X_STACK_REG)
         start = Math.Max(0, start)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 0 Then
@@ -485,9 +485,9 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start, idx, size, count As Integer
         Dim var1 As String
         Dim el, val As Double
-        len = Fix(Stack(3))
-        start = Fix(Stack(2))
-        val = Stack(1)
+        len = Fix(Stack(Z_STACK_REG))
+        start = Fix(Stack(Y_STACK_REG))
+        val = Stack(X_STACK_REG)
         start = Math.Max(0, start)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 0 Then
@@ -528,9 +528,9 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start, idx, size, count As Integer
         Dim var1 As String
         Dim el, val As Double
-        len = Fix(Stack(3))
-        start = Fix(Stack(2))
-        val = Stack(1)
+        len = Fix(Stack(Z_STACK_REG))
+        start = Fix(Stack(Y_STACK_REG))
+        val = Stack(X_STACK_REG)
         start = Math.Max(0, start)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 0 Then
@@ -571,8 +571,8 @@ Partial Public Class ProgRPNCalc
         Dim loop_i, len, start, idx, size, count As Integer
         Dim var1 As String
         Dim el As Double
-        len = Fix(Stack(2))
-        start = Fix(Stack(1))
+        len = Fix(Stack(Y_STACK_REG))
+        start = Fix(Stack(X_STACK_REG))
         start = Math.Max(0, start)
         Dim words() As String = tok.Split(New Char() {" "c})
         If words.GetUpperBound(0) > 0 And Alpha.Trim.Length > 0 Then
@@ -625,7 +625,7 @@ Partial Public Class ProgRPNCalc
         Dim low, high, Loop_i As Double
         ' X packs a range: the integer part is the first register, and the fraction times SCALE is
         ' the last.
-        Dim ReadFltPart As Decimal = Stack(1)
+        Dim ReadFltPart As Decimal = Stack(X_STACK_REG)
         Dim ReadIntPart As Decimal = Fix(ReadFltPart)
         ' Decimal keeps the fraction digits exact. Otherwise a Double fraction such as 0.045 could
         ' read as 0.04499..., and scaling by SCALE then truncating would lose one from the last
@@ -655,9 +655,9 @@ Partial Public Class ProgRPNCalc
         varName = varName.ToUpper
         Dim idx, loop_i, low, high, start As Integer
         idx = objVarArrs.FindVar(varName)
-        low = Fix(Stack(1))
-        high = Fix(Stack(2))
-        start = Fix(Stack(3))
+        low = Fix(Stack(X_STACK_REG))
+        high = Fix(Stack(Y_STACK_REG))
+        start = Fix(Stack(Z_STACK_REG))
         If idx < 1 Then
             sErrMessage = "Invalid named variable In Mem2ArrVar"
             Enter(0)
@@ -689,9 +689,9 @@ Partial Public Class ProgRPNCalc
             Enter(0)
             Return
         End If
-        low = Fix(Stack(1))
-        high = Fix(Stack(2))
-        start = Fix(Stack(3))
+        low = Fix(Stack(X_STACK_REG))
+        high = Fix(Stack(Y_STACK_REG))
+        start = Fix(Stack(Z_STACK_REG))
         If low > high Then
             loop_i = low
             low = high
@@ -716,7 +716,7 @@ Partial Public Class ProgRPNCalc
             Dim array_input() As String
             Dim oSR As New StreamReader(sFilename)
             ' Reading starts at the register given in X.
-            address = Fix(Stack(1))
+            address = Fix(Stack(X_STACK_REG))
             count = 0
             Try
                 While oSR.EndOfStream = False
@@ -771,9 +771,9 @@ Partial Public Class ProgRPNCalc
             Dim oSW As New StreamWriter(sFilename)
             ' X is the first register, Y is how many to write, and Z is how many values go on each
             ' line. Signs are dropped, and a group below 1 becomes 1.
-            address = Math.Abs(Fix(Stack(1)))
-            count = Math.Abs(Fix(Stack(2)))
-            group = Math.Abs(Fix(Stack(3)))
+            address = Math.Abs(Fix(Stack(X_STACK_REG)))
+            count = Math.Abs(Fix(Stack(Y_STACK_REG)))
+            group = Math.Abs(Fix(Stack(Z_STACK_REG)))
             group = Math.Max(1, group)
             loop_k = 0
             loop_j = 1

@@ -416,8 +416,8 @@ Partial Public Class ProgRPNCalc
 
         ' The register holds counter.ffffii: the integer part is the counter, the next four
         ' decimals the final value and the two after that the increment. The rebuild below divides
-        ' by 10000, so SCALE has to be that same factor for the value to round-trip. For 10.000501
-        ' the final value is 5 and the increment is 1.
+        ' by the same SCALE, so the value round-trips. For 10.000501 the final value is 5 and the
+        ' increment is 1.
         Dim nCounter As Integer = Fix(decVal)
         decVal -= nCounter
         decVal *= SCALE
@@ -431,7 +431,7 @@ Partial Public Class ProgRPNCalc
         nCounter -= Inc
 
         ' new value placed on exponent, mantissa and inc
-        decVal = nCounter + nFinal / 10000 + Inc / 10000 / 100
+        decVal = nCounter + nFinal / SCALE + Inc / SCALE / 100
         SetMem(ptr, decVal)
 
         ' The test is equality, so the skip happens only when the counter lands exactly on the
@@ -469,7 +469,7 @@ Partial Public Class ProgRPNCalc
         nCounter -= Inc
 
         ' new value placed on exponent, mantissa and inc
-        decVal = nCounter + nFinal / 10000 + Inc / 10000 / 100
+        decVal = nCounter + nFinal / SCALE + Inc / SCALE / 100
         SetMem(ptr, decVal)
 
         Return (nCounter = nFinal)
@@ -505,7 +505,7 @@ Partial Public Class ProgRPNCalc
 
         ' new value placed on exponent, mantissa and inc
         If nCounter >= nFinal Then
-            decVal = nCounter + nFinal / 10000 + Inc / 10000 / 100
+            decVal = nCounter + nFinal / SCALE + Inc / SCALE / 100
             SetMem(ptr, decVal)
         End If
 
@@ -543,7 +543,7 @@ Partial Public Class ProgRPNCalc
 
         ' new value placed on exponent, mantissa and inc
         If nCounter >= nFinal Then
-            decVal = nCounter + nFinal / 10000 + Inc / 10000 / 100
+            decVal = nCounter + nFinal / SCALE + Inc / SCALE / 100
             SetMem(ptr, decVal)
         End If
 
@@ -580,7 +580,7 @@ Partial Public Class ProgRPNCalc
         nCounter += Inc
 
         ' new value placed on exponent, mantissa and inc
-        decVal = nCounter + nFinal / 10000 + Inc / 10000 / 100
+        decVal = nCounter + nFinal / SCALE + Inc / SCALE / 100
         SetMem(ptr, decVal)
 
         Return (nCounter > nFinal)
@@ -615,7 +615,7 @@ Partial Public Class ProgRPNCalc
         nCounter += Inc
 
         ' new value placed on exponent, mantissa and inc
-        decVal = nCounter + nFinal / 10000 + Inc / 10000 / 100
+        decVal = nCounter + nFinal / SCALE + Inc / SCALE / 100
         SetMem(ptr, decVal)
 
         Return (nCounter > nFinal)
@@ -639,8 +639,8 @@ Partial Public Class ProgRPNCalc
             Return True
         End If
 
-        ' Three-decimal layout counter.fffii. The rebuild divides by 1000, so SCALE41 has to be
-        ' that factor. For 10.00501 the final value is 5 and the increment 1.
+        ' Three-decimal layout counter.fffii, split and rebuilt with SCALE41. For 10.00501 the
+        ' final value is 5 and the increment 1.
         Dim nCounter As Integer = Fix(decVal)
         decVal -= nCounter
         decVal *= SCALE41
@@ -654,7 +654,7 @@ Partial Public Class ProgRPNCalc
         nCounter -= Inc
 
         ' new value placed on exponent, mantissa and inc
-        decVal = nCounter + nFinal / 1000 + Inc / 1000 / 100
+        decVal = nCounter + nFinal / SCALE41 + Inc / SCALE41 / 100
         SetMem(ptr, decVal)
 
         Return (nCounter = nFinal)
@@ -690,7 +690,7 @@ Partial Public Class ProgRPNCalc
         nCounter -= Inc
 
         ' new value placed on exponent, mantissa and inc
-        decVal = nCounter + nFinal / 1000 + Inc / 1000 / 100
+        decVal = nCounter + nFinal / SCALE41 + Inc / SCALE41 / 100
         SetMem(ptr, decVal)
 
         Return (nCounter = nFinal)
@@ -726,7 +726,7 @@ Partial Public Class ProgRPNCalc
 
         ' new value placed on exponent, mantissa and inc
         If nCounter >= nFinal Then
-            decVal = nCounter + nFinal / 1000 + Inc / 1000 / 100
+            decVal = nCounter + nFinal / SCALE41 + Inc / SCALE41 / 100
             SetMem(ptr, decVal)
         End If
 
@@ -763,7 +763,7 @@ Partial Public Class ProgRPNCalc
 
         ' new value placed on exponent, mantissa and inc
         If nCounter >= nFinal Then
-            decVal = nCounter + nFinal / 1000 + Inc / 1000 / 100
+            decVal = nCounter + nFinal / SCALE41 + Inc / SCALE41 / 100
             SetMem(ptr, decVal)
         End If
 
@@ -798,7 +798,7 @@ Partial Public Class ProgRPNCalc
         nCounter += Inc
 
         ' new value placed on exponent, mantissa and inc
-        decVal = nCounter + nFinal / 1000 + Inc / 1000 / 100
+        decVal = nCounter + nFinal / SCALE41 + Inc / SCALE41 / 100
         SetMem(ptr, decVal)
 
         Return (nCounter > nFinal)
@@ -833,7 +833,7 @@ Partial Public Class ProgRPNCalc
         nCounter += Inc
 
         ' new value placed on exponent, mantissa and inc
-        decVal = nCounter + nFinal / 1000 + Inc / 1000 / 100
+        decVal = nCounter + nFinal / SCALE41 + Inc / SCALE41 / 100
         SetMem(ptr, decVal)
 
         Return (nCounter > nFinal)

@@ -398,7 +398,7 @@ Public Class RPNCalc
         For I = STACK_SIZE To 2 Step -1
             Stack(I) = Stack(I - 1)
         Next
-        Stack(1) = X
+        Stack(X_STACK_REG) = X
     End Sub
 
     ''' <summary>
@@ -406,16 +406,16 @@ Public Class RPNCalc
     ''' the result into X afterwards.
     ''' </summary>
     Private Sub Pop2()
-        Stack(2) = Stack(3)
-        Stack(3) = Stack(4)
+        Stack(Y_STACK_REG) = Stack(Z_STACK_REG)
+        Stack(Z_STACK_REG) = Stack(T_STACK_REG)
     End Sub
 
     ''' <summary>
     ''' Drops Y and Z, copying T into both.
     ''' </summary>
     Private Sub Pop3()
-        Stack(2) = Stack(4)
-        Stack(3) = Stack(4)
+        Stack(Y_STACK_REG) = Stack(T_STACK_REG)
+        Stack(Z_STACK_REG) = Stack(T_STACK_REG)
     End Sub
 
     Public Sub Enter(ByVal X As Double)
@@ -940,7 +940,7 @@ Public Class RPNCalc
     End Sub
 
     Public Sub PutX(ByVal X As Double)
-        Stack(1) = X
+        Stack(X_STACK_REG) = X
     End Sub
 
 
@@ -2904,9 +2904,9 @@ Public Class RPNCalc
                 ' transformed X and Y are accumulated. That nested Calc shares this stack and
                 ' clears the error message before it starts.
                 If (sRPN.Length > 0) Then
-                    Stack(1) = X : Stack(2) = Y
+                    Stack(X_STACK_REG) = X : Stack(Y_STACK_REG) = Y
                     Calc(sRPN)
-                    X = Stack(1) : Y = Stack(2)
+                    X = Stack(X_STACK_REG) : Y = Stack(Y_STACK_REG)
                 End If
                 StatCount += 1 : SumX += X : SumX2 += CDbl(X * X)
                 SumY += Y : SumY2 += CDbl(Y * Y) : SumXY += CDbl(X * Y)
@@ -4775,7 +4775,7 @@ Err1:
             If (tok = "GETMAXMEM") Then
                 ' Pushes the number of registers, 10000, which is one more than the highest index
                 ' GetMaxMem returns.
-                Enter(CDbl(10000.0))
+                Enter(MAX_MEM + 1)
             ElseIf (tok = "GETNOW") Then
                 ' Leaves the time in X and the date in Y.
                 Enter(GetDate())
