@@ -159,57 +159,40 @@ Partial Public Class ProgRPNCalc
 
         Dim sFmt As String
         Dim a() As String = sFormats.Split(",")
-        Dim Tmp As Double
 
         ' Formats are listed X first. One format serves all registers, and with three, a(1) serves
         ' both Y and Z. More than four items prints nothing.
         Select Case a.GetUpperBound(0)
             Case 0
                 sFmt = a(0)
-                Tmp = Stack(T_STACK_REG)
-                Console.WriteLine("T: " & Output(Tmp, sFmt))
-                Tmp = Stack(Z_STACK_REG)
-                Console.WriteLine("Z: " & Output(Tmp, sFmt))
-                Tmp = Stack(Y_STACK_REG)
-                Console.WriteLine("Y: " & Output(Tmp, sFmt))
-                Tmp = Stack(X_STACK_REG)
-                Console.WriteLine("X: " & Output(Tmp, sFmt))
+                Console.WriteLine("T: " & Output(Stack(T_STACK_REG), sFmt))
+                Console.WriteLine("Z: " & Output(Stack(Z_STACK_REG), sFmt))
+                Console.WriteLine("Y: " & Output(Stack(Y_STACK_REG), sFmt))
+                Console.WriteLine("X: " & Output(Stack(X_STACK_REG), sFmt))
             Case 1
                 sFmt = a(1)
-                Tmp = Stack(T_STACK_REG)
-                Console.WriteLine("T: " & Output(Tmp, sFmt))
-                Tmp = Stack(Z_STACK_REG)
-                Console.WriteLine("Z: " & Output(Tmp, sFmt))
-                Tmp = Stack(Y_STACK_REG)
-                Console.WriteLine("Y: " & Output(Tmp, sFmt))
+                Console.WriteLine("T: " & Output(Stack(T_STACK_REG), sFmt))
+                Console.WriteLine("Z: " & Output(Stack(Z_STACK_REG), sFmt))
+                Console.WriteLine("Y: " & Output(Stack(Y_STACK_REG), sFmt))
                 sFmt = a(0)
-                Tmp = Stack(X_STACK_REG)
-                Console.WriteLine("X:" & Output(Tmp, sFmt))
+                Console.WriteLine("X:" & Output(Stack(X_STACK_REG), sFmt))
             Case 2
                 sFmt = a(2)
-                Tmp = Stack(T_STACK_REG)
-                Console.WriteLine("T: " & Output(Tmp, sFmt))
+                Console.WriteLine("T: " & Output(Stack(T_STACK_REG), sFmt))
                 sFmt = a(1)
-                Tmp = Stack(Z_STACK_REG)
-                Console.WriteLine("Z: " & Output(Tmp, sFmt))
-                Tmp = Stack(Y_STACK_REG)
-                Console.WriteLine("Y: " & Output(Tmp, sFmt))
+                Console.WriteLine("Z: " & Output(Stack(Z_STACK_REG), sFmt))
+                Console.WriteLine("Y: " & Output(Stack(Y_STACK_REG), sFmt))
                 sFmt = a(0)
-                Tmp = Stack(X_STACK_REG)
-                Console.WriteLine("X: " & Output(Tmp, sFmt))
+                Console.WriteLine("X: " & Output(Stack(X_STACK_REG), sFmt))
             Case 3
                 sFmt = a(3)
-                Tmp = Stack(T_STACK_REG)
-                Console.WriteLine("T: " & Output(Tmp, sFmt))
+                Console.WriteLine("T: " & Output(Stack(T_STACK_REG), sFmt))
                 sFmt = a(2)
-                Tmp = Stack(Z_STACK_REG)
-                Console.WriteLine("Z: " & Output(Tmp, sFmt))
+                Console.WriteLine("Z: " & Output(Stack(Z_STACK_REG), sFmt))
                 sFmt = a(1)
-                Tmp = Stack(Y_STACK_REG)
-                Console.WriteLine("Y: " & Output(Tmp, sFmt))
+                Console.WriteLine("Y: " & Output(Stack(Y_STACK_REG), sFmt))
                 sFmt = a(0)
-                Tmp = Stack(X_STACK_REG)
-                Console.WriteLine("X: " & Output(Tmp, sFmt))
+                Console.WriteLine("X: " & Output(Stack(X_STACK_REG), sFmt))
         End Select
 
     End Sub
@@ -303,7 +286,7 @@ Partial Public Class ProgRPNCalc
                 Return (False)
             End If
 
-            bFlagVal = If(sFlagVals.Substring(I, 1) = "0", False, True)
+            bFlagVal = sFlagVals.Substring(I, 1) <> "0"
             If bFlagVal Then
                 If Flags(Idx + I) = False Then Return (False)
             Else
@@ -330,7 +313,7 @@ Partial Public Class ProgRPNCalc
                 Return (False)
             End If
 
-            bFlagVal = If(sFlagVals.Substring(I, 1) = "0", False, True)
+            bFlagVal = sFlagVals.Substring(I, 1) <> "0"
             If bFlagVal Then
                 If Flags(Iptr) = False Then Return (False)
             Else
@@ -364,7 +347,7 @@ Partial Public Class ProgRPNCalc
                 Return (False)
             End If
 
-            bFlagVal = If(sFlagVals.Substring(I, 1) = "0", False, True)
+            bFlagVal = sFlagVals.Substring(I, 1) <> "0"
             If bFlagVal Then
                 If Flags(Idx + I) = False Then Return (False)
             Else
@@ -392,7 +375,7 @@ Partial Public Class ProgRPNCalc
         End If
 
         For I = 0 To Len - 1
-            bFlagVal = If(sFlagVals.Substring(I, 1) = "0", False, True)
+            bFlagVal = sFlagVals.Substring(I, 1) <> "0"
             If bFlagVal Then
                 If Flags(Idx + I) = False Then Return (False)
             Else

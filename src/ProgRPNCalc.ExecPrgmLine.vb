@@ -15,7 +15,7 @@ Partial Public Class ProgRPNCalc
         ' Every branch that jumps sets this to False so that the final increment is skipped. Test
         ' branches leave it True and add to PrgmPtr instead, so a skip of 1 passes over exactly
         ' one line.
-        bUpdatePrgmPtr = True 'part 1 of implementing GOTOs
+        bUpdatePrgmPtr = True
         ' This check must stay ahead of the comment branch, because tok(0) there would fail on an
         ' empty string.
         If tok.Trim = "" Then
@@ -557,10 +557,10 @@ Partial Public Class ProgRPNCalc
                 sArg = tok.Substring(8).Trim
                 ' FS?C adds 2 instead of 1. Together with the final increment, this passes over
                 ' two lines when the flag is not set.
-                If Not IsFlagSetThenClear(sArg, True) Then PrgmPtr += 2 'jump 1 line to the next test case
+                If Not IsFlagSetThenClear(sArg, True) Then PrgmPtr += 2 'jump 2 lines to the next test case
             ElseIf tok.StartsWith("FS?CIND") Then
                 sArg = tok.Substring(7).Trim
-                If Not IsFlagSetThenClear(sArg, True) Then PrgmPtr += 2 'jump 1 line to the next test case
+                If Not IsFlagSetThenClear(sArg, True) Then PrgmPtr += 2 'jump 2 lines to the next test case
             ElseIf tok.StartsWith("FS?S IND") Then
                 sArg = tok.Substring(8).Trim
                 ' The other FS? forms skip a single line. The True argument tells the helper that
@@ -632,7 +632,7 @@ Partial Public Class ProgRPNCalc
                 ' FS?C is the only direct flag test that skips two lines. False as the second
                 ' argument means sArg is the flag number itself.
                 sArg = tok.Substring(4).Trim
-                If Not IsFlagSetThenClear(sArg, False) Then PrgmPtr += 2 'jump 1 line to the next test case
+                If Not IsFlagSetThenClear(sArg, False) Then PrgmPtr += 2 'jump 2 lines to the next test case
             ElseIf tok.StartsWith("FS?S") Then
                 sArg = tok.Substring(4).Trim
                 If Not IsFlagSetThenSet(sArg, False) Then PrgmPtr += 1 'jump 1 line to the next test case

@@ -853,7 +853,7 @@ Partial Public Class ProgRPNCalc
         For Loop_i = 0 To MAX_FLAGS
             ' The stored string needs at least MAX_FLAGS + 1 characters. Any character other than
             ' "1" clears the flag.
-            Flags(Loop_i) = If(flags2.Substring(Loop_i, 1) = "1", True, False)
+            Flags(Loop_i) = flags2.Substring(Loop_i, 1) = "1"
         Next
         Alpha = SaveAlpha
     End Sub

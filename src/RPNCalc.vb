@@ -2908,8 +2908,8 @@ Public Class RPNCalc
                     Calc(sRPN)
                     X = Stack(X_STACK_REG) : Y = Stack(Y_STACK_REG)
                 End If
-                StatCount += 1 : SumX += X : SumX2 += CDbl(X * X)
-                SumY += Y : SumY2 += CDbl(Y * Y) : SumXY += CDbl(X * Y)
+                StatCount += 1 : SumX += X : SumX2 += X * X
+                SumY += Y : SumY2 += Y * Y : SumXY += X * Y
             Next
 
             'Stack X synched with the memory result:
@@ -2932,8 +2932,8 @@ Public Class RPNCalc
         X = Stack(X_STACK_REG)
         Y = Stack(Y_STACK_REG)
         Try
-            StatCount += 1 : SumX += X : SumX2 += CDbl(X * X)
-            SumY += Y : SumY2 += CDbl(Y * Y) : SumXY += CDbl(X * Y)
+            StatCount += 1 : SumX += X : SumX2 += X * X
+            SumY += Y : SumY2 += Y * Y : SumXY += X * Y
             Stack(X_STACK_REG) = StatCount
             bHaveRegressionResults = False
         Catch
@@ -2949,8 +2949,8 @@ Public Class RPNCalc
             X = Stack(X_STACK_REG)
             Y = Stack(Y_STACK_REG)
             Try
-                StatCount -= 1 : SumX -= X : SumX2 -= CDbl(X * X)
-                SumY -= Y : SumY2 -= CDbl(Y * Y) : SumXY -= CDbl(X * Y)
+                StatCount -= 1 : SumX -= X : SumX2 -= X * X
+                SumY -= Y : SumY2 -= Y * Y : SumXY -= X * Y
                 Stack(X_STACK_REG) = StatCount
                 bHaveRegressionResults = False
             Catch
@@ -3160,7 +3160,7 @@ Public Class RPNCalc
             ' The standard error of the intercept, since SdevX^2 (n - 1) is Sxx: S * sqrt(SumX2 /
             ' (n Sxx)).
             temp = S * Math.Sqrt(SumX2 / StatCount / SdevX ^ 2 / (StatCount - 1))
-            Dev = CDbl(TInv((1.0 - Alpha) / 2.0, CInt(Residual_df))) * temp
+            Dev = TInv((1.0 - Alpha) / 2.0, Residual_df) * temp
             BackupStack()
             Stack(Z_STACK_REG) = Intercept + Dev
             Stack(Y_STACK_REG) = Intercept
@@ -3180,7 +3180,7 @@ Public Class RPNCalc
         If (bHaveRegressionResults) Then
             ' The standard error of the slope, S / sqrt(Sxx).
             temp = S / Math.Sqrt(SumX2 - SumX * SumX / StatCount)
-            Dev = CDbl(TInv((1.0 - Alpha) / 2.0, CInt(Residual_df))) * temp
+            Dev = TInv((1.0 - Alpha) / 2.0, Residual_df) * temp
             BackupStack()
             Stack(Z_STACK_REG) = Slope + Dev
             Stack(Y_STACK_REG) = Slope
@@ -3198,7 +3198,7 @@ Public Class RPNCalc
         BackupStack()
         If (bHaveRegressionResults) Then
             SumXiSq = SumX2 - SumX * SumX / StatCount
-            temp = TInv((1 - Alpha) / 2, CInt(Residual_df))
+            temp = TInv((1 - Alpha) / 2, Residual_df)
             ' The extra + 1 widens this to a prediction interval for one new observation at X.
             ' YhatCIFitted leaves it out and gives the interval for the mean response.
             Dev = Math.Sqrt((X - MeanX) ^ 2 / SumXiSq + 1 / StatCount + 1) * S * temp
@@ -3219,7 +3219,7 @@ Public Class RPNCalc
         BackupStack()
         If (bHaveRegressionResults) Then
             SumXiSq = SumX2 - SumX * SumX / StatCount
-            temp = TInv((1 - Alpha) / 2, CInt(Residual_df))
+            temp = TInv((1 - Alpha) / 2, Residual_df)
             Dev = Math.Sqrt((X - MeanX) ^ 2 / SumXiSq + 1 / StatCount) * S * temp
             Dim Y_Hat As Double = Intercept + Slope * X
             Stack(Z_STACK_REG) = Y_Hat + Dev
@@ -3239,7 +3239,7 @@ Public Class RPNCalc
         If (bHaveRegressionResults) Then
             ' The band is plus or minus (t * sqrt((1 - R2) / df))^2 around R2.
             Dev = Math.Sqrt((1 - R2) / Residual_df)
-            temp = (TInv((1 - Alpha) / 2, CInt(Residual_df)) * Dev) ^ 2
+            temp = (TInv((1 - Alpha) / 2, Residual_df) * Dev) ^ 2
 
             Stack(Z_STACK_REG) = R2 + temp
             Stack(Y_STACK_REG) = R2
@@ -4787,27 +4787,27 @@ Err1:
 
             ElseIf (tok = "GETYEAR") Then
                 Dim dt As Date = Now()
-                Enter(CDbl(Year(dt)))
+                Enter(Year(dt))
             ElseIf (tok = "GETMONTH") Then
                 Dim dt As Date = Now()
-                Enter(CDbl(Month(dt)))
+                Enter(Month(dt))
             ElseIf (tok = "GETDAY") Then
                 Dim dt As Date = Now()
-                Enter(CDbl(Day(dt)))
+                Enter(Day(dt))
             ElseIf (tok = "GETHR") Then
                 Dim dt As Date = Now()
-                Enter(CDbl(Hour(dt)))
+                Enter(Hour(dt))
             ElseIf (tok = "GETMIN") Then
                 Dim dt As Date = Now()
-                Enter(CDbl(Minute(dt)))
+                Enter(Minute(dt))
             ElseIf (tok = "GETSEC") Then
                 Dim dt As Date = Now()
-                Enter(CDbl(Second(dt)))
+                Enter(Second(dt))
             Else
                 sErrMessage = "Invalid GET command"
             End If
         ElseIf (tok = "EULER") Then
-            Enter(CDbl(0.5772156649015329))
+            Enter(0.5772156649015329)
         ElseIf (tok.StartsWith("MFILL")) Then
             If (tok = "MFILL") Then
                 fxMFill(Stack(X_STACK_REG), CDec(Stack(Y_STACK_REG)))
