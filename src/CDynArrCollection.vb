@@ -420,8 +420,8 @@ Public Class CDynArrCollection
         Dim idx1 As Integer = FindVar(varName)
         If idx1 = 0 Then idx1 = QuickAddVar(varName)
 
-        Dim sData, ss As String
-        Dim n, i1 As Integer
+        Dim sData As String
+        Dim n As Integer
         Dim X1 As Double
 
         If My.Computer.FileSystem.FileExists(sFilename) Then
@@ -453,8 +453,8 @@ Public Class CDynArrCollection
         Dim idx2 As Integer = FindVar(varName2)
         If idx2 = 0 Then idx2 = QuickAddVar(varName2)
 
-        Dim sData, ss(), sName As String
-        Dim n, i1 As Integer
+        Dim sData, ss() As String
+        Dim n As Integer
         Dim X1, X2 As Double
 
         If My.Computer.FileSystem.FileExists(sFilename) Then
@@ -491,8 +491,8 @@ Public Class CDynArrCollection
         Dim idx3 As Integer = FindVar(varName3)
         If idx3 = 0 Then idx3 = QuickAddVar(varName3)
 
-        Dim sData, ss(), sName As String
-        Dim n, i1 As Integer
+        Dim sData, ss() As String
+        Dim n As Integer
         Dim X1, X2, X3 As Double
 
         If My.Computer.FileSystem.FileExists(sFilename) Then
@@ -537,8 +537,8 @@ Public Class CDynArrCollection
         Dim idx4 As Integer = FindVar(varName4)
         If idx4 = 0 Then idx4 = QuickAddVar(varName4)
 
-        Dim sData, ss(), sName As String
-        Dim n, i1 As Integer
+        Dim sData, ss() As String
+        Dim n As Integer
         Dim X1, X2, X3, X4 As Double
 
         If My.Computer.FileSystem.FileExists(sFilename) Then
@@ -573,7 +573,7 @@ Public Class CDynArrCollection
     ''' </summary>
     Public Function ReadNVars(sFilename As String, N As Integer, varNames() As String) As Integer
 
-        Dim i, idx, ii, jj As Integer
+        Dim i, ii As Integer
         Dim sData, ss() As String
         Dim X1 As Double
 
@@ -758,9 +758,8 @@ Public Class CDynArrCollection
     ''' </summary>
     Public Function WriteNVars(sFilename As String, N As Integer, varNames() As String) As Integer
         Try
-            Dim i, ii, jj As Integer
+            Dim i, jj As Integer
             Dim IdList(N) As Integer
-            Dim X As Double
 
 
             'Code to make sure that all variables exist and check whether the variables can be written out

@@ -24,7 +24,6 @@ Public Class CHashTable
     End Sub
     Private Function CalcHashVal(sName As String) As Integer
         Dim i, L As Integer
-        Dim s As String
         Dim Val As Long = 0
         Dim Order As Long = 1
         sName = sName.ToUpper
@@ -43,7 +42,6 @@ Public Class CHashTable
     Public Sub Insert(sName As String, nIndex As Integer)
         Dim HashIndex As Integer
         Dim nn As Integer
-        Dim j As Integer
         ' An existing name keeps its old index, so Delete must come first to change it.
         If FindEx(sName, HashIndex) < 1 Then      'Do not insert duplicates
             ColCountArr(HashIndex) += 1

@@ -51,7 +51,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
     ''' </summary>
     Private Sub NormalizeData2(StartIdx As Integer, Optional bLogX As Boolean = False, Optional bLogY As Boolean = False)
         'Converts 2-column X, Y data into HP model Normalized Data Storage format where each row is a data pattern
-        Dim IX, IY, LM, NF As Integer 'Indexes for the flattened array of input data, number of input variables per pattern, number of patterns
+        Dim IX, NF As Integer 'Index for the flattened array of input data, number of patterns
         Dim Mins(2), Maxs(2), Rngs(2) As Double
         Dim D(,) As Double 'Declares the array without establishing its size
         Dim bNegX, bNegY, ConstData As Boolean
@@ -205,7 +205,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
     'Normalizes a data file in block storage format into a normalized data file
     Private Sub NormalizeData3(StartIdx As Integer, Optional bLogX As Boolean = False, Optional bLogY As Boolean = False, Optional bLogZ As Boolean = False)
         'Converts 3-column X Y Z data into HP model Normalized Data Storage format where each row is a data pattern and the three variables are in order from left to right.
-        Dim IX, IY, LM, NF As Integer 'Indexes for the flattened array of input data, number of input variables per pattern, number of patterns
+        Dim IX, NF As Integer 'Index for the flattened array of input data, number of patterns
         Dim Mins(3), Maxs(3), Rngs(3) As Double
         Dim D(,) As Double 'Declares the array to enable its dimensions to be set later
         Dim bNegX, bNegY, bNegZ, ConstData As Boolean
@@ -314,7 +314,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
     Private Sub ExecLR() 'slope, correlation coefficient (R^2), and intercept of a linear regression of a function y=a+c*x.  Adjusted correlation coefficient has same value for a simple linear regression.
         'The transform powers for X and Y are in tiers 1 and 2 of the stack, the address of the X-Y data block is in tier 3, and linearized regression results are in the top 4 levels of the stack.
         Dim Sx, Sxx, Sy, Syy, Sxy, Xbar, X2bar, Ybar, Y2bar, Xydiff, Xxdiff, Yydiff As Double 'defines intermediate variables for LR calculation
-        Dim Slope, CorCoef2, YIntercept, AdjCorCoef2 As Double 'defines variables to establish model
+        Dim Slope, CorCoef2, YIntercept As Double 'defines variables to establish model
         Dim X, Y, NStat, XStat, YStat As Double 'defines variables to be read off a data file or from the memory, and the powers applied to X and Y.
         Dim DtaAddr1, NDta As Integer
         'first get the powers for the independent and dependent variables
@@ -402,7 +402,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         Dim X, Y, NStat As Double 'defines variables to be read off a data file or from the memory.
         Dim DtaAddr1, DtaAddr2, NDta As Integer
         Dim Xpower(16), Ypower(16), BestR2(16), BestSlope(16), BestIntcpt(16) As Double 'define arrays for x, y exponents and array to store R2 statistics for each exponent pair
-        Dim R2, BestSlp, BestInc, R2Best, CurrXP, CurrYP As Double 'Variables to hold current and best statistics
+        Dim BestSlp, BestInc, R2Best, CurrXP, CurrYP As Double 'Variables to hold current and best statistics
         Dim ReportName As String
         'The address of the X-Y data block is in X, and the best correlation coefficient, intercept and slope are left in the top levels of the stack.
         'The values of the X's and Y's are in the data memory and their first location is in the top of the stack.
@@ -526,7 +526,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         'Fixed on 12-18-2018 to have ln(x)^ and ln(y)^2 in the summations for R^2 calculation.
         Dim sngSx, sngX2, sngY, sngY2, sngXY, sngXbar, sngX2bar, sngYbar, sngY2bar As Double 'define summation engineering variables
         Dim momXY, momX2, momY2 As Double 'define scaled moment variables
-        Dim Slope, CorCoef2, YIntercept, AdjCorCoef2 As Double 'define model variables
+        Dim Slope, CorCoef2, YIntercept As Double 'define model variables
         Dim X, Y, NStat As Double 'defines variables to be read off a data file or from the memory.
         Dim DtaAddr1, NDta As Integer 'Pointers to the data block and number of data patterns
         'The address of the X-Y data block is in X, and the regression results are in the top 4 levels of the stack.
@@ -580,7 +580,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         'Gives the same results as the example in Applied Regression Analysis, 3rd ed, page 75!!
         Dim sngSx, sngX2, sngY, sngY2, sngXY, sngXbar, sngX2bar, sngYbar, sngY2bar As Double 'define summation engineering variables
         Dim momXY, momX2, momY2 As Double 'define scaled moment variables
-        Dim Slope, CorCoef2, YIntercept, AdjCorCoef2 As Double 'define model variables
+        Dim Slope, CorCoef2, YIntercept As Double 'define model variables
         Dim X, Y, NStat As Double 'defines variables to be read off a data file or from the memory.
         Dim DtaAddr1, NDta As Integer
         'The address of the block of X-Y data in ordered pairs is in X, and linearized regression results are in the top 4 levels of the stack.
@@ -631,7 +631,7 @@ Partial Public Class ProgRPNCalc : Inherits RPNCalc
         'This code yielded the exact results tabulated in Draper and Smith, Applied Regression Analysis, Example 1.2, page 75!  8-18-2018
         Dim sngSx, sngX2, sngY, sngY2, sngXY, sngXbar, sngX2bar, sngYbar, sngY2bar As Double 'define summation engineering variables
         Dim momXY, momX2, momY2 As Double 'define scaled moment variables
-        Dim Slope, CorCoef2, YIntercept, AdjCorCoef2 As Double 'define model variables
+        Dim Slope, CorCoef2, YIntercept As Double 'define model variables
         Dim X, Y, NStat As Double 'defines variables to be read off a data file or from the memory.
         Dim DtaAddr1, NDta As Integer
         'The address of the block of X-Y data in ordered pairs is in X, and linearized regression results are in the top 4 levels of the stack.

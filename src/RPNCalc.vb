@@ -3570,11 +3570,11 @@ Public Class RPNCalc
         Return SUM
     End Function
 
-    Private Function fxLnFact() As Double
+    Private Sub fxLnFact()
         BackupStack()
         ' Uses |Fix(X)|, so -5.7 is read as 5.
         Stack(X_STACK_REG) = LnFactorial(CInt(Math.Abs(Fix(Stack(X_STACK_REG)))))
-    End Function
+    End Sub
 
     ' Return Ln(Gamma(XX))
     ' -- -- See W.H.  Press,  et al.  NUMERICAL  RECIPES,  2nd ed.,  p.  214
@@ -3607,10 +3607,10 @@ Err1:
     End Function
 
 
-    Private Function fxLnGamma()
+    Private Sub fxLnGamma()
         BackupStack()
         Stack(X_STACK_REG) = LnGamma(Stack(X_STACK_REG))
-    End Function
+    End Sub
 
     Protected Sub SetMinVal(ByRef X As Double, ByVal MinVal As Double)
         ' Only the magnitude is compared, and the replacement carries MinVal's sign, not X's.
