@@ -100,19 +100,19 @@ Partial Public Class ProgRPNCalc
     'Evaluates integrals using the GAUSSKRONQUAD2 method
     Private Sub fxGaussKronrodQuadrature2()
         Dim i, n As Integer
-        Dim h, r, s, w, x, y, eps As Double
+        Dim a, b, h, w, x, y, eps As Double
         Dim NodesX(), WeightsG(), WeightsK() As Double
         Dim Sum As Double = 0
 
         n = Fix(Stack(T_STACK_REG))
         eps = Stack(Z_STACK_REG)
-        r = Stack(X_STACK_REG)
-        s = Stack(Y_STACK_REG)
+        a = Stack(X_STACK_REG)
+        b = Stack(Y_STACK_REG)
 
         Try
-            ' Here r and s are the ends (levels 1 and 2); h is the half-width and x the midpoint.
-            h = (s - r) / 2
-            x = (s + r) / 2
+            ' Here a and b are the ends (levels 1 and 2); h is the half-width and x the midpoint.
+            h = (b - a) / 2
+            x = (b + a) / 2
 
             If kronrod(n, eps, NodesX, WeightsG, WeightsK) Then
                 For i = 1 To n + 1
@@ -129,7 +129,7 @@ Partial Public Class ProgRPNCalc
             Else
                 ' There are no panels here. A larger table is used over the whole interval as the
                 ' span grows: 25 entries under 10, 51 under 100, 99 otherwise.
-                y = Math.Abs(s - r)
+                y = Math.Abs(b - a)
                 If y < 10 Then
                     n = kronrod25(NodesX, WeightsG) - 1
                 ElseIf y < 100 Then
